@@ -76,7 +76,7 @@ Public Class LogicaGestDoc
                             ' Only rows without a gift code share ValoreCostoAggSconto, weighted
                             ' by ImportoRiga over the goods total, which counts only those rows.
                             ' Example: -10.00 over rows of 60.00 and 40.00 puts -6.00 on the
-                            ' first. SconticatoLibero rows are taxed on ImportoRiga alone.
+                            ' first. OmaggioRivalsaIVA rows are taxed on ImportoRiga alone.
                             Perc = ImportoRiga / TotaleMerce
 
                             If Not ValoreCostoAggSconto = 0 Then
@@ -87,7 +87,7 @@ Public Class LogicaGestDoc
                             ImpostaRiga = MathFunctions.PiuIVA(ImponibileRiga, AliquotaIVA, 2)
                             Imposta += ImpostaRiga - ImponibileRiga
 
-                        Case DocAcqRighe.TipoOmaggio.SconticatoLibero
+                        Case DocAcqRighe.TipoOmaggio.OmaggioRivalsaIVA
 
                             ImpostaRiga = MathFunctions.PiuIVA(ImportoRiga, AliquotaIVA, 2)
                             Imposta += ImpostaRiga - ImportoRiga
