@@ -337,8 +337,7 @@ Public Class DocAcqRighe
     ''' <param name="IDArt">Identificativo dell'articolo</param>
     ''' <param name="CodArtForn">Codice articolo del fornitore</param>
     Public Function CodArtFornOK(ByVal IDFornitore As Integer, ByVal IDArt As Integer, ByVal CodArtForn As String) As Boolean
-        ' This needs _DBParams, which only the DBParameters constructor sets; InitDBConn sets only
-        ' the connection.
+        ' This needs _DBParams, which the DBParameters constructor and InitDBConn set.
         Using objArticoliForn As New TPAnag.Articoli.ArticoliForn(_DBParams)
             Dim ArtForn_IDArt As Integer = objArticoliForn.GetItemIDArt(IDFornitore, CodArtForn)
             ' The code is accepted when the lookup returns -1 or the same IDArt. Any other article
@@ -1051,9 +1050,10 @@ Public Class DocAcqRighe
     End Sub
 
     ''' <summary>
-    ''' Sets only the connection; _DBParams is left unchanged.
+    ''' Sets _DBParams and opens the connection.
     ''' </summary>
     Public Sub InitDBConn(ByVal DBParams As DBParameters)
+        _DBParams = DBParams
         _DBConn = (New MSSqlServer).OpenDBConn(DBParams, 400, 120)
     End Sub
 
