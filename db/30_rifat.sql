@@ -197,20 +197,13 @@ END//
 -- (reinvoice rows; for purchase documents also purchase rows).
 CREATE PROCEDURE uspCheckDocRifatRifConsistence(IDsDocRifatTestate TEXT, IDsDocAcqTestata TEXT)
 BEGIN
-  IF TRIM(IFNULL(IDsDocRifatTestate, '')) <> '' THEN
-    UPDATE DocRifatTestata t
-       SET t.FLIsDocRif = EXISTS (SELECT 1 FROM DocRifatRighe r WHERE r.IDDocRifatTestataRif = t.IDDocRifatTestata)
-     WHERE ufnInCsv(IDsDocRifatTestate, t.IDDocRifatTestata)
-       AND t.FLIsDocRif <> EXISTS (SELECT 1 FROM DocRifatRighe r WHERE r.IDDocRifatTestataRif = t.IDDocRifatTestata);
-  END IF;
-  IF TRIM(IFNULL(IDsDocAcqTestata, '')) <> '' THEN
-    UPDATE DocAcqTestata a
-       SET a.FLIsDocRif = (EXISTS (SELECT 1 FROM DocRifatRighe r WHERE r.IDDocRifatTestataRif = a.IDDocAcqTestata + 999000000000000000)
-                        OR EXISTS (SELECT 1 FROM DocAcqRighe ar WHERE ar.IDDocAcqTestataRif = a.IDDocAcqTestata))
-     WHERE ufnInCsv(IDsDocAcqTestata, a.IDDocAcqTestata)
-       AND a.FLIsDocRif <> (EXISTS (SELECT 1 FROM DocRifatRighe r WHERE r.IDDocRifatTestataRif = a.IDDocAcqTestata + 999000000000000000)
-                         OR EXISTS (SELECT 1 FROM DocAcqRighe ar WHERE ar.IDDocAcqTestataRif = a.IDDocAcqTestata));
-  END IF;
+  UPDATE DocRifatTestata t
+     SET t.FLIsDocRif = EXISTS (SELECT 1 FROM DocRifatRighe r WHERE r.IDDocRifatTestataRif = t.IDDocRifatTestata)
+   WHERE ufnInCsv(IDsDocRifatTestate, t.IDDocRifatTestata);
+  UPDATE DocAcqTestata a
+     SET a.FLIsDocRif = (EXISTS (SELECT 1 FROM DocRifatRighe r WHERE r.IDDocRifatTestataRif = 999000000000000000 + a.IDDocAcqTestata)
+                      OR EXISTS (SELECT 1 FROM DocAcqRighe ar WHERE ar.IDDocAcqTestataRif = a.IDDocAcqTestata))
+   WHERE ufnInCsv(IDsDocAcqTestata, a.IDDocAcqTestata);
 END//
 
 CREATE PROCEDURE uspInsDocRifatRighe(
