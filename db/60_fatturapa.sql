@@ -248,8 +248,8 @@ END//
 -- VAT summary of an invoice, computed from its rows.
 CREATE PROCEDURE uspGetFatturaPARiepilogoIVA(IDFatturaPA BIGINT)
 BEGIN
-  SELECT s.AliquotaIVA, s.Imponibile, ROUND(s.Imponibile * s.AliquotaIVA / 100, 2) AS Imposta
-  FROM (SELECT r.AliquotaIVA, SUM(r.PrezzoTotale) AS Imponibile
+  SELECT s.AliquotaIVA, s.Imponibile, CAST(ROUND(s.Imponibile * s.AliquotaIVA / 100, 2) AS DECIMAL(18,2)) AS Imposta
+  FROM (SELECT r.AliquotaIVA, CAST(SUM(r.PrezzoTotale) AS DECIMAL(18,2)) AS Imponibile
         FROM FatturaPA_Riga r WHERE r.IDFatturaPA = IDFatturaPA GROUP BY r.AliquotaIVA) s
   ORDER BY s.AliquotaIVA;
 END//
