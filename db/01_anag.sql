@@ -39,7 +39,9 @@ CREATE TABLE Articoli (
   IDUnitaMisura INT NOT NULL DEFAULT -1,
   CodStato SMALLINT NOT NULL DEFAULT 0,
   CodTipoVendArt SMALLINT NOT NULL DEFAULT 1,
-  FLAbilitaGestLotti TINYINT(1) NOT NULL DEFAULT 0
+  FLAbilitaGestLotti TINYINT(1) NOT NULL DEFAULT 0,
+  CodTipo SMALLINT NOT NULL DEFAULT 1,          -- kind of article, 1 = goods bought from suppliers
+  NumPezzi INT NOT NULL DEFAULT 1               -- pieces in one sale unit
 );
 
 -- Lots of an article.
@@ -103,7 +105,7 @@ CREATE TABLE ArtFornPrezziListino (
   IDArtForn BIGINT NOT NULL,
   IDClusterPrezzi INT NOT NULL DEFAULT -1,
   DataInizioValidita DATE NOT NULL,
-  CodTipo SMALLINT NOT NULL DEFAULT 0,
+  CodTipo SMALLINT NOT NULL DEFAULT 1,          -- TipoPrezzoListino: 1 Standard, 2 SellIn
   Prezzo DECIMAL(19,4) NOT NULL DEFAULT 0,
   CostoAggVal DECIMAL(19,4) NOT NULL DEFAULT 0,
   CostoAggPerc DECIMAL(9,4) NOT NULL DEFAULT 0,
@@ -112,7 +114,8 @@ CREATE TABLE ArtFornPrezziListino (
   PrezzoNetto DECIMAL(19,4) NOT NULL DEFAULT 0
 );
 
--- Sales prices of an article per price cluster.
+-- Sales prices of an article per price cluster: VAT-inclusive price 1 and the alternative prices 2 to 5
+-- (0 = not set), the markup of each over the purchase cost PrezzoAcq (per sale unit) they rest on.
 CREATE TABLE ArtPrezziVendCluster (
   IDArt INT NOT NULL,
   IDClusterPrezzi INT NOT NULL,
@@ -122,8 +125,27 @@ CREATE TABLE ArtPrezziVendCluster (
   PrezzoVendIvato4 DECIMAL(19,4) NOT NULL DEFAULT 0,
   PrezzoVendIvato5 DECIMAL(19,4) NOT NULL DEFAULT 0,
   PercRicarico DECIMAL(9,4) NOT NULL DEFAULT 0,
+  PercRicarico2 DECIMAL(9,4) NOT NULL DEFAULT 0,
+  PercRicarico3 DECIMAL(9,4) NOT NULL DEFAULT 0,
+  PercRicarico4 DECIMAL(9,4) NOT NULL DEFAULT 0,
+  PercRicarico5 DECIMAL(9,4) NOT NULL DEFAULT 0,
+  PrezzoAcq DECIMAL(19,4) NOT NULL DEFAULT 0,
   PRIMARY KEY (IDArt, IDClusterPrezzi)
 );
+
+-- The alternative prices 2 to 5 of an article in a cluster, one row each, with the article's VAT rate
+-- and the price net of VAT.
+CREATE VIEW viewArtPrezziVendAlternativi AS
+SELECT x.*, ROUND(x.PrezzoVendIvato * 100 / (100 + x.AliquotaIVA), 4) AS PrezzoVend
+FROM (SELECT p.IDArt, p.IDClusterPrezzi, n.CodPrezzo, IFNULL(i.Aliquota, 0) AS AliquotaIVA,
+        CASE n.CodPrezzo WHEN 2 THEN p.PrezzoVendIvato2 WHEN 3 THEN p.PrezzoVendIvato3
+                         WHEN 4 THEN p.PrezzoVendIvato4 ELSE p.PrezzoVendIvato5 END AS PrezzoVendIvato,
+        CASE n.CodPrezzo WHEN 2 THEN p.PercRicarico2 WHEN 3 THEN p.PercRicarico3
+                         WHEN 4 THEN p.PercRicarico4 ELSE p.PercRicarico5 END AS PercRicarico
+      FROM ArtPrezziVendCluster p
+      JOIN Articoli a ON a.IDArt = p.IDArt
+      LEFT JOIN AliquoteIVA i ON i.IDAliquotaIVA = a.IDAliquotaIVA
+      CROSS JOIN (SELECT 2 AS CodPrezzo UNION ALL SELECT 3 UNION ALL SELECT 4 UNION ALL SELECT 5) n) x;
 
 -- Suppliers of a point of sale, by priority (0 = not used).
 CREATE TABLE FornitorePuntiVendita (
