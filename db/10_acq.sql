@@ -204,13 +204,16 @@ BEGIN
 END//
 
 -- For each header of the comma list: FLIsDocRif = 1 while a purchase row or a reinvoice row
--- (IDDocRifatTestataRif = 999000000000000000 + ID) still refers to it, else 0.
+-- (IDDocRifatTestataRif = 999000000000000000 + ID) still refers to it, else 0 (unchanged flags keep
+-- their row version).
 CREATE PROCEDURE uspCheckDocAcqRifConsistence(IN IDsDocAcqTestate TEXT)
 BEGIN
   UPDATE DocAcqTestata t
   SET t.FLIsDocRif = (EXISTS (SELECT 1 FROM DocAcqRighe r WHERE r.IDDocAcqTestataRif = t.IDDocAcqTestata)
     OR EXISTS (SELECT 1 FROM DocRifatRighe rf WHERE rf.IDDocRifatTestataRif = 999000000000000000 + t.IDDocAcqTestata))
-  WHERE ufnInCsv(IDsDocAcqTestate, t.IDDocAcqTestata);
+  WHERE ufnInCsv(IDsDocAcqTestate, t.IDDocAcqTestata)
+    AND t.FLIsDocRif <> (EXISTS (SELECT 1 FROM DocAcqRighe r WHERE r.IDDocAcqTestataRif = t.IDDocAcqTestata)
+    OR EXISTS (SELECT 1 FROM DocRifatRighe rf WHERE rf.IDDocRifatTestataRif = 999000000000000000 + t.IDDocAcqTestata));
 END//
 
 CREATE PROCEDURE uspInsDocAcqRighe(
