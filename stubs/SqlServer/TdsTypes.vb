@@ -332,7 +332,7 @@ Friend Class TdsType
     End Function
 
     Private Shared Function AsDate(v As Object) As DateTime
-        If TypeOf v Is DateTime Then Return v
+        If TypeOf v Is DateTime Then Return CType(v, DateTime)
         If TypeOf v Is DateOnly Then Return CType(v, DateOnly).ToDateTime(TimeOnly.MinValue)
         Return DateTime.Parse(v.ToString(), CultureInfo.InvariantCulture)
     End Function
@@ -348,7 +348,7 @@ Friend Class TdsType
                 ElseIf IsText Then
                     b = Encoding.Latin1.GetBytes(AsText(v))
                 ElseIf TypeOf v Is Byte() Then
-                    b = v
+                    b = CType(v, Byte())
                 ElseIf TypeOf v Is Guid Then
                     b = CType(v, Guid).ToByteArray()
                 Else
@@ -414,7 +414,7 @@ Friend Class TdsType
                 w.WriteByte(3)
                 WriteUnits(w, CLng((AsDate(v).Date - DateTime.MinValue).TotalDays), 3)
             Case TIMEN
-                Dim ts As TimeSpan = If(TypeOf v Is TimeSpan, v, TimeSpan.Parse(v.ToString(), CultureInfo.InvariantCulture))
+                Dim ts As TimeSpan = If(TypeOf v Is TimeSpan, CType(v, TimeSpan), TimeSpan.Parse(v.ToString(), CultureInfo.InvariantCulture))
                 w.WriteByte(CByte(TimeLen(Scale)))
                 WriteUnits(w, ts.Ticks \ TickFactor(), TimeLen(Scale))
             Case DATETIME2N
@@ -423,7 +423,7 @@ Friend Class TdsType
                 WriteUnits(w, d.TimeOfDay.Ticks \ TickFactor(), TimeLen(Scale))
                 WriteUnits(w, CLng((d.Date - DateTime.MinValue).TotalDays), 3)
             Case GUIDN
-                Dim g As Guid = If(TypeOf v Is Guid, v, If(TypeOf v Is Byte(), New Guid(CType(v, Byte())), Guid.Parse(v.ToString())))
+                Dim g As Guid = If(TypeOf v Is Guid, CType(v, Guid), If(TypeOf v Is Byte(), New Guid(CType(v, Byte())), Guid.Parse(v.ToString())))
                 w.WriteByte(16) : w.WriteBytes(g.ToByteArray())
         End Select
     End Sub
