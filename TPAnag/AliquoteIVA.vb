@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 ''' <summary>VAT rates (table AliquoteIVA).</summary>
 Public Class AliquoteIVA
     Implements IDisposable

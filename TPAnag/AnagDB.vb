@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 ''' <summary>
 ''' Reads of the master-data classes on their own connection. The values of a statement are
 ''' parameters named @p0, @p1, … in the order given.

@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 ''' <summary>Billing customers (table ClientiFatt).</summary>
 Public Class ClientiFatt
     Implements IDisposable

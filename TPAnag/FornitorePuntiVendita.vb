@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 ''' <summary>The suppliers of each point of sale with their priority (table FornitorePuntiVendita).</summary>
 Public Class FornitorePuntiVendita
     Implements IDisposable

@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 ''' <summary>Units of measure (table UnitaMisura).</summary>
 Public Class UnitaMisura
     Implements IDisposable

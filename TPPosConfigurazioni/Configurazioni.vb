@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 ''' <summary>Configuration values by kind and index (table Configurazioni).</summary>
 Public Class Configurazioni
     Implements IDisposable

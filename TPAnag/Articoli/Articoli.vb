@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 Namespace Articoli
 
     ''' <summary>Articles (table Articoli).</summary>

@@ -1,8 +1,3 @@
-Imports TPAnag
-Imports TPAnag.Articoli
-Imports TPCommonDB
-Imports TPPosConfigurazioni
-
 ''' <summary>Master-data reads of TPAnag and TPPosConfigurazioni, made as the library's callers make them.</summary>
 <Collection("db")>
 Public Class AnagTests
@@ -18,7 +13,7 @@ Public Class AnagTests
         F.Exec("DELETE FROM AliquoteIVA WHERE IDAliquotaIVA IN (1001, 1002)")
         F.Exec("INSERT INTO AliquoteIVA (IDAliquotaIVA, Codice, Descrizione, Aliquota) VALUES (@p0, @p1, @p2, @p3), (@p4, @p5, @p6, @p7)",
                1001, "T22", "Ordinaria", 22.5D, 1002, "T10", "Ridotta", 10D)
-        Using Cls As New AliquoteIVA(F.DBParams)
+        Using Cls As New TPAnag.AliquoteIVA(F.DBParams)
             ' CalcolaRiepilogoIVA's lookup: a decimal rate and a text code.
             Dim dt = Cls.ItemList({"IDAliquotaIVA", "Codice", "Aliquota"}, Nothing, Nothing)
             Assert.Equal(1001, CInt(dt.Select("Aliquota = 22.5 AND Codice = 'T22'")(0)("IDAliquotaIVA")))
@@ -57,7 +52,7 @@ Public Class AnagTests
         F.Exec("INSERT INTO ClientiFatt (IDClienteFatt, RagioneSociale, PartitaIVA, Citta, IDNazione, FatturaPA_CodTipo, FatturaPA_Codice, " &
                "FatturaPA_CodEsigibilitaIVA, IDSchemaPagClienteFatt, IDClusterPrezzi, CodPrezzo) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10)",
                1001, "Rossi Srl", "01234567890", "Lodi", 1005, 2, "ABC1234", 1, 1006, 1007, 3)
-        Using Cls As New ClientiFatt(F.DBParams)
+        Using Cls As New TPAnag.ClientiFatt(F.DBParams)
             Dim C = Cls.GetItem(1001)
             Assert.Equal({"Rossi Srl", "01234567890", "Lodi", "ABC1234", ""}, {C.RagioneSociale, C.PartitaIVA, C.Citta, C.FatturaPA_Codice, C.Cognome})
             Assert.Equal({1005, 1006, 1007}, {C.IDNazione, C.IDSchemaPagClienteFatt, C.IDClusterPrezzi})
@@ -72,12 +67,12 @@ Public Class AnagTests
 
     <Fact>
     Public Sub Configurazioni_ValueByKindAndIndex()
+        Dim Suffisso = TPPosConfigurazioni.Configurazioni.TipoConf.SuffissoNumerazioneDoc
         F.Exec("DELETE FROM Configurazioni WHERE Indice IN (1001, 1002)")
-        F.Exec("INSERT INTO Configurazioni (CodTipo, Indice, Valore) VALUES (@p0, @p1, @p2)",
-               CShort(Configurazioni.TipoConf.SuffissoNumerazioneDoc), 1001, "/B")
-        Using Cls As New Configurazioni(F.DBParams)
-            Assert.Equal("/B", Cls.GetConfValString(Configurazioni.TipoConf.SuffissoNumerazioneDoc, 1001))
-            Assert.Equal("", Cls.GetConfValString(Configurazioni.TipoConf.SuffissoNumerazioneDoc, 1002))
+        F.Exec("INSERT INTO Configurazioni (CodTipo, Indice, Valore) VALUES (@p0, @p1, @p2)", CShort(Suffisso), 1001, "/B")
+        Using Cls As New TPPosConfigurazioni.Configurazioni(F.DBParams)
+            Assert.Equal("/B", Cls.GetConfValString(Suffisso, 1001))
+            Assert.Equal("", Cls.GetConfValString(Suffisso, 1002))
         End Using
     End Sub
 
@@ -103,7 +98,7 @@ Public Class AnagTests
         F.Exec("INSERT INTO ArtFornPrezziListino (IDArtFornPrezzoListino, IDArtForn, IDClusterPrezzi, DataInizioValidita, CodTipo, Prezzo, ScontoPerc, PrezzoNetto) VALUES " &
                "(1031, 1031, 1031, '2024-01-01', 1, 10, '', 10), (1032, 1031, 1031, '2024-06-01', 2, 9, '10+5', 7.695), " &
                "(1033, 1031, 1031, '2025-01-01', 1, 11, '', 11), (1034, 1031, 1032, '2024-07-01', 1, 8, '', 8)")
-        Using Cls As New ArtFornPrezziListino(F.DBParams)
+        Using Cls As New TPAnag.Articoli.ArtFornPrezziListino(F.DBParams)
             ' The other cluster's later list and the list not yet started are passed over.
             Assert.Equal(1032L, Cls.GetValidItemID(1031, 1031, #8/15/2024#))
             ' A list is in force from its first day, whatever the time of day.
@@ -111,7 +106,7 @@ Public Class AnagTests
             Assert.Equal(-1L, Cls.GetValidItemID(1031, 1031, #12/31/2023#))
             Assert.Equal(-1L, Cls.GetValidItemID(1031, 1039, #8/15/2024#))
             Dim L = Cls.GetItem(1032)
-            Assert.Equal(ArtFornPrezziListino.TipoPrezzoListino.SellIn, L.CodTipo)
+            Assert.Equal(TPAnag.Articoli.ArtFornPrezziListino.TipoPrezzoListino.SellIn, L.CodTipo)
             Assert.Equal({9D, 7.695D}, {L.Prezzo, L.PrezzoNetto})
             Assert.Equal("10+5", L.ScontoPerc)
             ' OrdineMF_AssignRow2Forn maps no list type when no list is in force.
@@ -123,7 +118,7 @@ Public Class AnagTests
     Public Sub ArticoliFornPV_RefillableOnlyWhereTheShopSaysSo()
         F.Exec("DELETE FROM ArticoliFornPV WHERE IDArtForn IN (1041, 1042)")
         F.Exec("INSERT INTO ArticoliFornPV (IDArtForn, IDPV, IDDepositoForn, FLOrdinabile, FLRiordinabile) VALUES (1041, 1041, 1045, 1, 1), (1042, 1041, 1046, 0, 0)")
-        Using Cls As New ArticoliFornPV(F.DBParams)
+        Using Cls As New TPAnag.Articoli.ArticoliFornPV(F.DBParams)
             Assert.True(Cls.ItemRefillable(1041, 1041))
             Assert.False(Cls.ItemRefillable(1042, 1041))
             ' A shop with no settings for the supplier's article does not reorder it.
@@ -141,7 +136,7 @@ Public Class AnagTests
     Public Sub ArticoliForn_CodeLinkedToArticleOrMinusOne()
         F.Exec("DELETE FROM Fornitore_Articoli WHERE IDArtForn = 1051")
         F.Exec("INSERT INTO Fornitore_Articoli (IDArtForn, IDFornitore, IDArt, CodArtForn, PezziCartone, FLAttivo) VALUES (1051, 1051, 1052, 'F-1', 12, 1)")
-        Using Cls As New ArticoliForn(F.DBParams)
+        Using Cls As New TPAnag.Articoli.ArticoliForn(F.DBParams)
             Assert.Equal(1052, Cls.GetItemIDArt(1051, "F-1"))
             Assert.Equal(-1, Cls.GetItemIDArt(1051, "F-2"))
             Assert.Equal(-1, Cls.GetItemIDArt(1053, "F-1"))
@@ -166,7 +161,7 @@ Public Class AnagTests
             F.Exec("INSERT INTO DocAcqTestata (IDPV, CodTipo, Data, DataMov) VALUES (1021, @p0, @p1, @p1)", D.Item1, D.Item2)
             F.Exec("INSERT INTO DocAcqRighe (IDDocAcqTestata, NumRiga, CodTipo, IDArt) SELECT MAX(IDDocAcqTestata), 1, 1, 1021 FROM DocAcqTestata WHERE IDPV = 1021")
         Next
-        Using Cls As New ArtPrezziVendCluster(F.DBParams)
+        Using Cls As New TPAnag.Articoli.ArtPrezziVendCluster(F.DBParams)
             Dim Info = Cls.GetInfoGestionePrzVendArtDoc(1021, {"1021", "1022"}, True)
             Dim P = Info.Tables("Principale")
             Dim R = P.Select("IDArt = 1021")(0)
