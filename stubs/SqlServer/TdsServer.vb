@@ -48,13 +48,17 @@ Public Class TdsServer
             Catch
                 Exit Do
             End Try
-            Client.NoDelay = True
             SyncLock _Clients
                 _Clients.Add(Client)
             End SyncLock
-            Dim Session As New TdsSession(Client, _MariaDb, Interlocked.Increment(_NextSpid))
+            Dim Spid = Interlocked.Increment(_NextSpid)
             Dim t As New Thread(Sub()
-                                    Session.Run()
+                                    Try
+                                        Client.NoDelay = True
+                                        Call New TdsSession(Client, _MariaDb, Spid).Run()
+                                    Catch
+                                        Client.Dispose()
+                                    End Try
                                     SyncLock _Clients
                                         _Clients.Remove(Client)
                                     End SyncLock

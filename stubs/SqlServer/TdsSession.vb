@@ -40,6 +40,13 @@ Friend Class TdsSession
             Do
                 Dim Type As Byte
                 Dim Msg = ReadMessage(Type)
+                ' A MariaDB connection lost meanwhile (server restart, idle time-out) is opened again.
+                If _Db IsNot Nothing AndAlso (Type = 1 OrElse Type = 3) AndAlso Not _Db.Ping() Then
+                    Try
+                        _Db.Close() : _Db.Open()
+                    Catch ex As Exception
+                    End Try
+                End If
                 Select Case Type
                     Case &H12 : PreLogin()
                     Case &H10 : Login(Msg)
@@ -52,9 +59,8 @@ Friend Class TdsSession
                 End Select
                 _W.Finish()
             Loop
-        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is SocketException OrElse
-                                   TypeOf ex Is EndOfStreamException OrElse TypeOf ex Is ObjectDisposedException
-            ' The client went away.
+        Catch ex As Exception
+            ' The client went away (or the stream broke): the session ends.
         Finally
             _Db?.Dispose()
             _Client.Dispose()

@@ -395,6 +395,7 @@ Friend Class TdsType
                 If s < Scale Then m *= BigInteger.Pow(10, Scale - s)
                 If s > Scale Then m = BigInteger.Divide(m + BigInteger.Pow(10, s - Scale) / 2, BigInteger.Pow(10, s - Scale))
                 Dim Len = DecimalLen(Precision)
+                If m >= BigInteger.Pow(256, Len - 1) Then Throw New OverflowException(String.Format("{0} does not fit decimal({1},{2})", d, Precision, Scale))
                 Dim mb = m.ToByteArray()
                 Dim Out(Len - 2) As Byte
                 Array.Copy(mb, Out, Math.Min(mb.Length, Len - 1))
