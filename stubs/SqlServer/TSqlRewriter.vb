@@ -103,7 +103,12 @@ Public Class TSqlRewriter
                 Dim r = String.Format("{0}-{1}-{2}", m.Groups(1).Value, m.Groups(2).Value, m.Groups(3).Value)
                 If m.Groups(4).Success Then r &= " " & m.Groups(4).Value.PadLeft(2, "0"c) & ":" & m.Groups(5).Value
                 If m.Groups(6).Success Then r &= ":" & m.Groups(6).Value
-                If m.Groups(7).Success Then r &= "." & m.Groups(7).Value
+                If m.Groups(7).Success Then
+                    ' Milliseconds snap to SQL Server's datetime grid of 1/300 s, as the stored values did.
+                    Dim t = DateTime.ParseExact(r.Substring(0, 19), "yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
+                    Dim Ticks = Math.Floor((t.TimeOfDay.TotalMilliseconds + CInt(m.Groups(7).Value.PadRight(3, "0"c))) * 0.3 + 0.5)
+                    r = t.Date.AddMilliseconds(Math.Floor(Ticks / 0.3 + 0.5)).ToString("yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)
+                End If
                 Return "'" & r & "'"
             End If
         End If
