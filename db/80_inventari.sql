@@ -113,8 +113,8 @@ BEGIN
 END//
 
 -- Brings the purchase values of the inventory's articles up to date: the last purchase unit cost at or
--- before the inventory date for its point of sale (delivery notes and invoices), else the net price of
--- the latest supplier price list valid at that date for the PV's price cluster, else the value stays.
+-- before the inventory date for its point of sale (article rows of delivery notes and accompanying
+-- invoices, not gifts), else the master purchase cost of the PV's price cluster, else the value stays.
 CREATE PROCEDURE uspAggiornaValAcqInventario(IN IDInventario BIGINT)
 BEGIN
   UPDATE Inventario_Lista_Articoli r
@@ -127,14 +127,12 @@ BEGIN
               JOIN DocAcqTestata dt ON dt.IDDocAcqTestata = dr.IDDocAcqTestata
               LEFT JOIN UnitaMisura um ON um.IDUnitaMisura = dr.IDUnitaMisuraAcq
              WHERE dr.IDArt = r.IDArt AND dr.CodTipo = 1 AND dr.CodOmaggio = 0
-               AND dt.IDPV = i.IDPV AND dt.CodTipo IN (2, 3, 4) AND dt.Data <= i.Data
+               AND dt.IDPV = i.IDPV AND dt.CodTipo IN (2, 3) AND dt.Data <= i.Data
              ORDER BY dt.Data DESC, dt.IDDocAcqTestata DESC, dr.NumRiga DESC LIMIT 1),
-           (SELECT pl.PrezzoNetto
-              FROM Fornitore_Articoli fa
-              JOIN ArtFornPrezziListino pl ON pl.IDArtForn = fa.IDArtForn
-              JOIN PuntiVendita pv ON pv.IDPV = i.IDPV AND pv.IDClusterPrezzi = pl.IDClusterPrezzi
-             WHERE fa.IDArt = r.IDArt AND fa.FLAttivo = 1 AND pl.DataInizioValidita <= i.Data
-             ORDER BY pl.DataInizioValidita DESC, pl.PrezzoNetto LIMIT 1),
+           (SELECT p.PrezzoAcq
+              FROM ArtPrezziVendCluster p
+              JOIN PuntiVendita pv ON pv.IDClusterPrezzi = p.IDClusterPrezzi
+             WHERE p.IDArt = r.IDArt AND pv.IDPV = i.IDPV),
            r.PrezzoAcq)
    WHERE i.IDInventario = IDInventario;
 END//

@@ -123,6 +123,7 @@ Public Class Inventari
             Item.CodTipo = CType(CInt(dr(TableField_CodTipo)), Tipo)
             Item.Numero = CInt(dr("Numero"))
             Item.Data = CDate(dr("Data"))
+            Item.IDUtenteAtt = CInt(dr(TableField_IDUtenteAtt))
             Item.DataAtt = CDate(dr(TableField_DataAtt))
             Item.Nota = dr(TableField_Nota).ToString
             Item.TimeStamp = dr(TableField_TimeStampCol)
