@@ -274,7 +274,16 @@ Friend Class TdsSession
     Private Function CallProcedure(Name As String, Params As List(Of TdsParam)) As Integer
         Dim ProcName = Name.Replace("[", "").Replace("]", "")
         ProcName = ProcName.Substring(ProcName.LastIndexOf("."c) + 1)
-        Dim Declared = GetProcParams(ProcName)
+        Try
+            Return CallProcedure(ProcName, GetProcParams(ProcName), Params)
+        Catch
+            ' The procedure may have been redefined: its parameters are read again next time.
+            ProcParams.TryRemove(_DbName & "." & ProcName, Nothing)
+            Throw
+        End Try
+    End Function
+
+    Private Function CallProcedure(ProcName As String, Declared As List(Of String()), Params As List(Of TdsParam)) As Integer
         Dim Sent As New Dictionary(Of String, TdsParam)(StringComparer.OrdinalIgnoreCase)
         For Each p In Params
             Dim Bare = p.Name.TrimStart("@"c)
