@@ -104,7 +104,7 @@ Public Class LogicaOrdini
         Dim CodArtNext As String
         Dim CodArtPrec As String
         For i As Integer = 0 To DRarr.GetUpperBound(0)
-            CodArt = DRarr(i)("CodArt").ToString
+            CodArt = DRarr(i)("CodArt").ToString.Trim
             If i < DRarr.GetUpperBound(0) Then
                 CodArtNext = DRarr(i + 1)("CodArt").ToString.Trim
             Else

@@ -73,11 +73,14 @@ Public Class LogicaCalcoliTests
                           {"B", 2, 0D, True, 1D},
                           {"B", 2, 3D, False, 0D},
                           {"", -1, 1D, True, 20D},
-                          {"C", 3, 1D, True, 12.5D})
+                          {"C", 3, 1D, True, 12.5D},
+                          {"D ", 4, 1D, True, 1D},
+                          {"D ", 4, 1D, True, 2D})
         Using Ordini As New LogicaOrdini
             Ordini.Verifica(Righe, False, 12)
             Dim Cod = Function(dt As DataTable) String.Join(",", dt.Rows.Cast(Of DataRow).Select(Function(r) r("CodArt").ToString() & ":" & r("Quantita").ToString()).OrderBy(Function(c) c))
-            Assert.Equal("B:0,B:1", Cod(Ordini.ArtDuplicati))
+            ' Codes are compared trimmed, as fixed-width codes carry trailing blanks.
+            Assert.Equal("B:0,B:1,D :1,D :2", Cod(Ordini.ArtDuplicati))
             Assert.Equal(":20", Cod(Ordini.ArtNonTrovati))
             Assert.Equal("B:1", Cod(Ordini.ArtSenzaCosto))
             Assert.Equal("B:0", Cod(Ordini.ArtNonOrdinabili))
