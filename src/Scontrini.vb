@@ -211,7 +211,7 @@ Public Class Scontrini
 
         Dim Item As Long = -1
 
-        Dim sSQL As String = "SELECT IDScontrino FROM Scontrino WHERE IDPV = {0} AND IDRegCassa = {1} AND NumTransazione = {2} AND Inizio BETWEEN '{3:yyyyMMdd}' AND '{3:yyyyMMdd} 23:59'"
+        Dim sSQL As String = "SELECT IDScontrino FROM Scontrino WHERE IDPV = {0} AND IDRegCassa = {1} AND NumTransazione = {2} AND Inizio BETWEEN '{3:yyyyMMdd}' AND '{3:yyyyMMdd} 23:59:59.997'"
         sSQL = String.Format(sSQL, IDPV, IDRegCassa, NumTransazione, Data)
         Dim oscar = New TPCommonDB.MSSqlServer().ExecuteScalar(sSQL, _DBConn)
         If oscar IsNot Nothing AndAlso Not IsDBNull(oscar) Then
@@ -481,7 +481,7 @@ Public Class Scontrini
 
         With New TPCommonDB.MSSqlServer
             Dim SQL As String = String.Format("UPDATE {0} SET FLEsportato = 1 " &
-                                              "WHERE Inizio BETWEEN '{1:yyyyMMdd}' AND '{1:yyyyMMdd} 23:59:59'",
+                                              "WHERE Inizio BETWEEN '{1:yyyyMMdd}' AND '{1:yyyyMMdd} 23:59:59.997'",
                                               TableName, Data)
             .ExecuteNonQuery(SQL, _DBConn, 30)
         End With
