@@ -192,6 +192,7 @@ Public Class DocProdRighe
 			Item.NumRiga = NumRiga
 			Item.CodTipo = ItemReader.Item(TableField_CodTipo)
 			Item.IDArt = ItemReader.Item(TableField_IDArt)
+			Item.CodArt = ItemReader.Item(TableField_CodArt).ToString.Trim
 			Item.DescrArt = ItemReader.Item(TableField_DescrArt).ToString.Trim
 			Item.IDUnitaMisuraArt = ItemReader.Item(TableField_IDUnitaMisuraArt)
 			Item.QuantitaArt = ItemReader.Item(TableField_QuantitaArt)
@@ -203,6 +204,8 @@ Public Class DocProdRighe
 			Item.IDArtDistintaBase = ItemReader.Item(TableField_IDArtDistintaBase)
 			Item.TempoOperatore = ItemReader.Item(TableField_TempoOperatore)
 			Item.IDCompDistintaBase = ItemReader.Item(TableField_IDCompDistintaBase)
+			Item.CodCompDistintaBase = ItemReader.Item(TableField_CodCompDistintaBase).ToString.Trim
+			Item.DescrCompDistintaBase = ItemReader.Item(TableField_DescrCompDistintaBase).ToString.Trim
 			Item.IDUnitaMisuraCompDistinaBase = ItemReader.Item(TableField_IDUnitaMisuraCompDistinaBase)
 			Item.QuantitaCompDistintaBase = ItemReader.Item(TableField_QuantitaCompDistintaBase)
 			Item.Nota = ItemReader.Item(TableField_Nota).ToString.Trim
