@@ -296,6 +296,7 @@ Public Class DocRifatRighe
                                "@" & TableField_NumRigaRif,
                                "@" & TableField_Nota,
                                "@" & TableField_CodOmaggio,
+                               "@OriginalTimeStampCol",
                                "@" & TableField_TimeStampCol}
             .ParametersValue = {Item.IDDocRifatTestata,
                                 Item.NumRiga,
@@ -400,6 +401,8 @@ Public Class DocRifatRighe
             rUnit.QtaMisura = CType(SQLDataReader(TableField_QtaMisura), Decimal)
             rUnit.Imponibile = CType(SQLDataReader("Imponibile"), Decimal)
             rUnit.Imposta = CType(SQLDataReader("Imposta"), Decimal)
+            rUnit.IDDocRifatTestataRif = CType(SQLDataReader(TableField_IDDocRifatTestataRif), Long)
+            rUnit.NumRigaRif = CType(SQLDataReader(TableField_NumRigaRif), Integer)
             rUnit.Nota = SQLDataReader("Nota").ToString
             rUnit.TipoOmaggio = CType(SQLDataReader(TableField_CodOmaggio), DocRifatRighe.TipoOmaggio)
             rUnit.TimeStamp = SQLDataReader(TableField_TimeStampCol)
@@ -559,10 +562,8 @@ Public Class DocRifatRighe
             If ItemRow(TableField_CodOmaggio) IsNot Nothing AndAlso Not IsDBNull(ItemRow(TableField_CodOmaggio)) Then
                 .TipoOmaggio = CType(ItemRow(TableField_CodOmaggio), DocRifatRighe.TipoOmaggio)
             End If
-            ' TimeStamp is filled from the IDDocRifatTestata column of the row, while
-            ' IDDocRifatTestata itself comes from the argument (default -1), never from the
-            ' row.
-            .TimeStamp = ItemRow(TableField_IDDocRifatTestata)
+            ' IDDocRifatTestata comes from the argument (default -1), never from the row.
+            .TimeStamp = ItemRow(TableField_TimeStampCol)
             .CodArt = ItemRow(TableField_CodArt).ToString
             .CodTipoVendArt = CType(ItemRow(TableField_CodTipoVendArt), TPAnag.Articoli.Articoli.TipoVendArt)
         End With

@@ -421,10 +421,12 @@ Public Class DocRifatTestate
             Item.SpeseTrasportoCodIVA = sdr(TableField_SpeseTrasportoCodIVA).ToString.Trim
             Item.Imponibile = CDec(sdr("Imponibile"))
             Item.Imposta = CDec(sdr("Imposta"))
+            Item.IsDocRif = CBool(sdr(TableField_FLIsDocRif))
             Item.Nota = sdr("Nota").ToString
             Item.TimeStamp = sdr(TableField_TimeStampCol)
             Item.Pagato = CShort(sdr(TableField_CodPagato))
             Item.DescrTipo = sdr(TableField_DescrTipo).ToString.Trim
+            Item.IDDocRifatTestataImport = CLng(sdr("IDDocRifatTestataImport"))
 
             Item.FatturaPA_DescrStatoTrasm = sdr(TableField_FatturaPA_DescrStatoTrasm).ToString.Trim
 
