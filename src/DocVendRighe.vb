@@ -72,6 +72,8 @@ Public Class DocVendRighe
             IDUnitaMisura = -1
             Quantita = 0
             QtaMisura = 0
+            Imponibile = 0
+            Imposta = 0
             IDScontrino = -1
             IDDocVendTestataRif = -1
             NumRigaRif = -1
@@ -591,7 +593,7 @@ Public Class DocVendRighe
         Item.NumRigaRif = ItemRow(DocVendRighe.TableField_NumRigaRif)
         Item.Nota = ItemRow("Nota").ToString
         If ItemRow(DocVendRighe.TableField_CodOmaggio) IsNot Nothing AndAlso Not IsDBNull(ItemRow(DocVendRighe.TableField_CodOmaggio)) Then Item.TipoOmaggio = CType(ItemRow(DocVendRighe.TableField_CodOmaggio), DocVendRighe.TipoOmaggio)
-        Item.TimeStamp = ItemRow(DocVendRighe.TableField_IDDocVendTestata)
+        Item.TimeStamp = ItemRow(DocVendRighe.TableField_TimeStampCol)
         Item.CodArt = ItemRow(DocVendRighe.TableField_CodArt).ToString
         Item.CodTipoVendArt = ItemRow(DocVendRighe.TableField_CodTipoVendArt)
         ' The lot code is trimmed, so padding from the source column is dropped.

@@ -929,7 +929,7 @@ Public Class DocVendTestate
 		DocVendTestata.ClienteDest_Telefono = ItemRow(TableField_ClienteDest_Telefono).ToString.Trim
 
 		DocVendTestata.IDVettore = ItemRow(TableField_IDVettore)
-		DocVendTestata.IDClienteFattDest = ItemRow(TableField_IDClienteFatt)
+		DocVendTestata.IDClienteFattDest = ItemRow(TableField_IDClienteFattDest)
 		DocVendTestata.IDSchemaPagClienteFatt = ItemRow(TableField_IDSchemaPagClienteFatt)
 
 		DocVendTestata.CodTipo = CType(ItemRow(TableField_CodTipo), Tipo)
