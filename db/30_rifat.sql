@@ -124,9 +124,7 @@ LEFT JOIN Articoli a ON a.IDArt = r.IDArt;
 CREATE VIEW viewDocRifatRiepilogoIVA AS
 SELECT s.*,
   IFNULL(a.Codice, '') AS CodAliquota,
-  IFNULL(a.Aliquota, 0) AS Aliquota,
-  CAST('' AS CHAR(10)) AS FatturaPA_CodNatura,
-  CAST('' AS CHAR(100)) AS FatturaPA_RifNormativo
+  IFNULL(a.Aliquota, 0) AS Aliquota
 FROM DocRifatRiepilogoIVA s
 LEFT JOIN AliquoteIVA a ON a.IDAliquotaIVA = s.IDAliquotaIVA;
 
