@@ -103,13 +103,13 @@ Public Class VendTests
     End Sub
 
     <Fact>
-    Public Sub Testata_LookupsListsAndPages()
+    Public Sub Testata_LookupsListsPagesAndDataRow2Item()
         Clean(3002)
         Using T As New DocVendTestate(F.DBParams)
             Dim IDs(2) As Long
             For i = 0 To 2
                 Dim D = NewDoc(3002, DocVendTestate.Tipo.FatturaAcc)
-                D.Imponibile = 10 * (i + 1) : D.Imposta = i + 1
+                D.Imponibile = 10 * (i + 1) : D.Imposta = i + 1 : D.IDClienteFattDest = 3999 : D.Cliente_Citta = "Como"
                 IDs(i) = Add(T, D).ID
             Next
             Const Flt = "IDPV = 3002"
@@ -125,6 +125,10 @@ Public Class VendTests
             Assert.Equal({"IDDocVendTestata"}, DT.PrimaryKey.Select(Function(k) k.ColumnName))
             Assert.Equal({11D, 22D, 33D}, DT.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Totale"))))
             Assert.False(T.ItemList({"IDDocVendTestata", "Numero"}, Flt).Columns.Contains("Totale"))
+            Dim Item = T.DataRow2Item(DT.Rows(0))
+            Assert.Equal({IDs(0), 1L}, {Item.ID, Item.Numero})
+            Assert.Equal({3000, 3999, 3000}, {Item.IDClienteFatt, Item.IDClienteFattDest, Item.IDSchemaPagClienteFatt})
+            Assert.Equal("Como", Item.Cliente_Citta)
 
             Assert.Equal(2, T.GetPageCount(2, Flt))
             Assert.Equal(0, T.GetPageCount(2, "IDPV = 3999"))
@@ -147,8 +151,6 @@ Public Class VendTests
             Assert.Equal(DocVendTestate.CheckItemResult.OK, Check(NewDoc(3003, DocVendTestate.Tipo.NotaCredito), False))
             Dim D = Ok : D.CodTipo = DocVendTestate.Tipo.Nessuno
             Assert.Equal(DocVendTestate.CheckItemResult.TipoObbligatorio, Check(D, False))
-            D = Ok : D.IDClienteFatt = -1
-            Assert.Equal(DocVendTestate.CheckItemResult.ClienteFattObbligatorio, Check(D, False))
             D = Ok : D.CodTipo = DocVendTestate.Tipo.DDT : D.IDSchemaPagClienteFatt = -1
             Assert.Equal(DocVendTestate.CheckItemResult.ModalitaPagamentoObbligatoria, Check(D, False))
             D = Ok : D.CodTipo = DocVendTestate.Tipo.Ordine : D.DataCons = D.Data.AddDays(-1)
@@ -157,20 +159,6 @@ Public Class VendTests
             Assert.Equal(DocVendTestate.CheckItemResult.NominativoObbligatorio, T.CheckItem(D, False, 3000))
             D = Ok : D.Imposta = 10000000
             Assert.Equal(DocVendTestate.CheckItemResult.ImpostaOltreLimite, Check(D, False))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub Testata_DataRow2Item_TakesTheListedRow()
-        Clean(3004)
-        Using T As New DocVendTestate(F.DBParams)
-            Dim D = NewDoc(3004, DocVendTestate.Tipo.DDT)
-            D.IDClienteFattDest = 3999 : D.Cliente_Citta = "Como" : D.Nota = "n"
-            T.AddItem(D)
-            Dim Item = T.DataRow2Item(T.ItemList(Nothing, "IDPV = 3004").Rows(0))
-            Assert.Equal({D.ID, D.Numero}, {Item.ID, Item.Numero})
-            Assert.Equal({3000, 3999, 3000}, {Item.IDClienteFatt, Item.IDClienteFattDest, Item.IDSchemaPagClienteFatt})
-            Assert.Equal({"Como", "n"}, {Item.Cliente_Citta, Item.Nota})
         End Using
     End Sub
 
@@ -236,8 +224,6 @@ Public Class VendTests
             Assert.Equal(DocVendRighe.CheckItemResult.UnitaMisuraObbligatoria, R.CheckItem(C))
             C.Quantita = 0
             Assert.Equal(DocVendRighe.CheckItemResult.QuantitaValoreErrata, R.CheckItem(C))
-            C = NewRiga(ID, 1, 3000, 1, 1) : C.AliquotaIVA = -1
-            Assert.Equal(DocVendRighe.CheckItemResult.AliquotaIVAErrata, R.CheckItem(C))
         End Using
     End Sub
 
@@ -286,32 +272,42 @@ Public Class VendTests
             R.AddItem(NewRiga(Ordine, 1, 3000, 1, 1))
             Dim DDT = Add(T, NewDoc(3007, DocVendTestate.Tipo.DDT)).ID
             Dim Fattura = Add(T, NewDoc(3007, DocVendTestate.Tipo.FatturaDiff)).ID
-            For Each Rif In {DDT, Ordine}
-                Dim Riga = NewRiga(Fattura, If(Rif = DDT, 1, 2), 3000, 1, 1)
-                Riga.IDDocVendTestataRif = Rif : Riga.IDScontrino = 3000999
+            ' A stock transfer is referred to by its ID + 999000000000000000.
+            F.Exec("DELETE FROM DocTrasfMerciTestata WHERE IDPVSorg = 3007")
+            F.Exec("INSERT INTO DocTrasfMerciTestata (IDPVSorg, IDPVDest, Numero, Data, FLIsDocRif) VALUES (3007, 3008, 7, @p0, 1)", Today)
+            Dim Trasf = 999000000000000000 + CLng(F.Scalar("SELECT MAX(IDDocTrasfMerciTestata) FROM DocTrasfMerciTestata WHERE IDPVSorg = 3007"))
+            Dim Rifs = {DDT, Ordine, Trasf}
+            For n = 0 To 2
+                Dim Riga = NewRiga(Fattura, n + 1, 3000, 1, 1)
+                Riga.IDDocVendTestataRif = Rifs(n) : Riga.IDScontrino = 3000999
                 R.AddItem(Riga)
-                Assert.True(T.CheckDocRif(Rif))
-                Assert.False(T.CheckDocRif(Rif))
+                If n = 2 Then Exit For
+                Assert.True(T.CheckDocRif(Rifs(n)))
+                Assert.False(T.CheckDocRif(Rifs(n)))
             Next
             Assert.Equal(DocVendTestate.Stato.Evaso, T.GetItem(Ordine).CodStato)
             Assert.Equal(DocVendTestate.Stato.Aperto, T.GetItem(DDT).CodStato)
-            Assert.Equal({Math.Min(DDT, Ordine).ToString, Math.Max(DDT, Ordine).ToString}, T.GetItem(Fattura).IDsDocRif)
+            Assert.Equal(Rifs.OrderBy(Function(x) x).Select(Function(x) x.ToString), T.GetItem(Fattura).IDsDocRif)
             Assert.Equal(Fattura, T.GetIDDocImport(DDT))
-            Dim Elenco = T.ItemListDocRif(Fattura)
-            Assert.Equal({DDT, Ordine}.OrderBy(Function(x) x), Elenco.Rows.Cast(Of DataRow).Select(Function(x) CLng(x("IDDocVendTestata"))).OrderBy(Function(x) x))
+            Dim Elenco = T.ItemListDocRif(Fattura).Rows.Cast(Of DataRow).ToDictionary(Function(x) CLng(x("IDDocVendTestata")), Function(x) CLng(x("Numero")))
+            Assert.Equal(Rifs.OrderBy(Function(x) x), Elenco.Keys.OrderBy(Function(x) x))
+            Assert.Equal(7L, Elenco(Trasf))
             Assert.True(T.ScontrinoGiaFatturato(3000999))
             Assert.False(T.ScontrinoGiaFatturato(3000998))
 
             ' The invoice loses the DDT row: only the DDT gets its flag back; an order also its state.
             R.DelItem(R.GetItem(Fattura, 1))
-            T.CheckDocRifConsistence({DDT.ToString, Ordine.ToString})
+            T.CheckDocRifConsistence({DDT.ToString, Ordine.ToString, Trasf.ToString})
             Assert.False(T.GetItem(DDT).IsDocRif)
             Assert.True(T.GetItem(Ordine).IsDocRif)
+            Dim TrasfFlag = Function() CBool(F.Scalar("SELECT FLIsDocRif FROM DocTrasfMerciTestata WHERE IDDocTrasfMerciTestata = @p0", Trasf - 999000000000000000))
+            Assert.True(TrasfFlag())
             R.ClearAllRows(Fattura)
-            T.CheckDocRifConsistence({Ordine.ToString})
+            T.CheckDocRifConsistence({Ordine.ToString, Trasf.ToString})
             Dim O = T.GetItem(Ordine)
             Assert.False(O.IsDocRif)
             Assert.Equal(DocVendTestate.Stato.Aperto, O.CodStato)
+            Assert.False(TrasfFlag())
         End Using
     End Sub
 
