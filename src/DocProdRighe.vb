@@ -332,7 +332,7 @@ Public Class DocProdRighe
 		ItemRow.Item(TableField_CodArt) = Item.CodArt
 		ItemRow.Item(TableField_DescrArt) = Item.DescrArt
 		ItemRow.Item(TableField_IDUnitaMisuraArt) = Item.IDUnitaMisuraArt
-		ItemRow.Item(TableField_SiglaUMArt) = UnitaMisura.Rows.Find(Item.IDUnitaMisuraArt).Item("Sigla").ToString
+		ItemRow.Item(TableField_SiglaUMArt) = If(Item.IDUnitaMisuraArt.Equals(-1), String.Empty, UnitaMisura.Rows.Find(Item.IDUnitaMisuraArt).Item("Sigla").ToString)
 		ItemRow.Item(TableField_QuantitaArt) = Item.QuantitaArt
 		ItemRow.Item(TableField_QtaMisuraArt) = Item.QtaMisuraArt
 		ItemRow.Item(TableField_CostoArt) = Item.CostoArt

@@ -157,11 +157,13 @@ Public Class ProdTests
             For n = 1 To 2
                 Dim Row = dt.NewRow()
                 Dim R = NewRiga(-1, n)
-                If n = 2 Then R.IDUnitaMisuraCompDistinaBase = -1
+                ' Row 2 has neither a unit for its article nor for its component.
+                If n = 2 Then R.IDUnitaMisuraCompDistinaBase = -1 : R.IDUnitaMisuraArt = -1
                 DocProdRighe.Item2DataRow(R, Row, UMs)
                 dt.Rows.Add(Row)
             Next
             Assert.Equal({"KG", ""}, dt.Rows.Cast(Of DataRow).Select(Function(r) r("SiglaUMCompDistintaBase").ToString()))
+            Assert.Equal({"KG", ""}, dt.Rows.Cast(Of DataRow).Select(Function(r) r("SiglaUMArt").ToString()))
             Righe.AddItems(ID, dt)
             Dim L = Righe.ItemList(Nothing, "IDDocProdTestata = " & ID, "NumRiga")
             Dim Row1 = L.Rows.Find(New Object() {ID, 1})
