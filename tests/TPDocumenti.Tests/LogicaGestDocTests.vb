@@ -177,6 +177,42 @@ Public Class LogicaGestDocTests
     End Sub
 
     <Fact>
+    Public Sub DocAcq2DocVend_BillsTheCustomerAtHisPriceInPieces_EachRowItsOwnAmounts()
+        F.Exec("DELETE FROM Configurazioni WHERE CodTipo = 1 AND Indice IN (1, 2, 12)")
+        F.Exec("INSERT INTO Configurazioni (CodTipo, Indice, Valore) VALUES (1, 1, '/DV'), (1, 2, '/FV'), (1, 12, '/NC')")
+        Dim IDs = {NewDocAcq(DocAcqTestate.Tipo.DDT, Riga(1, DocAcqRighe.Tipo.Articolo, 8001, PZ, 3, 5), Riga(2, DocAcqRighe.Tipo.Nota, -1, -1, 0, 0),
+                             Riga(3, DocAcqRighe.Tipo.Articolo, 8003, CT, 2, 9, Pezzi:=6, Omaggio:=DocAcqRighe.TipoOmaggio.Omaggio),
+                             Riga(4, DocAcqRighe.Tipo.Valorizzata, -1, -1, 0, 0)),
+                   NewDocAcq(DocAcqTestate.Tipo.NoteCredito), NewDocAcq(DocAcqTestate.Tipo.Ordine)}
+        Dim Vend As New List(Of DocVendTestate.DocVendTestata)
+        Using L As New LogicaGestDoc(F.DBParams), T As New DocVendTestate(F.DBParams)
+            For Each ID In IDs
+                L.DocAcq2DocVend(ID, 8001)
+                Vend.Add(T.GetItem(CLng(F.Scalar("SELECT MAX(IDDocVendTestata) FROM DocVendTestata WHERE IDPV = 8001"))))
+            Next
+        End Using
+        Dim H = Vend(0)
+        Assert.Equal((DocVendTestate.Tipo.DDT, "/DV", 8001, "Cliente 8001", 0D), (H.CodTipo, H.Suffisso, H.IDClienteFatt, H.Cliente_Nominativo, H.Imponibile))
+        Assert.True(H.Numero > 0)
+        ' A credit note takes suffix 12; a type with no sales counterpart keeps none.
+        Assert.Equal((DocVendTestate.Tipo.NotaCredito, "/NC"), (Vend(1).CodTipo, Vend(1).Suffisso))
+        Assert.Equal((DocVendTestate.Tipo.Nessuno, ""), (Vend(2).CodTipo, Vend(2).Suffisso))
+        Dim Righe As DataTable
+        Using R As New DocVendRighe(F.DBParams)
+            Righe = R.ItemList(Nothing, "IDDocVendTestata = " & H.ID, "NumRiga")
+        End Using
+        Assert.Equal("1,3,1,2", Col(Righe, "CodTipo"))
+        ' 3 pieces at price 2 (11.00, VAT-inclusive); 2 cartons become 12 pieces at price 1 (4.62, as price 2 is 0), a gift.
+        Dim R1 = Righe.Rows(0), R3 = Righe.Rows(2)
+        Assert.Equal(("L22", "PZ", 0S), (R1("CodAliquotaIVA").ToString, R1("SiglaUnitaMisura").ToString, CShort(R1("CodOmaggio"))))
+        Assert.Equal({11D, 11D, 3D, 27.05D, 5.95D}, Dec(R1, "Prezzo", "PrezzoNetto", "Quantita", "Imponibile", "Imposta"))
+        Assert.Equal(("L10", "PZ", 1S), (R3("CodAliquotaIVA").ToString, R3("SiglaUnitaMisura").ToString, CShort(R3("CodOmaggio"))))
+        Assert.Equal({4.62D, 12D, 50.4D, 5.04D}, Dec(R3, "Prezzo", "Quantita", "Imponibile", "Imposta"))
+        ' The note and the valued row carry no amounts of the rows before them.
+        Assert.Equal({0D, 0D, 0D, 0D}, {CDec(Righe.Rows(1)("Imponibile")), CDec(Righe.Rows(1)("Imposta")), CDec(Righe.Rows(3)("Imponibile")), CDec(Righe.Rows(3)("Imposta"))})
+    End Sub
+
+    <Fact>
     Public Sub OrdineMF_GetUsefulValidIDArtFornID_LowestCorrectedListPriceInForce()
         Dim Forn = {"8001", "8002", "8003"}
         Using L As New LogicaGestDoc(F.DBParams)
