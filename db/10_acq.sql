@@ -80,32 +80,7 @@ CREATE TRIGGER trgDocAcqTestata_Upd BEFORE UPDATE ON DocAcqTestata FOR EACH ROW 
 CREATE TRIGGER trgDocAcqRighe_Ins BEFORE INSERT ON DocAcqRighe FOR EACH ROW SET NEW.TimeStampCol = ufnNewTimeStamp();
 CREATE TRIGGER trgDocAcqRighe_Upd BEFORE UPDATE ON DocAcqRighe FOR EACH ROW SET NEW.TimeStampCol = ufnNewTimeStamp();
 
--- IDDocAcqTestataImport: the purchase document whose rows take rows of this one (-1: none);
--- IDsDocRif: the purchase documents this one's rows take rows from, '|'-separated.
--- IDDocRifatTestataImport is -1 here; db/35_acq_rifat.sql computes it once DocRifatRighe exists.
-CREATE VIEW viewDocAcqTestata AS
-SELECT t.IDDocAcqTestata, t.IDPV, t.IDFornitore, t.IDFornitoreCeDi, t.IDSchemaPagForn, t.CodStato, t.CodTipo,
-  t.Numero, t.Data, t.DataMov, t.SubTotCostoAggPerc, t.SubTotCostoAggVal, t.SubTotScontoPerc, t.SubTotScontoVal,
-  t.SpeseTrasportoVal, t.SpeseTrasportoPerc, t.SpeseTrasportoIVA, t.Imponibile, t.Imposta, t.FLMultiForn,
-  t.DataTrasmissione, t.Nota, t.FLIsDocRif, t.FLEsportato, t.TimeStampCol,
-  IFNULL(pv.Codice, '') AS CodPV, IFNULL(pv.Descrizione, '') AS DescrPV,
-  IFNULL(f.Codice, '') AS CodForn, IFNULL(f.RagioneSociale, '') AS DescrForn,
-  IFNULL(fc.Codice, '') AS CodFornCeDi, IFNULL(fc.RagioneSociale, '') AS DescrFornCeDi,
-  '' AS CodIDMercato,
-  CASE t.CodTipo WHEN 1 THEN 'Ordine' WHEN 2 THEN 'DDT' WHEN 3 THEN 'Fattura accompagnatoria'
-    WHEN 4 THEN 'Fattura differita' WHEN 5 THEN 'Reso merce' WHEN 6 THEN 'Scarti/rotture'
-    WHEN 7 THEN 'Correzione giacenze' WHEN 8 THEN 'Nota di credito' ELSE '' END AS DescrTipo,
-  CASE t.CodStato WHEN 1 THEN 'Verificato/trasmesso' WHEN 999 THEN 'Da verificare' ELSE '' END AS DescrStato,
-  IFNULL((SELECT MIN(ri.IDDocAcqTestata) FROM DocAcqRighe ri WHERE ri.IDDocAcqTestataRif = t.IDDocAcqTestata), -1)
-    AS IDDocAcqTestataImport,
-  CAST(-1 AS SIGNED) AS IDDocRifatTestataImport,
-  IFNULL((SELECT GROUP_CONCAT(DISTINCT rr.IDDocAcqTestataRif ORDER BY rr.IDDocAcqTestataRif SEPARATOR '|')
-    FROM DocAcqRighe rr WHERE rr.IDDocAcqTestata = t.IDDocAcqTestata AND rr.IDDocAcqTestataRif <> -1), '') AS IDsDocRif,
-  0 AS CodPagato
-FROM DocAcqTestata t
-LEFT JOIN PuntiVendita pv ON pv.IDPV = t.IDPV
-LEFT JOIN Fornitori f ON f.IDFornitore = t.IDFornitore
-LEFT JOIN Fornitori fc ON fc.IDFornitore = t.IDFornitoreCeDi;
+-- viewDocAcqTestata is in db/35_acq_rifat.sql, as it reads the reinvoice rows of db/30_rifat.sql.
 
 -- The client adds ImportoRigaOrdine, ImportoRiga, ImpostaRiga, CostoNettoScontiIvato, SelectionCollumn.
 -- Columns with no source in this database (stock, classification, label flags) are blank/0 for

@@ -1,7 +1,9 @@
--- viewDocAcqTestata (db/10_acq.sql) again, now that DocRifatRighe (db/30_rifat.sql) exists:
--- IDDocRifatTestataImport is the reinvoice document whose rows take rows of this purchase document
--- (IDDocRifatTestataRif = 999000000000000000 + ID), -1 if none.
-CREATE OR REPLACE VIEW viewDocAcqTestata AS
+-- The purchase headers' view, here because it reads DocRifatRighe (db/30_rifat.sql).
+-- IDDocAcqTestataImport: the purchase document whose rows take rows of this one (-1: none);
+-- IDDocRifatTestataImport: the reinvoice document whose rows take rows of this one
+-- (IDDocRifatTestataRif = 999000000000000000 + ID), -1 if none;
+-- IDsDocRif: the purchase documents this one's rows take rows from, '|'-separated.
+CREATE VIEW viewDocAcqTestata AS
 SELECT t.IDDocAcqTestata, t.IDPV, t.IDFornitore, t.IDFornitoreCeDi, t.IDSchemaPagForn, t.CodStato, t.CodTipo,
   t.Numero, t.Data, t.DataMov, t.SubTotCostoAggPerc, t.SubTotCostoAggVal, t.SubTotScontoPerc, t.SubTotScontoVal,
   t.SpeseTrasportoVal, t.SpeseTrasportoPerc, t.SpeseTrasportoIVA, t.Imponibile, t.Imposta, t.FLMultiForn,
