@@ -220,16 +220,17 @@ Public Class InventariTests
         ' A blank code gets the next number of the inventory; a given one stays.
         Dim L1 = NewLista(Inv.ID, "")
         Dim L2 = NewLista(Inv.ID, " ")
-        Dim L3 = NewLista(Inv.ID, "A")
-        Assert.Equal({"1", "2", "A"}, {L1.Codice, L2.Codice, L3.Codice})
+        Dim L3 = NewLista(Inv.ID, "20240331")
+        Assert.Equal({"1", "2", "20240331"}, {L1.Codice, L2.Codice, L3.Codice})
         NewArt(L2.ID, 7001, 1D, 1D)
         Using Cls As New ListeInventario(F.DBParams)
             Assert.Equal("2", Cls.GetCodiceListaInv(L2.ID))
-            Assert.Equal(L3.ID, Cls.GetItemID(Inv.ID, "A"))
+            ' A code of eight digits that read as a date is found as text.
+            Assert.Equal(L3.ID, Cls.GetItemID(Inv.ID, "20240331"))
             Assert.Equal(-1L, Cls.GetItemID(Inv.ID, "Z"))
 
             Dim Got = Cls.GetItem(L3.ID)
-            Assert.Equal((Inv.ID, "A", "Scaffale A"), (Got.IDInventario, Got.Codice, Got.Descrizione))
+            Assert.Equal((Inv.ID, "20240331", "Scaffale 20240331"), (Got.IDInventario, Got.Codice, Got.Descrizione))
             Got.Descrizione = "Banco frigo"
             Cls.UpdItem(Got)
             Assert.Equal("Banco frigo", Cls.GetItem(L3.ID).Descrizione)
