@@ -112,7 +112,7 @@ LEFT JOIN ArticoloStoricoLotti l ON l.IDLotto = r.IDLotto;
 
 DELIMITER //
 
--- Numero '-1' or blank: the next number of the point of sale, type and year.
+-- Numero '-1': the next number of the point of sale, type and year; any other Numero, a blank one included, is stored as it came.
 CREATE PROCEDURE uspInsDocAcqTestata(
   IN IDPV INT, IN IDFornitore INT, IN IDFornitoreCeDi INT, IN IDSchemaPagForn INT,
   IN CodStato SMALLINT, IN CodTipo SMALLINT, IN Numero VARCHAR(30), IN Data DATE, IN DataMov DATE,
@@ -124,12 +124,12 @@ CREATE PROCEDURE uspInsDocAcqTestata(
   INOUT TimeStampCol BINARY(8), INOUT IDDocAcqTestata BIGINT)
 BEGIN
   DECLARE vNumero VARCHAR(30) DEFAULT IFNULL(TRIM(Numero), '');
-  IF vNumero = '' OR vNumero = '-1' THEN
+  IF vNumero = '-1' THEN
     SELECT CAST(IFNULL(MAX(CAST(t.Numero AS UNSIGNED)), 0) + 1 AS CHAR) INTO vNumero
     FROM DocAcqTestata t
     WHERE t.IDPV = IDPV AND t.CodTipo = CodTipo AND YEAR(t.Data) = YEAR(Data) AND t.Numero REGEXP '^[0-9]+$';
   ELSE
-    SET vNumero = Numero;
+    SET vNumero = IFNULL(Numero, '');
   END IF;
   INSERT INTO DocAcqTestata (IDPV, IDFornitore, IDFornitoreCeDi, IDSchemaPagForn, CodStato, CodTipo, Numero, Data,
     DataMov, SubTotCostoAggPerc, SubTotCostoAggVal, SubTotScontoPerc, SubTotScontoVal, SpeseTrasportoVal,

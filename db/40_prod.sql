@@ -189,13 +189,14 @@ BEGIN
                * IFNULL(Quantita, 0) * 1000 * Coef, 4);
 END//
 
--- Headers.
+-- Headers. Numero '-1': the next number of the point of sale, type and year; any other Numero, a blank one
+-- included, is stored as it came.
 CREATE PROCEDURE uspInsDocProdTestata(IN IDPV INT, IN IDRepProd INT, IN IDMagProd INT, IN IDOperatoreProd INT,
   IN CodTipo SMALLINT, IN CodStato SMALLINT, IN Numero VARCHAR(30), IN Data DATE, IN Imponibile DECIMAL(19,4),
   IN Imposta DECIMAL(19,4), IN Nota TEXT, INOUT TimeStampCol BINARY(8), INOUT IDDocProdTestata BIGINT)
 BEGIN
-  DECLARE NewNumero VARCHAR(30) DEFAULT TRIM(IFNULL(Numero, ''));
-  IF NewNumero = '' OR NewNumero = '-1' THEN
+  DECLARE NewNumero VARCHAR(30) DEFAULT IFNULL(Numero, '');
+  IF TRIM(NewNumero) = '-1' THEN
     SELECT CAST(IFNULL(MAX(CAST(t.Numero AS UNSIGNED)), 0) + 1 AS CHAR) INTO NewNumero
     FROM DocProdTestata t
     WHERE t.IDPV = IDPV AND t.CodTipo = CodTipo AND YEAR(t.Data) = YEAR(Data) AND t.Numero REGEXP '^[0-9]+$';

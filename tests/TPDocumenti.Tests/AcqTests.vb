@@ -52,14 +52,15 @@ Public Class AcqTests
     <Fact>
     Public Sub Testata_AddItemNumbers_GetItem_UpdAndDelRefuseAStaleVersion()
         Using Cls As New H(F.DBParams), Righe As New R(F.DBParams)
-            ' "-1" or blank: next number of the point of sale, type and year.
+            ' "-1": next number of the point of sale, type and year; a blank number is stored as given.
             Dim A = NewDoc(H.Tipo.DDT, "-1") : Cls.AddItem(A)
             Dim B = NewDoc(H.Tipo.DDT, "-1") : Cls.AddItem(B)
-            Dim C = NewDoc(H.Tipo.DDT, " ") : Cls.AddItem(C)
+            Dim C = NewDoc(H.Tipo.DDT, "") : Cls.AddItem(C)
             Dim O = NewDoc(H.Tipo.Ordine, "-1") : Cls.AddItem(O)
             Dim Y = NewDoc(H.Tipo.DDT, "-1", New Date(2023, 12, 1)) : Cls.AddItem(Y)
             Assert.True(A.ID > 0)
-            Assert.Equal({"1", "2", "3", "1", "1"}, {A.Numero, B.Numero, Cls.GetNumeroDocTestata(C.ID), O.Numero, Y.Numero})
+            Dim Z = NewDoc(H.Tipo.DDT, "-1") : Cls.AddItem(Z)
+            Assert.Equal({"1", "2", "", "3", "1", "1"}, {A.Numero, B.Numero, Cls.GetItem(C.ID).Numero, Z.Numero, O.Numero, Y.Numero})
 
             Dim G = Cls.GetItem(A.ID)
             Assert.Equal({A.ID, 2001L, -1L, -1L, 0L}, {G.ID, G.IDFornitore, G.IDDocAcqTestataImport, G.IDDocRifatTestataImport, G.Pagato})

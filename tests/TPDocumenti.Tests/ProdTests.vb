@@ -82,10 +82,10 @@ Public Class ProdTests
         Using Cls As New DocProdTestate(F.DBParams)
             Dim A = NewTestata(#1/3/2031#, "7") : Cls.AddItem(A)
             Dim B = NewTestata(#1/1/2031#) : Cls.AddItem(B)
-            ' Numbers run per type and year; a blank number is numbered too.
+            ' Numbers run per type and year; a blank number is stored as given.
             Dim C = NewTestata(#1/2/2031#) : C.CodTipo = DocProdTestate.Tipo.EntrataMagScaricoMateriePrime : Cls.AddItem(C)
             Dim D = NewTestata(#1/2/2032#, "") : Cls.AddItem(D)
-            Assert.Equal({"7", "8", "1", "1"}, {A.Numero, B.Numero, C.Numero, Cls.GetItem(D.ID).Numero})
+            Assert.Equal({"7", "8", "1", ""}, {A.Numero, B.Numero, C.Numero, Cls.GetItem(D.ID).Numero})
             ' An update or delete with a timestamp read before another write is refused and changes nothing.
             Dim Stale = Cls.GetItem(B.ID)
             B.CodStato = DocProdTestate.Stato.DaVerificare : Cls.UpdItem(B)
