@@ -97,12 +97,12 @@ Public Class TSqlRewriter
     ''' meets a date column, and a text column still matches it.
     ''' </summary>
     Private Shared Function RewriteLiteral(Lit As String) As String
-        Dim m = Regex.Match(Lit, "^'(\d{4})(\d{2})(\d{2})(?:\s+(\d{1,2}):(\d{2})(?::(\d{2})(?:\.(\d{1,3}))?)?)?'$")
+        Dim m = Regex.Match(Lit, "^'(\d{4})(\d{2})(\d{2})\s+(\d{1,2}):(\d{2})(?::(\d{2})(?:\.(\d{1,3}))?)?'$")
         If m.Success Then
             Dim y = CInt(m.Groups(1).Value), mo = CInt(m.Groups(2).Value), d = CInt(m.Groups(3).Value)
-            If m.Groups(4).Success AndAlso y >= 1 AndAlso mo >= 1 AndAlso mo <= 12 AndAlso d >= 1 AndAlso d <= DateTime.DaysInMonth(y, mo) Then
-                Dim r = String.Format("{0}-{1}-{2}", m.Groups(1).Value, m.Groups(2).Value, m.Groups(3).Value)
-                r &= " " & m.Groups(4).Value.PadLeft(2, "0"c) & ":" & m.Groups(5).Value
+            If y >= 1 AndAlso mo >= 1 AndAlso mo <= 12 AndAlso d >= 1 AndAlso d <= DateTime.DaysInMonth(y, mo) Then
+                Dim r = String.Format("{0}-{1}-{2} {3}:{4}", m.Groups(1).Value, m.Groups(2).Value, m.Groups(3).Value,
+                                      m.Groups(4).Value.PadLeft(2, "0"c), m.Groups(5).Value)
                 If m.Groups(6).Success Then r &= ":" & m.Groups(6).Value
                 If m.Groups(7).Success Then
                     ' Milliseconds snap to SQL Server's datetime grid of 1/300 s, as the stored values did.
