@@ -34,13 +34,11 @@ CREATE TABLE DocRifatTestata (
   KEY IX_DocRifatTestata_Numero (CodTipo, IDPV, Data)
 );
 
--- CodArt is kept from Articoli by the Ins/Upd procedures: GetNumRiga looks lines up by it in this table.
 CREATE TABLE DocRifatRighe (
   IDDocRifatTestata BIGINT NOT NULL,
   NumRiga INT NOT NULL,
   CodTipo SMALLINT NOT NULL DEFAULT 1,
   IDArt INT NOT NULL DEFAULT -1,
-  CodArt VARCHAR(30) NOT NULL DEFAULT '',
   Descrizione VARCHAR(255) NULL,
   IDUnitaMisura INT NOT NULL DEFAULT -1,
   CodAliquotaIVA VARCHAR(10) NULL,
@@ -116,7 +114,7 @@ SELECT r.*,
   r.Imponibile + r.Imposta AS Totale,
   IFNULL(u.Sigla, '') AS SiglaUnitaMisura,
   IFNULL(u.FLImballo, 0) AS UnitaMisuraFLImballo,
-  IFNULL(a.CodTipoVendArt, 1) AS CodTipoVendArt
+  IFNULL(a.CodTipoVendArt, 1) AS CodTipoVendArt, IFNULL(a.CodArt, '') AS CodArt
 FROM DocRifatRighe r
 LEFT JOIN UnitaMisura u ON u.IDUnitaMisura = r.IDUnitaMisura
 LEFT JOIN Articoli a ON a.IDArt = r.IDArt;
@@ -211,11 +209,10 @@ CREATE PROCEDURE uspInsDocRifatRighe(
   Quantita DECIMAL(19,4), QtaMisura DECIMAL(19,4), Imponibile DECIMAL(19,4), Imposta DECIMAL(19,4),
   IDDocRifatTestataRif BIGINT, NumRigaRif INT, Nota TEXT, CodOmaggio SMALLINT, INOUT TimeStampCol BINARY(8))
 BEGIN
-  INSERT INTO DocRifatRighe (IDDocRifatTestata, NumRiga, CodTipo, IDArt, CodArt, Descrizione, IDUnitaMisura,
+  INSERT INTO DocRifatRighe (IDDocRifatTestata, NumRiga, CodTipo, IDArt, Descrizione, IDUnitaMisura,
     CodAliquotaIVA, AliquotaIVA, Prezzo, ScontoVal, ScontoPerc, CostoAggVal, CostoAggPerc, PrezzoNetto, Quantita,
     QtaMisura, Imponibile, Imposta, IDDocRifatTestataRif, NumRigaRif, Nota, CodOmaggio)
-  VALUES (IDDocRifatTestata, NumRiga, CodTipo, IDArt,
-    IFNULL((SELECT a.CodArt FROM Articoli a WHERE a.IDArt = IDArt), ''), Descrizione, IDUnitaMisura,
+  VALUES (IDDocRifatTestata, NumRiga, CodTipo, IDArt, Descrizione, IDUnitaMisura,
     CodAliquotaIVA, AliquotaIVA, Prezzo, ScontoVal, ScontoPerc, CostoAggVal, CostoAggPerc, PrezzoNetto, Quantita,
     QtaMisura, Imponibile, Imposta, IDDocRifatTestataRif, NumRigaRif, Nota, CodOmaggio);
   SELECT r.TimeStampCol INTO TimeStampCol FROM DocRifatRighe r
@@ -230,8 +227,7 @@ CREATE PROCEDURE uspUpdDocRifatRighe(
   IDDocRifatTestataRif BIGINT, NumRigaRif INT, Nota TEXT, CodOmaggio SMALLINT,
   OriginalTimeStampCol BINARY(8), INOUT TimeStampCol BINARY(8))
 BEGIN
-  UPDATE DocRifatRighe r SET r.CodTipo = CodTipo, r.IDArt = IDArt,
-    r.CodArt = IFNULL((SELECT a.CodArt FROM Articoli a WHERE a.IDArt = IDArt), ''), r.Descrizione = Descrizione,
+  UPDATE DocRifatRighe r SET r.CodTipo = CodTipo, r.IDArt = IDArt, r.Descrizione = Descrizione,
     r.IDUnitaMisura = IDUnitaMisura, r.CodAliquotaIVA = CodAliquotaIVA, r.AliquotaIVA = AliquotaIVA,
     r.Prezzo = Prezzo, r.ScontoVal = ScontoVal, r.ScontoPerc = ScontoPerc, r.CostoAggVal = CostoAggVal,
     r.CostoAggPerc = CostoAggPerc, r.PrezzoNetto = PrezzoNetto, r.Quantita = Quantita, r.QtaMisura = QtaMisura,

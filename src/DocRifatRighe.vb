@@ -171,7 +171,7 @@ Public Class DocRifatRighe
         Dim SQLQuery As String = "SELECT {0} FROM {1} WHERE IDDocRifatTestata = {2} AND CodArt = '{3}' "
         ' Single quotes are doubled so a code such as O'B stays one SQL literal; a Nothing
         ' code is matched as an empty string.
-        SQLQuery = String.Format(SQLQuery, TableField_NumRiga, TableName, IDDocRifatTestata, If(CodArt, String.Empty).Replace("'", "''"))
+        SQLQuery = String.Format(SQLQuery, TableField_NumRiga, ViewName, IDDocRifatTestata, If(CodArt, String.Empty).Replace("'", "''"))
 
         Dim NumRiga As Integer = -1
 

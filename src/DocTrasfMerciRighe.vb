@@ -82,7 +82,7 @@ Public Class DocTrasfMerciRighe
             DocumentoTrasfMerciRiga.NumRiga = CInt(row(TableField_NumRiga))
             DocumentoTrasfMerciRiga.CodTipo = CType(CShort(row(TableField_CodTipo)), Tipo)
             DocumentoTrasfMerciRiga.IDArt = CInt(row(TableField_IDArt))
-            DocumentoTrasfMerciRiga.IDLotto = CLng(row(TableField_IDLotto))
+            If Not IsDBNull(row(TableField_IDLotto)) Then DocumentoTrasfMerciRiga.IDLotto = CLng(row(TableField_IDLotto))
             DocumentoTrasfMerciRiga.CodArt = row(TableField_CodArt).ToString
             DocumentoTrasfMerciRiga.Descrizione = row(TableField_Descrizione).ToString
             DocumentoTrasfMerciRiga.AliquotaIVA = CDec(row(TableField_AliquotaIVA))

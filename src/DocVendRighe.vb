@@ -518,7 +518,7 @@ Public Class DocVendRighe
         ItemRow(DocVendRighe.TableField_CostoAggVal) = Item.CostoAggVal
         ItemRow(DocVendRighe.TableField_CostoAggPerc) = Item.CostoAggPerc
         ItemRow(DocVendRighe.TableField_PrezzoNetto) = Item.PrezzoNetto
-        If ItemRow(DocVendRighe.TableField_PezziImballo) Is Nothing OrElse IsDBNull(ItemRow(DocVendRighe.TableField_PezziImballo)) Then
+        If Item.PezziImballo = 0 Then
             ItemRow(DocVendRighe.TableField_PezziImballo) = 1
         Else
             ItemRow(DocVendRighe.TableField_PezziImballo) = Item.PezziImballo

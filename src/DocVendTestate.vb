@@ -180,6 +180,7 @@ Public Class DocVendTestate
 				strSQL = String.Format("SELECT COUNT(*) FROM {0} WHERE CodTipo IN (3, 4) AND Numero = {1} AND Data >= '{2:yyyy}0101'",
 															 TableName, Numero, Now)
 		End Select
+		If strSQL Is Nothing Then Return True
 
 		Dim MSSqlSrv As New MSSqlServer
 

@@ -152,13 +152,14 @@ Public Class TrasfTests
         Using T As New DocTrasfMerciTestate(F.DBParams), Righe As New DocTrasfMerciRighe(F.DBParams), UM As New TPAnag.UnitaMisura(F.DBParams)
             Dim H = NewTestata() : T.AddItem(H)
             Dim UMs = UM.ItemList({"IDUnitaMisura", "Sigla"}, "IDUnitaMisura = 5011", Nothing)
-            ' The grid's rows go back in through AddItems; a row without unit or lot is fine.
+            ' The grid's rows go back in through AddItems; a row without unit or with a blank lot is fine.
             Dim dt = Righe.ItemList(Nothing, "IDDocTrasfMerciTestata = -1")
             For n = 1 To 2
                 Dim R = NewRiga(-1, n)
                 If n = 2 Then R.IDUnitaMisura = -1 : R.IDLotto = -1 : R.QtaMisura = 0.5D
                 Dim Row = dt.NewRow()
                 DocTrasfMerciRighe.Item2DataRow(R, Row, UMs)
+                If n = 2 Then Row("IDLotto") = DBNull.Value
                 dt.Rows.Add(Row)
             Next
             Assert.Equal({"PZ", ""}, dt.Rows.Cast(Of DataRow).Select(Function(r) r("SiglaUnitaMisura").ToString()))

@@ -150,7 +150,9 @@ Public Class VendTests
             Assert.Equal(DocVendTestate.CheckItemResult.NumeroDocumentoObbligatorio, Check(NewDoc(3003, DocVendTestate.Tipo.NotaCredito), True))
             Assert.Equal(DocVendTestate.CheckItemResult.OK, Check(NewDoc(3003, DocVendTestate.Tipo.NotaCredito), False))
             Dim D = Ok : D.CodTipo = DocVendTestate.Tipo.Nessuno
-            Assert.Equal(DocVendTestate.CheckItemResult.TipoObbligatorio, Check(D, False))
+            Assert.Equal(DocVendTestate.CheckItemResult.TipoObbligatorio, Check(D, True))
+            ' Returns and quotes have no number rule to check.
+            Assert.Equal(DocVendTestate.CheckItemResult.OK, Check(NewDoc(3003, DocVendTestate.Tipo.ResoMerce, Taken), True))
             D = Ok : D.CodTipo = DocVendTestate.Tipo.DDT : D.IDSchemaPagClienteFatt = -1
             Assert.Equal(DocVendTestate.CheckItemResult.ModalitaPagamentoObbligatoria, Check(D, False))
             D = Ok : D.CodTipo = DocVendTestate.Tipo.Ordine : D.DataCons = D.Data.AddDays(-1)
@@ -208,8 +210,9 @@ Public Class VendTests
             UM.PrimaryKey = {UM.Columns(0)}
             UM.Rows.Add(3000, "PZ", False)
             Dim NewRow = DT.NewRow()
-            DocVendRighe.Item2DataRow(NewRiga(ID, 3, 3000, 2, 6.1D), NewRow, UM)
-            Assert.Equal("PZ", NewRow("SiglaUnitaMisura").ToString)
+            Dim Pack = NewRiga(ID, 3, 3000, 2, 6.1D) : Pack.PezziImballo = 6
+            DocVendRighe.Item2DataRow(Pack, NewRow, UM)
+            Assert.Equal({"PZ", "6"}, {NewRow("SiglaUnitaMisura").ToString, NewRow("PezziImballo").ToString})
             Assert.Equal(12.2D, CDec(NewRow("Totale")))
 
             R.DelItem(R.GetItem(ID, 1))
