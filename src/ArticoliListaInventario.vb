@@ -204,7 +204,7 @@ Public Class ArticoliListaInventario
                                    -1L}
         Dim dbUtil As New MSSqlServer
         dbUtil.ExecStoredProcedure(retItem, _DBConn, Nothing, 360)
-        Item.ID = CInt(retItem.IDFieldValue)
+        Item.ID = CLng(retItem.IDFieldValue)
         Item.TimeStamp = retItem.TimeStampFieldValue
 
         TPCommon.Log.WriteLog(TPCommon.Log.LevelType.DEBUG, TPCommon.Log.LoggerType.PRGWindowsLog, String.Format("Save articolo lista iventario ID:{0} IDArt:{1} Quantita:{2}", Item.ID, Item.IDArt, Item.Quantita), Nothing, Nothing)
@@ -353,7 +353,7 @@ Public Class ArticoliListaInventario
     End Function
 
     Public Function Count(Optional Filter As String = Nothing) As Integer
-        Dim SQL As String = String.Format("SELECT COUNT(*) FROM {0}", TableName)
+        Dim SQL As String = String.Format("SELECT COUNT(*) FROM {0}", ViewName)
         If Not String.IsNullOrWhiteSpace(Filter) Then
             SQL += " WHERE " + Filter
         End If

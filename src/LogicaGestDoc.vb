@@ -232,9 +232,9 @@ Public Class LogicaGestDoc
                                         AliquotaIVASpeseTrasp,
                                         IDDocAcqTestata)
 
-        ' This count covers every CodTipo 1 row in the table, not only those of IDDocAcqTestata.
+        ' Like the other totals, this count covers only the rows of IDDocAcqTestata when it is given.
         ' CInt rounds a fractional sum half to even.
-        Dim expr As Object = RigheDoc.Compute("SUM(Quantita)", "CodTipo = 1")
+        Dim expr As Object = RigheDoc.Compute("SUM(Quantita)", "CodTipo = 1" & If(IDDocAcqTestata.Equals(-1), "", " AND IDDocAcqTestata = " & IDDocAcqTestata))
         If expr Is Nothing OrElse IsDBNull(expr) Then
             Quantita = 0
         Else
@@ -770,6 +770,7 @@ Public Class LogicaGestDoc
         Dim clsAliquoteIVA As New AliquoteIVA(Me._DBParams)
 
         Dim dtAliquoteIVA As DataTable = clsAliquoteIVA.ItemList({"IDAliquotaIVA", "Codice", "Aliquota"}, Nothing, Nothing)
+        clsAliquoteIVA.Dispose()
         Dim Exp As String
 
         Dim AliquotaIVA As Decimal
@@ -1781,6 +1782,7 @@ Public Class LogicaGestDoc
     ' IDisposable
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
+            If _ArticoliFornitorePrezziListino IsNot Nothing Then _ArticoliFornitorePrezziListino.Dispose()
         End If
         Me.disposedValue = True
     End Sub

@@ -34,9 +34,9 @@ Public Class LogicaCalcoliTests
             Assert.Equal(199D, Logica.DocAcq_ComputeTotaleMerce(Righe))
             ' 10% discount on 100 goods, 5.00 transport at 22%. Tax: transport 1.10, row 1 on 54 at
             ' 22% 11.88, row 2 on 36 at 10% 3.60, the OmaggioRivalsaIVA row on 10 at 22% 2.20;
-            ' the Omaggio row pays none. The article count covers the whole table.
+            ' the Omaggio row pays none. The article count covers header 7 only.
             Dim Totali = Logica.DocAcq_ComputeTotali(Righe, 0, 0, 10, 0, 0, 5, 22, 7)
-            Assert.Equal({8D, 100D, -10D, 5D, 95D, 18.78D, 113.78D}, Valori(Totali))
+            Assert.Equal({4D, 100D, -10D, 5D, 95D, 18.78D, 113.78D}, Valori(Totali))
             ' Percentages are rounded before the fixed amounts are added.
             Totali = Logica.DocAcq_ComputeTotali(Righe, 1.005D, 1, 0, 0.5D, 2, 0, 0, 7)
             Assert.Equal({1.01D + 1D - 0.5D, 2D}, {Valori(Totali)(2), Valori(Totali)(3)})
