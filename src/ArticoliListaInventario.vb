@@ -136,37 +136,40 @@ Public Class ArticoliListaInventario
         GetItem.SetDefault()
 
         ' lettura della riga
-        If dr.Read() Then
-            GetItem.ID = dr(TableField_ID)
-            GetItem.IDListaInv = dr(TableField_IDListaInv)
-            GetItem.IDArt = dr(TableField_IDArt)
-            GetItem.NumRiga = dr(TableField_NumRiga)
-            GetItem.CodCassa = dr(TableField_CodCassa).ToString
-            GetItem.CodLetturaTerm = dr(TableField_CodLetturaTerm).ToString
-            GetItem.QtaConf = dr(TableField_QtaConf)
-            GetItem.IDUnitaMisuraConf = dr(TableField_IDUnitaMisuraConf)
-            GetItem.Descrizione = dr(TableField_Descrizione).ToString
-            GetItem.AliquotaIVA = dr(TableField_AliquotaIVA)
-            GetItem.Quantita = dr(TableField_Quantita)
-            GetItem.PrezzoAcq = dr(TableField_PrezzoAcq)
-            GetItem.PrezzoVendIvato = dr(TableField_PrezzoVendIvato)
-            GetItem.Nota = dr(TableField_Nota).ToString
-            GetItem.TimeStamp = dr(TableField_TimeStampCol)
+        Try
+            If dr.Read() Then
+                GetItem.ID = dr(TableField_ID)
+                GetItem.IDListaInv = dr(TableField_IDListaInv)
+                GetItem.IDArt = dr(TableField_IDArt)
+                GetItem.NumRiga = dr(TableField_NumRiga)
+                GetItem.CodCassa = dr(TableField_CodCassa).ToString
+                GetItem.CodLetturaTerm = dr(TableField_CodLetturaTerm).ToString
+                GetItem.QtaConf = dr(TableField_QtaConf)
+                GetItem.IDUnitaMisuraConf = dr(TableField_IDUnitaMisuraConf)
+                GetItem.Descrizione = dr(TableField_Descrizione).ToString
+                GetItem.AliquotaIVA = dr(TableField_AliquotaIVA)
+                GetItem.Quantita = dr(TableField_Quantita)
+                GetItem.PrezzoAcq = dr(TableField_PrezzoAcq)
+                GetItem.PrezzoVendIvato = dr(TableField_PrezzoVendIvato)
+                GetItem.Nota = dr(TableField_Nota).ToString
+                GetItem.TimeStamp = dr(TableField_TimeStampCol)
 
-            GetItem.CodArt = dr(TableField_CodArt).ToString
-            GetItem.CodStatoArt = CShort(dr(TableField_CodStatoArt))
-            GetItem.DescStatoArt = dr(TableField_DescrStatoArt).ToString
-            GetItem.SiglaUnitaMisuraConf = dr(TableField_SiglaUnitaMisuraConf).ToString
-            GetItem.CodRepartoCassa = dr(TableField_CodRepartoCassa)
-            GetItem.DescrRepartoCassa = dr(TableField_DescrRepartoCassa).ToString
-            GetItem.CodCategoria = dr(TableField_CodCategoria).ToString
-            GetItem.DescrCategoria = dr(TableField_DescrCategoria).ToString
-            GetItem.CodClasse = dr(TableField_CodClasse).ToString
-            GetItem.DescrClasse = dr(TableField_DescrClasse).ToString
-            GetItem.CodSottoClasse = dr(TableField_CodSottoClasse).ToString
-            GetItem.DescrSottoClasse = dr(TableField_DescrSottoClasse).ToString
-        End If
-        dr.Close()
+                GetItem.CodArt = dr(TableField_CodArt).ToString
+                GetItem.CodStatoArt = CShort(dr(TableField_CodStatoArt))
+                GetItem.DescStatoArt = dr(TableField_DescrStatoArt).ToString
+                GetItem.SiglaUnitaMisuraConf = dr(TableField_SiglaUnitaMisuraConf).ToString
+                GetItem.CodRepartoCassa = dr(TableField_CodRepartoCassa)
+                GetItem.DescrRepartoCassa = dr(TableField_DescrRepartoCassa).ToString
+                GetItem.CodCategoria = dr(TableField_CodCategoria).ToString
+                GetItem.DescrCategoria = dr(TableField_DescrCategoria).ToString
+                GetItem.CodClasse = dr(TableField_CodClasse).ToString
+                GetItem.DescrClasse = dr(TableField_DescrClasse).ToString
+                GetItem.CodSottoClasse = dr(TableField_CodSottoClasse).ToString
+                GetItem.DescrSottoClasse = dr(TableField_DescrSottoClasse).ToString
+            End If
+        Finally
+            dr.Close()
+        End Try
     End Function
 
     Public Sub AddItem(ByRef Item As ArticoloListaInventario)

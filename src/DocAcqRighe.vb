@@ -585,62 +585,65 @@ Public Class DocAcqRighe
         ' If no row is found, the defaults are returned, with IDDocAcqTestata and NumRiga both -1.
         Item.SetDefault()
 
-        If myDocRow.Read Then
-            Item.IDDocAcqTestata = IDDocAcqTestata
-            Item.NumRiga = NumRiga
-            Item.CodTipo = myDocRow(TableField_CodTipo)
-            Item.IDArt = myDocRow(TableField_IDArt)
-            Item.IDLotto = myDocRow(TableField_IDLotto)
-            Item.CodArt = myDocRow(TableField_CodArt).ToString.Trim
-            Item.IDFornitore = myDocRow(TableField_IDFornitore)
-            Item.IDDeposito = myDocRow(TableField_IDDeposito)
-            Item.CodArtForn = myDocRow(TableField_CodArtForn).ToString.Trim
-            Item.CodArtFornCeDi = myDocRow(TableField_CodArtFornCeDi).ToString.Trim
-            Item.CodVendita = myDocRow(TableField_CodVendita).ToString.Trim
-            Item.CodLetturaTerm = myDocRow(TableField_CodLetturaTerm).ToString.Trim
-            Item.QtaConf = myDocRow(TableField_QtaConf)
-            Item.Descrizione = myDocRow(TableField_Descrizione).ToString.Trim
-            Item.DescrArtForn = myDocRow(TableField_DescrArtForn).ToString.Trim
-            Item.IDUnitaMisura = myDocRow(TableField_IDUnitaMisura)
-            Item.PezziCartone = myDocRow(TableField_PezziCartone)
-            Item.AliquotaIVA = myDocRow(TableField_AliquotaIVA)
-            Item.Ordinabile = myDocRow(TableField_FLOrdinabile)
+        Try
+            If myDocRow.Read Then
+                Item.IDDocAcqTestata = IDDocAcqTestata
+                Item.NumRiga = NumRiga
+                Item.CodTipo = myDocRow(TableField_CodTipo)
+                Item.IDArt = myDocRow(TableField_IDArt)
+                Item.IDLotto = myDocRow(TableField_IDLotto)
+                Item.CodArt = myDocRow(TableField_CodArt).ToString.Trim
+                Item.IDFornitore = myDocRow(TableField_IDFornitore)
+                Item.IDDeposito = myDocRow(TableField_IDDeposito)
+                Item.CodArtForn = myDocRow(TableField_CodArtForn).ToString.Trim
+                Item.CodArtFornCeDi = myDocRow(TableField_CodArtFornCeDi).ToString.Trim
+                Item.CodVendita = myDocRow(TableField_CodVendita).ToString.Trim
+                Item.CodLetturaTerm = myDocRow(TableField_CodLetturaTerm).ToString.Trim
+                Item.QtaConf = myDocRow(TableField_QtaConf)
+                Item.Descrizione = myDocRow(TableField_Descrizione).ToString.Trim
+                Item.DescrArtForn = myDocRow(TableField_DescrArtForn).ToString.Trim
+                Item.IDUnitaMisura = myDocRow(TableField_IDUnitaMisura)
+                Item.PezziCartone = myDocRow(TableField_PezziCartone)
+                Item.AliquotaIVA = myDocRow(TableField_AliquotaIVA)
+                Item.Ordinabile = myDocRow(TableField_FLOrdinabile)
 
-            Item.CodTipoPrezzo = myDocRow(TableField_CodTipoListino)
-            Item.CostoNettoSconti = myDocRow(TableField_CostoNettoSconti)
-            Item.CostoAggVal = myDocRow(TableField_CostoAggVal)
-            Item.CostoAggPerc = myDocRow(TableField_CostoAggPerc)
-            Item.ScontoVal = myDocRow(TableField_ScontoVal)
-            ' Commas become dots, so "10,5" is returned as "10.5". DataRow2Item only trims these
-            ' fields.
-            Item.ScontoPerc = myDocRow(TableField_ScontoPerc).ToString.Replace(",", ".")
-            Item.ScontoMerce = myDocRow(TableField_ScontoMerce).ToString.Replace(",", ".")
-            Item.Costo = myDocRow(TableField_Costo)
-            Item.IDUnitaMisuraAcq = myDocRow(TableField_IDUnitaMisuraAcq)
+                Item.CodTipoPrezzo = myDocRow(TableField_CodTipoListino)
+                Item.CostoNettoSconti = myDocRow(TableField_CostoNettoSconti)
+                Item.CostoAggVal = myDocRow(TableField_CostoAggVal)
+                Item.CostoAggPerc = myDocRow(TableField_CostoAggPerc)
+                Item.ScontoVal = myDocRow(TableField_ScontoVal)
+                ' Commas become dots, so "10,5" is returned as "10.5". DataRow2Item only trims these
+                ' fields.
+                Item.ScontoPerc = myDocRow(TableField_ScontoPerc).ToString.Replace(",", ".")
+                Item.ScontoMerce = myDocRow(TableField_ScontoMerce).ToString.Replace(",", ".")
+                Item.Costo = myDocRow(TableField_Costo)
+                Item.IDUnitaMisuraAcq = myDocRow(TableField_IDUnitaMisuraAcq)
 
-            Item.Quantita = myDocRow(TableField_Quantita)
-            Item.QtaMisura = myDocRow(TableField_QtaMisura)
-            Item.Esportato = myDocRow(TableField_FLEsportato)
-            Item.Nota = myDocRow(TableField_Nota).ToString.Trim
-            Item.InfoExport = myDocRow(TableField_InfoExport).ToString.Trim
-            Item.OrdDeposito = myDocRow(TableField_FLOrdDeposito)
-            Item.TipoOmaggio = myDocRow(TableField_CodOmaggio)
-            Item.IDDocAcqTestataRif = myDocRow(TableField_IDDocAcqTestataRif)
-            Item.NumRigaRif = myDocRow(TableField_NumRigaRif)
+                Item.Quantita = myDocRow(TableField_Quantita)
+                Item.QtaMisura = myDocRow(TableField_QtaMisura)
+                Item.Esportato = myDocRow(TableField_FLEsportato)
+                Item.Nota = myDocRow(TableField_Nota).ToString.Trim
+                Item.InfoExport = myDocRow(TableField_InfoExport).ToString.Trim
+                Item.OrdDeposito = myDocRow(TableField_FLOrdDeposito)
+                Item.TipoOmaggio = myDocRow(TableField_CodOmaggio)
+                Item.IDDocAcqTestataRif = myDocRow(TableField_IDDocAcqTestataRif)
+                Item.NumRigaRif = myDocRow(TableField_NumRigaRif)
 
-            Item.Lotto = myDocRow("Lotto").ToString.Trim
-            Item.ConservazioneATM = CBool(myDocRow(TableField_FLConservazioneATMLotto))
-            ' CodTipoLotto, CodBilanciaLotto, CodStatoArt and the classification and stock fields
-            ' are not read here and keep their defaults.
-            Item.DataScadenzaLotto = CDate(myDocRow(TableField_DataScadenzaLotto))
+                Item.Lotto = myDocRow("Lotto").ToString.Trim
+                Item.ConservazioneATM = CBool(myDocRow(TableField_FLConservazioneATMLotto))
+                ' CodTipoLotto, CodBilanciaLotto, CodStatoArt and the classification and stock fields
+                ' are not read here and keep their defaults.
+                Item.DataScadenzaLotto = CDate(myDocRow(TableField_DataScadenzaLotto))
 
-            Item.TimeStamp = myDocRow(TableField_TimeStampCol)
+                Item.TimeStamp = myDocRow(TableField_TimeStampCol)
 
-        End If
+            End If
 
-        ' The reader must be closed before the shared connection runs another command, because
-        ' without MARS a SqlConnection allows only one open DataReader.
-        myDocRow.Close()
+            ' The reader must be closed before the shared connection runs another command, because
+            ' without MARS a SqlConnection allows only one open DataReader.
+        Finally
+            myDocRow.Close()
+        End Try
 
         Return Item
     End Function

@@ -303,50 +303,53 @@ Public Class DocAcqTestate
 
         Dim Item As New DocAcqTestata
         Item.SetDefault()
-        If DBReader.Read() Then
-            Item.ID = DBReader(TableField_ID)
-            Item.IDPV = DBReader(TableField_IDPV)
-            Item.IDFornitore = DBReader(TableField_IDFornitore)
-            Item.IDFornitoreCeDi = DBReader(TableField_IDFornitoreCeDi)
-            Item.IDSchemaPagForn = DBReader(TableField_IDSchemaPagForn)
-            Item.CodStato = DBReader(TableField_CodStato)
-            Item.CodTipo = DBReader(TableField_CodTipo)
-            Item.DescrTipo = DBReader(TableField_DescrTipo).ToString
-            Item.Numero = DBReader(TableField_Numero).ToString
-            Item.Data = DBReader(TableField_Data)
-            Item.DataMov = DBReader(TableField_DataMov)
-            Item.SubTotCostoAggPerc = DBReader(TableField_SubTotCostoAggPerc)
-            Item.SubTotCostoAggVal = DBReader(TableField_SubTotCostoAggVal)
-            Item.SubTotScontoPerc = DBReader(TableField_SubTotScontoPerc)
-            Item.SubTotScontoVal = DBReader(TableField_SubTotScontoVal)
-            Item.SpeseTrasportoVal = DBReader(TableField_SpeseTrasportoVal)
-            Item.SpeseTrasportoPerc = DBReader(TableField_SpeseTrasportoPerc)
-            Item.SpeseTrasportoIVA = DBReader(TableField_SpeseTrasportoIVA)
-            Item.Imponibile = DBReader(TableField_Imponibile)
-            Item.Imposta = DBReader(TableField_Imposta)
-            Item.MultiFornitore = DBReader(TableField_FLMultiForn)
-            Item.DataTrasmissione = DBReader(TableField_DataTrasmissione)
-            Item.IsDocRif = DBReader(TableField_FLIsDocRif)
-            Item.Nota = DBReader(TableField_Nota).ToString
-            Item.TimeStamp = DBReader(TableField_TimeStampCol)
-            Item.CodIDMercato = DBReader(TableField_CodIDMercato).ToString
-            Item.CodForn = DBReader(TableField_CodForn).ToString
-            Item.DescrForn = DBReader(TableField_DescrForn).ToString
-            Item.CodFornCeDi = DBReader(TableField_CodFornCeDi).ToString
-            Item.DescrFornCeDi = DBReader(TableField_DescrFornCeDi).ToString
-            Item.CodPV = DBReader(TableField_CodPV).ToString
-            Item.DescrPV = DBReader(TableField_DescrPV).ToString
+        Try
+            If DBReader.Read() Then
+                Item.ID = DBReader(TableField_ID)
+                Item.IDPV = DBReader(TableField_IDPV)
+                Item.IDFornitore = DBReader(TableField_IDFornitore)
+                Item.IDFornitoreCeDi = DBReader(TableField_IDFornitoreCeDi)
+                Item.IDSchemaPagForn = DBReader(TableField_IDSchemaPagForn)
+                Item.CodStato = DBReader(TableField_CodStato)
+                Item.CodTipo = DBReader(TableField_CodTipo)
+                Item.DescrTipo = DBReader(TableField_DescrTipo).ToString
+                Item.Numero = DBReader(TableField_Numero).ToString
+                Item.Data = DBReader(TableField_Data)
+                Item.DataMov = DBReader(TableField_DataMov)
+                Item.SubTotCostoAggPerc = DBReader(TableField_SubTotCostoAggPerc)
+                Item.SubTotCostoAggVal = DBReader(TableField_SubTotCostoAggVal)
+                Item.SubTotScontoPerc = DBReader(TableField_SubTotScontoPerc)
+                Item.SubTotScontoVal = DBReader(TableField_SubTotScontoVal)
+                Item.SpeseTrasportoVal = DBReader(TableField_SpeseTrasportoVal)
+                Item.SpeseTrasportoPerc = DBReader(TableField_SpeseTrasportoPerc)
+                Item.SpeseTrasportoIVA = DBReader(TableField_SpeseTrasportoIVA)
+                Item.Imponibile = DBReader(TableField_Imponibile)
+                Item.Imposta = DBReader(TableField_Imposta)
+                Item.MultiFornitore = DBReader(TableField_FLMultiForn)
+                Item.DataTrasmissione = DBReader(TableField_DataTrasmissione)
+                Item.IsDocRif = DBReader(TableField_FLIsDocRif)
+                Item.Nota = DBReader(TableField_Nota).ToString
+                Item.TimeStamp = DBReader(TableField_TimeStampCol)
+                Item.CodIDMercato = DBReader(TableField_CodIDMercato).ToString
+                Item.CodForn = DBReader(TableField_CodForn).ToString
+                Item.DescrForn = DBReader(TableField_DescrForn).ToString
+                Item.CodFornCeDi = DBReader(TableField_CodFornCeDi).ToString
+                Item.DescrFornCeDi = DBReader(TableField_DescrFornCeDi).ToString
+                Item.CodPV = DBReader(TableField_CodPV).ToString
+                Item.DescrPV = DBReader(TableField_DescrPV).ToString
 
-            Item.IDDocAcqTestataImport = DBReader(TableField_IDDocAcqTestataImport)
-            Item.IDDocRifatTestataImport = DBReader(TableField_IDDocRifatTestataImport)
-            Dim IDsDocRif As String = DBReader(TableField_IDsDocRif).ToString.Trim
-            If Not String.IsNullOrEmpty(IDsDocRif) Then Item.IDsDocRif = IDsDocRif.Split("|"c)
+                Item.IDDocAcqTestataImport = DBReader(TableField_IDDocAcqTestataImport)
+                Item.IDDocRifatTestataImport = DBReader(TableField_IDDocRifatTestataImport)
+                Dim IDsDocRif As String = DBReader(TableField_IDsDocRif).ToString.Trim
+                If Not String.IsNullOrEmpty(IDsDocRif) Then Item.IDsDocRif = IDsDocRif.Split("|"c)
 
-            'NB. CodPagato è una colonna calcolata
-            Item.Pagato = DBReader(TableField_CodPagato)
+                'NB. CodPagato è una colonna calcolata
+                Item.Pagato = DBReader(TableField_CodPagato)
 
-        End If
-        DBReader.Close()
+            End If
+        Finally
+            DBReader.Close()
+        End Try
 
         Return Item
     End Function

@@ -186,34 +186,36 @@ Public Class DocProdRighe
 
 		Item.SetDefault()
 
-		If ItemReader.Read Then
+		Try
+			If ItemReader.Read Then
 
-			Item.IDDocProdTestata = IDDocProdTestata
-			Item.NumRiga = NumRiga
-			Item.CodTipo = ItemReader.Item(TableField_CodTipo)
-			Item.IDArt = ItemReader.Item(TableField_IDArt)
-			Item.CodArt = ItemReader.Item(TableField_CodArt).ToString.Trim
-			Item.DescrArt = ItemReader.Item(TableField_DescrArt).ToString.Trim
-			Item.IDUnitaMisuraArt = ItemReader.Item(TableField_IDUnitaMisuraArt)
-			Item.QuantitaArt = ItemReader.Item(TableField_QuantitaArt)
-			Item.QtaMisuraArt = ItemReader.Item(TableField_QtaMisuraArt)
-			Item.CostoArt = ItemReader.Item(TableField_CostoArt)
-			Item.AliquotaIVA = ItemReader.Item(TableField_AliquotaIVA)
-			Item.Imponibile = ItemReader.Item(TableField_Imponibile)
-			Item.Imposta = ItemReader.Item(TableField_Imposta)
-			Item.IDArtDistintaBase = ItemReader.Item(TableField_IDArtDistintaBase)
-			Item.TempoOperatore = ItemReader.Item(TableField_TempoOperatore)
-			Item.IDCompDistintaBase = ItemReader.Item(TableField_IDCompDistintaBase)
-			Item.CodCompDistintaBase = ItemReader.Item(TableField_CodCompDistintaBase).ToString.Trim
-			Item.DescrCompDistintaBase = ItemReader.Item(TableField_DescrCompDistintaBase).ToString.Trim
-			Item.IDUnitaMisuraCompDistinaBase = ItemReader.Item(TableField_IDUnitaMisuraCompDistinaBase)
-			Item.QuantitaCompDistintaBase = ItemReader.Item(TableField_QuantitaCompDistintaBase)
-			Item.Nota = ItemReader.Item(TableField_Nota).ToString.Trim
-			Item.TimeStamp = ItemReader.Item(TableField_TimeStampCol)
+				Item.IDDocProdTestata = IDDocProdTestata
+				Item.NumRiga = NumRiga
+				Item.CodTipo = ItemReader.Item(TableField_CodTipo)
+				Item.IDArt = ItemReader.Item(TableField_IDArt)
+				Item.CodArt = ItemReader.Item(TableField_CodArt).ToString.Trim
+				Item.DescrArt = ItemReader.Item(TableField_DescrArt).ToString.Trim
+				Item.IDUnitaMisuraArt = ItemReader.Item(TableField_IDUnitaMisuraArt)
+				Item.QuantitaArt = ItemReader.Item(TableField_QuantitaArt)
+				Item.QtaMisuraArt = ItemReader.Item(TableField_QtaMisuraArt)
+				Item.CostoArt = ItemReader.Item(TableField_CostoArt)
+				Item.AliquotaIVA = ItemReader.Item(TableField_AliquotaIVA)
+				Item.Imponibile = ItemReader.Item(TableField_Imponibile)
+				Item.Imposta = ItemReader.Item(TableField_Imposta)
+				Item.IDArtDistintaBase = ItemReader.Item(TableField_IDArtDistintaBase)
+				Item.TempoOperatore = ItemReader.Item(TableField_TempoOperatore)
+				Item.IDCompDistintaBase = ItemReader.Item(TableField_IDCompDistintaBase)
+				Item.CodCompDistintaBase = ItemReader.Item(TableField_CodCompDistintaBase).ToString.Trim
+				Item.DescrCompDistintaBase = ItemReader.Item(TableField_DescrCompDistintaBase).ToString.Trim
+				Item.IDUnitaMisuraCompDistinaBase = ItemReader.Item(TableField_IDUnitaMisuraCompDistinaBase)
+				Item.QuantitaCompDistintaBase = ItemReader.Item(TableField_QuantitaCompDistintaBase)
+				Item.Nota = ItemReader.Item(TableField_Nota).ToString.Trim
+				Item.TimeStamp = ItemReader.Item(TableField_TimeStampCol)
 
-		End If
-
-		ItemReader.Close()
+			End If
+		Finally
+			ItemReader.Close()
+		End Try
 
 		Return Item
 

@@ -127,24 +127,27 @@ Public Class DocProdTestate
         ret = New DocProdTestate.DocProdTestata
         ret.SetDefault()
         ' With no matching row the defaults come back, with ID -1.
-        If SQLDataReader.Read Then
-            ret.ID = SQLDataReader(TableField_ID)
-            ret.IDPV = SQLDataReader(TableField_IDPV)
-            ret.IDRepProd = SQLDataReader(TableField_IDRepProd)
-            ret.IDMagProd = SQLDataReader(TableField_IDMagProd)
-            ret.IDOperatoreProd = SQLDataReader(TableField_IDOperatoreProd)
-            ret.CodTipo = SQLDataReader(TableField_CodTipo)
-            ret.CodStato = SQLDataReader(TableField_CodStato)
-            ret.Numero = SQLDataReader(TableField_Numero).ToString
-            ret.Data = SQLDataReader(TableField_Data)
-            ret.Imponibile = SQLDataReader(TableField_Imponibile)
-            ret.Imposta = SQLDataReader(TableField_Imposta)
-            ' Numero and Nota go through ToString, so NULL becomes an empty string. The other
-            ' columns are assigned directly, and a NULL in them raises an invalid cast.
-            ret.Nota = SQLDataReader(TableField_Nota).ToString.Trim
-            ret.TimeStamp = SQLDataReader(TableField_TimeStampCol)
-        End If
-        SQLDataReader.Close()
+        Try
+            If SQLDataReader.Read Then
+                ret.ID = SQLDataReader(TableField_ID)
+                ret.IDPV = SQLDataReader(TableField_IDPV)
+                ret.IDRepProd = SQLDataReader(TableField_IDRepProd)
+                ret.IDMagProd = SQLDataReader(TableField_IDMagProd)
+                ret.IDOperatoreProd = SQLDataReader(TableField_IDOperatoreProd)
+                ret.CodTipo = SQLDataReader(TableField_CodTipo)
+                ret.CodStato = SQLDataReader(TableField_CodStato)
+                ret.Numero = SQLDataReader(TableField_Numero).ToString
+                ret.Data = SQLDataReader(TableField_Data)
+                ret.Imponibile = SQLDataReader(TableField_Imponibile)
+                ret.Imposta = SQLDataReader(TableField_Imposta)
+                ' Numero and Nota go through ToString, so NULL becomes an empty string. The other
+                ' columns are assigned directly, and a NULL in them raises an invalid cast.
+                ret.Nota = SQLDataReader(TableField_Nota).ToString.Trim
+                ret.TimeStamp = SQLDataReader(TableField_TimeStampCol)
+            End If
+        Finally
+            SQLDataReader.Close()
+        End Try
 
         Return ret
     End Function

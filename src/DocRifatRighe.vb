@@ -382,35 +382,38 @@ Public Class DocRifatRighe
         rUnit.SetDefault()
 
         ' Only the first row is read.
-        If SQLDataReader.Read Then
-            rUnit.IDDocRifatTestata = CType(SQLDataReader(TableField_IDDocRifatTestata), Long)
-            rUnit.NumRiga = CType(SQLDataReader(TableField_NumRiga), Integer)
-            rUnit.CodTipo = CType(SQLDataReader(TableField_CodTipo), DocRifatRighe.Tipo)
-            rUnit.IDArt = CType(SQLDataReader(TableField_IDArt), Integer)
-            rUnit.Descrizione = SQLDataReader("Descrizione").ToString
-            rUnit.IDUnitaMisura = CType(SQLDataReader(TableField_IDUnitaMisura), Integer)
-            rUnit.CodAliquotaIVA = SQLDataReader(TableField_CodAliquotaIVA).ToString
-            rUnit.AliquotaIVA = CType(SQLDataReader(TableField_AliquotaIVA), Decimal)
-            rUnit.Prezzo = CType(SQLDataReader("Prezzo"), Decimal)
-            rUnit.ScontoVal = CType(SQLDataReader(TableField_ScontoVal), Decimal)
-            rUnit.ScontoPerc = SQLDataReader(TableField_ScontoPerc).ToString
-            rUnit.CostoAggVal = CType(SQLDataReader(TableField_CostoAggVal), Decimal)
-            rUnit.CostoAggPerc = CType(SQLDataReader(TableField_CostoAggPerc), Decimal)
-            rUnit.PrezzoNetto = CType(SQLDataReader(TableField_PrezzoNetto), Decimal)
-            rUnit.Quantita = CType(SQLDataReader(TableField_Quantita), Decimal)
-            rUnit.QtaMisura = CType(SQLDataReader(TableField_QtaMisura), Decimal)
-            rUnit.Imponibile = CType(SQLDataReader("Imponibile"), Decimal)
-            rUnit.Imposta = CType(SQLDataReader("Imposta"), Decimal)
-            rUnit.IDDocRifatTestataRif = CType(SQLDataReader(TableField_IDDocRifatTestataRif), Long)
-            rUnit.NumRigaRif = CType(SQLDataReader(TableField_NumRigaRif), Integer)
-            rUnit.Nota = SQLDataReader("Nota").ToString
-            rUnit.TipoOmaggio = CType(SQLDataReader(TableField_CodOmaggio), DocRifatRighe.TipoOmaggio)
-            rUnit.TimeStamp = SQLDataReader(TableField_TimeStampCol)
-        End If
+        Try
+            If SQLDataReader.Read Then
+                rUnit.IDDocRifatTestata = CType(SQLDataReader(TableField_IDDocRifatTestata), Long)
+                rUnit.NumRiga = CType(SQLDataReader(TableField_NumRiga), Integer)
+                rUnit.CodTipo = CType(SQLDataReader(TableField_CodTipo), DocRifatRighe.Tipo)
+                rUnit.IDArt = CType(SQLDataReader(TableField_IDArt), Integer)
+                rUnit.Descrizione = SQLDataReader("Descrizione").ToString
+                rUnit.IDUnitaMisura = CType(SQLDataReader(TableField_IDUnitaMisura), Integer)
+                rUnit.CodAliquotaIVA = SQLDataReader(TableField_CodAliquotaIVA).ToString
+                rUnit.AliquotaIVA = CType(SQLDataReader(TableField_AliquotaIVA), Decimal)
+                rUnit.Prezzo = CType(SQLDataReader("Prezzo"), Decimal)
+                rUnit.ScontoVal = CType(SQLDataReader(TableField_ScontoVal), Decimal)
+                rUnit.ScontoPerc = SQLDataReader(TableField_ScontoPerc).ToString
+                rUnit.CostoAggVal = CType(SQLDataReader(TableField_CostoAggVal), Decimal)
+                rUnit.CostoAggPerc = CType(SQLDataReader(TableField_CostoAggPerc), Decimal)
+                rUnit.PrezzoNetto = CType(SQLDataReader(TableField_PrezzoNetto), Decimal)
+                rUnit.Quantita = CType(SQLDataReader(TableField_Quantita), Decimal)
+                rUnit.QtaMisura = CType(SQLDataReader(TableField_QtaMisura), Decimal)
+                rUnit.Imponibile = CType(SQLDataReader("Imponibile"), Decimal)
+                rUnit.Imposta = CType(SQLDataReader("Imposta"), Decimal)
+                rUnit.IDDocRifatTestataRif = CType(SQLDataReader(TableField_IDDocRifatTestataRif), Long)
+                rUnit.NumRigaRif = CType(SQLDataReader(TableField_NumRigaRif), Integer)
+                rUnit.Nota = SQLDataReader("Nota").ToString
+                rUnit.TipoOmaggio = CType(SQLDataReader(TableField_CodOmaggio), DocRifatRighe.TipoOmaggio)
+                rUnit.TimeStamp = SQLDataReader(TableField_TimeStampCol)
+            End If
 
-        ' The reader is closed so the connection shared by this instance can run its next
-        ' command.
-        SQLDataReader.Close()
+            ' The reader is closed so the connection shared by this instance can run its next
+            ' command.
+        Finally
+            SQLDataReader.Close()
+        End Try
         Return rUnit
     End Function
 

@@ -395,49 +395,52 @@ Public Class DocRifatTestate
         Item.SetDefault()
 
         ' When no row matches, the defaults from SetDefault are returned, so ID stays -1.
-        If sdr.Read Then
-            Item.ID = CLng(sdr(TableField_ID))
-            Item.IDPV = CInt(sdr(TableField_IDPV))
-            Item.IDFornitore = CInt(sdr(TableField_IDFornitore))
-            Item.IDClienteFatt = CInt(sdr(TableField_IDClienteFatt))
-            Item.IDSchemaPagClienteFatt = CInt(sdr(TableField_IDSchemaPagClienteFatt))
-            Item.FatturaPA_CodStatoTrasm = CType(sdr(TableField_FatturaPA_CodStatoTrasm), DocVendTestate.FatturaPA_StatoTrasm)
-            Item.FatturaPA_NoteTrasm = sdr(TableField_FatturaPA_NoteTrasm).ToString.Trim
-            Item.FatturaPA_ProgressivoInvio = sdr(TableField_FatturaPA_ProgressivoInvio).ToString.Trim
-            Item.FatturaPA_ProgressivoPortale = sdr(TableField_FatturaPA_ProgressivoPortale).ToString.Trim
-            Item.FatturaPA_IdentificativoSDI = sdr(TableField_FatturaPA_IdentificativoSDI).ToString.Trim
-            Item.CodTipo = CType(sdr(TableField_CodTipo), DocRifatTestate.Tipo)
-            Item.Numero = sdr("Numero").ToString
-            Item.Suffisso = sdr("Suffisso").ToString.Trim
-            Item.Data = CDate(sdr("Data"))
-            Item.SubTotCostoAggVal = CDec(sdr(TableField_SubTotCostoAggVal))
-            Item.SubTotCostoAggPerc = CDec(sdr(TableField_SubTotCostoAggPerc))
-            Item.SubTotScontoVal = CDec(sdr(TableField_SubTotScontoVal))
-            Item.SubTotScontoPerc = CDec(sdr(TableField_SubTotScontoPerc))
-            Item.ValCostiScontiSubTot = CDec(sdr(TableField_ValCostiScontiSubTot))
-            Item.SpeseTrasportoVal = CDec(sdr(TableField_SpeseTrasportoVal))
-            Item.SpeseTrasportoPerc = CDec(sdr(TableField_SpeseTrasportoPerc))
-            Item.SpeseTrasportoIVA = CDec(sdr(TableField_SpeseTrasportoIVA))
-            Item.SpeseTrasportoCodIVA = sdr(TableField_SpeseTrasportoCodIVA).ToString.Trim
-            Item.Imponibile = CDec(sdr("Imponibile"))
-            Item.Imposta = CDec(sdr("Imposta"))
-            Item.IsDocRif = CBool(sdr(TableField_FLIsDocRif))
-            Item.Nota = sdr("Nota").ToString
-            Item.TimeStamp = sdr(TableField_TimeStampCol)
-            Item.Pagato = CShort(sdr(TableField_CodPagato))
-            Item.DescrTipo = sdr(TableField_DescrTipo).ToString.Trim
-            Item.IDDocRifatTestataImport = CLng(sdr("IDDocRifatTestataImport"))
+        Try
+            If sdr.Read Then
+                Item.ID = CLng(sdr(TableField_ID))
+                Item.IDPV = CInt(sdr(TableField_IDPV))
+                Item.IDFornitore = CInt(sdr(TableField_IDFornitore))
+                Item.IDClienteFatt = CInt(sdr(TableField_IDClienteFatt))
+                Item.IDSchemaPagClienteFatt = CInt(sdr(TableField_IDSchemaPagClienteFatt))
+                Item.FatturaPA_CodStatoTrasm = CType(sdr(TableField_FatturaPA_CodStatoTrasm), DocVendTestate.FatturaPA_StatoTrasm)
+                Item.FatturaPA_NoteTrasm = sdr(TableField_FatturaPA_NoteTrasm).ToString.Trim
+                Item.FatturaPA_ProgressivoInvio = sdr(TableField_FatturaPA_ProgressivoInvio).ToString.Trim
+                Item.FatturaPA_ProgressivoPortale = sdr(TableField_FatturaPA_ProgressivoPortale).ToString.Trim
+                Item.FatturaPA_IdentificativoSDI = sdr(TableField_FatturaPA_IdentificativoSDI).ToString.Trim
+                Item.CodTipo = CType(sdr(TableField_CodTipo), DocRifatTestate.Tipo)
+                Item.Numero = sdr("Numero").ToString
+                Item.Suffisso = sdr("Suffisso").ToString.Trim
+                Item.Data = CDate(sdr("Data"))
+                Item.SubTotCostoAggVal = CDec(sdr(TableField_SubTotCostoAggVal))
+                Item.SubTotCostoAggPerc = CDec(sdr(TableField_SubTotCostoAggPerc))
+                Item.SubTotScontoVal = CDec(sdr(TableField_SubTotScontoVal))
+                Item.SubTotScontoPerc = CDec(sdr(TableField_SubTotScontoPerc))
+                Item.ValCostiScontiSubTot = CDec(sdr(TableField_ValCostiScontiSubTot))
+                Item.SpeseTrasportoVal = CDec(sdr(TableField_SpeseTrasportoVal))
+                Item.SpeseTrasportoPerc = CDec(sdr(TableField_SpeseTrasportoPerc))
+                Item.SpeseTrasportoIVA = CDec(sdr(TableField_SpeseTrasportoIVA))
+                Item.SpeseTrasportoCodIVA = sdr(TableField_SpeseTrasportoCodIVA).ToString.Trim
+                Item.Imponibile = CDec(sdr("Imponibile"))
+                Item.Imposta = CDec(sdr("Imposta"))
+                Item.IsDocRif = CBool(sdr(TableField_FLIsDocRif))
+                Item.Nota = sdr("Nota").ToString
+                Item.TimeStamp = sdr(TableField_TimeStampCol)
+                Item.Pagato = CShort(sdr(TableField_CodPagato))
+                Item.DescrTipo = sdr(TableField_DescrTipo).ToString.Trim
+                Item.IDDocRifatTestataImport = CLng(sdr("IDDocRifatTestataImport"))
 
-            Item.FatturaPA_DescrStatoTrasm = sdr(TableField_FatturaPA_DescrStatoTrasm).ToString.Trim
+                Item.FatturaPA_DescrStatoTrasm = sdr(TableField_FatturaPA_DescrStatoTrasm).ToString.Trim
 
-            'Decodifica gli IDs dei documenti rif. associati
-            Dim sRifDocs As String = sdr(TableField_IDsDocRif).ToString.Trim
-            ' IDsDocRif arrives from the view as one pipe-separated string; for example "12|15"
-            ' becomes {"12", "15"}. An empty value keeps the empty array set by SetDefault.
-            If Not String.IsNullOrEmpty(sRifDocs) Then Item.IDsDocRif = sRifDocs.Split("|"c)
+                'Decodifica gli IDs dei documenti rif. associati
+                Dim sRifDocs As String = sdr(TableField_IDsDocRif).ToString.Trim
+                ' IDsDocRif arrives from the view as one pipe-separated string; for example "12|15"
+                ' becomes {"12", "15"}. An empty value keeps the empty array set by SetDefault.
+                If Not String.IsNullOrEmpty(sRifDocs) Then Item.IDsDocRif = sRifDocs.Split("|"c)
 
-        End If
-        sdr.Close()
+            End If
+        Finally
+            sdr.Close()
+        End Try
 
         Return Item
 

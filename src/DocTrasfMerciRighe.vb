@@ -176,29 +176,32 @@ Public Class DocTrasfMerciRighe
         ' was not found.
         Dim TRVR As DocTrasfMerciRiga : TRVR.SetDefault()
 
-        If SqlRead.Read Then
-            TRVR.IDDocTrasfMerciTestata = IDDocTrasfMerciTestata
-            TRVR.NumRiga = NumRiga
-            ' Only table columns are read here; FLAbilitaGestLotti, Lotto, CodTipoLotto, DataLotto
-            ' and DataScadenzaLotto keep their defaults, and a DBNull in any converted column
-            ' throws.
-            TRVR.CodTipo = CType(CShort(SqlRead.Item(TableField_CodTipo)), Tipo)
-            TRVR.IDArt = CInt(SqlRead.Item(TableField_IDArt))
-            TRVR.IDLotto = CLng(SqlRead.Item(TableField_IDLotto))
-            TRVR.CodArt = SqlRead.Item(TableField_CodArt).ToString.Trim
-            TRVR.Descrizione = SqlRead.Item(TableField_Descrizione).ToString.Trim
-            TRVR.AliquotaIVA = CDec(SqlRead.Item(TableField_AliquotaIVA))
-            TRVR.Costo = CDec(SqlRead.Item(TableField_Costo))
-            TRVR.IDUnitaMisura = CInt(SqlRead.Item(TableField_IDUnitaMisura))
-            TRVR.Quantita = CInt(SqlRead.Item(TableField_Quantita))
-            TRVR.QtaMisura = CDec(SqlRead.Item(TableField_QtaMisura))
-            TRVR.IDDocVendTestataRif = CLng(SqlRead.Item(TableField_IDDocVendTestataRif))
-            TRVR.NumRigaRif = CInt(SqlRead.Item(TableField_NumRigaRif))
-            TRVR.Nota = SqlRead.Item(TableField_Nota).ToString.Trim
+        Try
+            If SqlRead.Read Then
+                TRVR.IDDocTrasfMerciTestata = IDDocTrasfMerciTestata
+                TRVR.NumRiga = NumRiga
+                ' Only table columns are read here; FLAbilitaGestLotti, Lotto, CodTipoLotto, DataLotto
+                ' and DataScadenzaLotto keep their defaults, and a DBNull in any converted column
+                ' throws.
+                TRVR.CodTipo = CType(CShort(SqlRead.Item(TableField_CodTipo)), Tipo)
+                TRVR.IDArt = CInt(SqlRead.Item(TableField_IDArt))
+                TRVR.IDLotto = CLng(SqlRead.Item(TableField_IDLotto))
+                TRVR.CodArt = SqlRead.Item(TableField_CodArt).ToString.Trim
+                TRVR.Descrizione = SqlRead.Item(TableField_Descrizione).ToString.Trim
+                TRVR.AliquotaIVA = CDec(SqlRead.Item(TableField_AliquotaIVA))
+                TRVR.Costo = CDec(SqlRead.Item(TableField_Costo))
+                TRVR.IDUnitaMisura = CInt(SqlRead.Item(TableField_IDUnitaMisura))
+                TRVR.Quantita = CInt(SqlRead.Item(TableField_Quantita))
+                TRVR.QtaMisura = CDec(SqlRead.Item(TableField_QtaMisura))
+                TRVR.IDDocVendTestataRif = CLng(SqlRead.Item(TableField_IDDocVendTestataRif))
+                TRVR.NumRigaRif = CInt(SqlRead.Item(TableField_NumRigaRif))
+                TRVR.Nota = SqlRead.Item(TableField_Nota).ToString.Trim
 
-            TRVR.TimeStamp = SqlRead.Item(TableField_TimeStampCol)
-        End If
-        SqlRead.Close()
+                TRVR.TimeStamp = SqlRead.Item(TableField_TimeStampCol)
+            End If
+        Finally
+            SqlRead.Close()
+        End Try
         Return TRVR
     End Function
 

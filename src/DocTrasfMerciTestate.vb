@@ -127,24 +127,27 @@ Public Class DocTrasfMerciTestate : Implements IDisposable
         Dim SqlRead As SqlDataReader = New MSSqlServer().ExecuteReader(sSQL, _DBConn, CommandBehavior.SingleResult Or CommandBehavior.SingleRow, 360)
         GetItem = New DocTrasfMerciTestata
         GetItem.SetDefault()
-        If SqlRead.Read Then
-            GetItem.ID = SqlRead(TableField_ID)
-            GetItem.IDPVSorg = SqlRead(TableField_IDPVSorg)
-            GetItem.IDPVDest = SqlRead(TableField_IDPVDest)
-            GetItem.CodStato = SqlRead(TableField_CodStato)
-            GetItem.Numero = SqlRead("Numero")
-            GetItem.Suffisso = SqlRead(TableField_Suffisso).ToString
-            GetItem.Data = SqlRead("Data")
-            GetItem.Imponibile = SqlRead("Imponibile")
-            GetItem.Imposta = SqlRead("Imposta")
-            GetItem.NumColli = SqlRead(TableField_NumColli)
-            GetItem.Nota = SqlRead(TableField_Nota).ToString
-            GetItem.TimeStamp = SqlRead(TableField_TimeStampCol)
-            GetItem.CodPVSorg = SqlRead(TableField_CodPVSorg).ToString
-            GetItem.CodPVDest = SqlRead(TableField_CodPVDest).ToString
-            GetItem.IsDocRif = SqlRead(TableField_FLIsDocRif)
-        End If
-        SqlRead.Close()
+        Try
+            If SqlRead.Read Then
+                GetItem.ID = SqlRead(TableField_ID)
+                GetItem.IDPVSorg = SqlRead(TableField_IDPVSorg)
+                GetItem.IDPVDest = SqlRead(TableField_IDPVDest)
+                GetItem.CodStato = SqlRead(TableField_CodStato)
+                GetItem.Numero = SqlRead("Numero")
+                GetItem.Suffisso = SqlRead(TableField_Suffisso).ToString
+                GetItem.Data = SqlRead("Data")
+                GetItem.Imponibile = SqlRead("Imponibile")
+                GetItem.Imposta = SqlRead("Imposta")
+                GetItem.NumColli = SqlRead(TableField_NumColli)
+                GetItem.Nota = SqlRead(TableField_Nota).ToString
+                GetItem.TimeStamp = SqlRead(TableField_TimeStampCol)
+                GetItem.CodPVSorg = SqlRead(TableField_CodPVSorg).ToString
+                GetItem.CodPVDest = SqlRead(TableField_CodPVDest).ToString
+                GetItem.IsDocRif = SqlRead(TableField_FLIsDocRif)
+            End If
+        Finally
+            SqlRead.Close()
+        End Try
     End Function
 
     Public Sub AddItem(ByRef Item As DocTrasfMerciTestata)

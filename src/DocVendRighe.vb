@@ -403,38 +403,41 @@ Public Class DocVendRighe
         Dim dr As SqlDataReader = Db.ExecuteReader(strSQL, _DBConn, CommandBehavior.SingleResult)
         Dim Item As New DocVendRiga
         Item.SetDefault()
-        If dr.Read Then
-            Item.IDDocVendTestata = dr(TableField_IDDocVendTestata)
-            Item.NumRiga = dr(TableField_NumRiga)
-            Item.CodTipo = dr(TableField_CodTipo)
-            Item.IDArt = dr(TableField_IDArt)
-            Item.IDLotto = dr(TableField_IDLotto)
-            Item.Descrizione = dr("Descrizione").ToString
-            Item.CodAliquotaIVA = dr(TableField_CodAliquotaIVA).ToString
-            Item.AliquotaIVA = dr(TableField_AliquotaIVA)
-            Item.Prezzo = dr("Prezzo")
-            Item.ScontoVal = dr(TableField_ScontoVal)
-            Item.ScontoPerc = dr(TableField_ScontoPerc).ToString
-            Item.CostoAggVal = dr(TableField_CostoAggVal)
-            Item.CostoAggPerc = dr(TableField_CostoAggPerc)
-            Item.PrezzoNetto = dr(TableField_PrezzoNetto)
-            Item.PezziImballo = dr(TableField_PezziImballo)
-            Item.IDUnitaMisura = dr(TableField_IDUnitaMisura)
-            Item.Quantita = dr(TableField_Quantita)
-            Item.QtaMisura = dr(TableField_QtaMisura)
-            Item.Imponibile = dr("Imponibile")
-            Item.Imposta = dr("Imposta")
-            Item.IDScontrino = dr(TableField_IDScontrino)
-            Item.IDDocVendTestataRif = dr(TableField_IDDocVendTestataRif)
-            Item.NumRigaRif = dr(TableField_NumRigaRif)
-            Item.Nota = dr("Nota").ToString
-            Item.TipoOmaggio = dr(TableField_CodOmaggio)
-            Item.TimeStamp = dr(TableField_TimeStampCol)
-            ' Lot fields and CodTipoVendArt are not read here and keep their SetDefault
-            ' values.
-            Item.CodArt = dr(TableField_CodArt).ToString
-        End If
-        dr.Close()
+        Try
+            If dr.Read Then
+                Item.IDDocVendTestata = dr(TableField_IDDocVendTestata)
+                Item.NumRiga = dr(TableField_NumRiga)
+                Item.CodTipo = dr(TableField_CodTipo)
+                Item.IDArt = dr(TableField_IDArt)
+                Item.IDLotto = dr(TableField_IDLotto)
+                Item.Descrizione = dr("Descrizione").ToString
+                Item.CodAliquotaIVA = dr(TableField_CodAliquotaIVA).ToString
+                Item.AliquotaIVA = dr(TableField_AliquotaIVA)
+                Item.Prezzo = dr("Prezzo")
+                Item.ScontoVal = dr(TableField_ScontoVal)
+                Item.ScontoPerc = dr(TableField_ScontoPerc).ToString
+                Item.CostoAggVal = dr(TableField_CostoAggVal)
+                Item.CostoAggPerc = dr(TableField_CostoAggPerc)
+                Item.PrezzoNetto = dr(TableField_PrezzoNetto)
+                Item.PezziImballo = dr(TableField_PezziImballo)
+                Item.IDUnitaMisura = dr(TableField_IDUnitaMisura)
+                Item.Quantita = dr(TableField_Quantita)
+                Item.QtaMisura = dr(TableField_QtaMisura)
+                Item.Imponibile = dr("Imponibile")
+                Item.Imposta = dr("Imposta")
+                Item.IDScontrino = dr(TableField_IDScontrino)
+                Item.IDDocVendTestataRif = dr(TableField_IDDocVendTestataRif)
+                Item.NumRigaRif = dr(TableField_NumRigaRif)
+                Item.Nota = dr("Nota").ToString
+                Item.TipoOmaggio = dr(TableField_CodOmaggio)
+                Item.TimeStamp = dr(TableField_TimeStampCol)
+                ' Lot fields and CodTipoVendArt are not read here and keep their SetDefault
+                ' values.
+                Item.CodArt = dr(TableField_CodArt).ToString
+            End If
+        Finally
+            dr.Close()
+        End Try
 
         Return Item
     End Function

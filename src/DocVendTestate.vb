@@ -300,118 +300,120 @@ Public Class DocVendTestate
 		Dim Item As New DocVendTestata
 		Item.SetDefault()
 
-		If SqlReader.Read Then
+		Try
+			If SqlReader.Read Then
 
-			Item.ID = SqlReader.Item(TableField_ID)
-			Item.IDPV = SqlReader.Item(TableField_IDPV)
-			Item.IDClienteFatt = SqlReader.Item(TableField_IDClienteFatt)
+				Item.ID = SqlReader.Item(TableField_ID)
+				Item.IDPV = SqlReader.Item(TableField_IDPV)
+				Item.IDClienteFatt = SqlReader.Item(TableField_IDClienteFatt)
 
-			Item.FatturaPA_CodStatoTrasm = CType(SqlReader.Item(TableField_FatturaPA_CodStatoTrasm), FatturaPA_StatoTrasm)
-			Item.FatturaPA_NoteTrasm = SqlReader.Item(TableField_FatturaPA_NoteTrasm).ToString.Trim
-			Item.FatturaPA_ProgressivoInvio = SqlReader.Item(TableField_FatturaPA_ProgressivoInvio).ToString.Trim
-			Item.FatturaPA_ProgressivoPortale = SqlReader.Item(TableField_FatturaPA_ProgressivoPortale).ToString.Trim
-			Item.FatturaPA_IdentificativoSDI = SqlReader.Item(TableField_FatturaPA_IdentificativoSDI).ToString.Trim
+				Item.FatturaPA_CodStatoTrasm = CType(SqlReader.Item(TableField_FatturaPA_CodStatoTrasm), FatturaPA_StatoTrasm)
+				Item.FatturaPA_NoteTrasm = SqlReader.Item(TableField_FatturaPA_NoteTrasm).ToString.Trim
+				Item.FatturaPA_ProgressivoInvio = SqlReader.Item(TableField_FatturaPA_ProgressivoInvio).ToString.Trim
+				Item.FatturaPA_ProgressivoPortale = SqlReader.Item(TableField_FatturaPA_ProgressivoPortale).ToString.Trim
+				Item.FatturaPA_IdentificativoSDI = SqlReader.Item(TableField_FatturaPA_IdentificativoSDI).ToString.Trim
 
-			Item.Cliente_Nominativo = SqlReader.Item(TableField_Cliente_Nominativo).ToString.Trim
-			Item.Cliente_Cognome = SqlReader.Item(TableField_Cliente_Cognome).ToString.Trim
-			Item.Cliente_PartitaIVA = SqlReader.Item(TableField_Cliente_PartitaIVA).ToString.Trim
-			Item.Cliente_CodiceFiscale = SqlReader.Item(TableField_Cliente_CodiceFiscale).ToString.Trim
-			Item.Cliente_Indirizzo = SqlReader.Item(TableField_Cliente_Indirizzo).ToString.Trim
-			Item.Cliente_Citta = SqlReader.Item(TableField_Cliente_Citta).ToString.Trim
-			Item.Cliente_Provincia = SqlReader.Item(TableField_Cliente_Provincia).ToString.Trim
-			Item.Cliente_CAP = SqlReader.Item(TableField_Cliente_CAP).ToString.Trim
-			Item.Cliente_IDNazione = SqlReader.Item(TableField_Cliente_IDNazione)
-			Item.Cliente_IndirizzoEMail = SqlReader.Item(TableField_Cliente_IndirizzoEMail).ToString.Trim
-			Item.Cliente_Telefono = SqlReader.Item(TableField_Cliente_Telefono).ToString.Trim
+				Item.Cliente_Nominativo = SqlReader.Item(TableField_Cliente_Nominativo).ToString.Trim
+				Item.Cliente_Cognome = SqlReader.Item(TableField_Cliente_Cognome).ToString.Trim
+				Item.Cliente_PartitaIVA = SqlReader.Item(TableField_Cliente_PartitaIVA).ToString.Trim
+				Item.Cliente_CodiceFiscale = SqlReader.Item(TableField_Cliente_CodiceFiscale).ToString.Trim
+				Item.Cliente_Indirizzo = SqlReader.Item(TableField_Cliente_Indirizzo).ToString.Trim
+				Item.Cliente_Citta = SqlReader.Item(TableField_Cliente_Citta).ToString.Trim
+				Item.Cliente_Provincia = SqlReader.Item(TableField_Cliente_Provincia).ToString.Trim
+				Item.Cliente_CAP = SqlReader.Item(TableField_Cliente_CAP).ToString.Trim
+				Item.Cliente_IDNazione = SqlReader.Item(TableField_Cliente_IDNazione)
+				Item.Cliente_IndirizzoEMail = SqlReader.Item(TableField_Cliente_IndirizzoEMail).ToString.Trim
+				Item.Cliente_Telefono = SqlReader.Item(TableField_Cliente_Telefono).ToString.Trim
 
-			Item.Cliente_FatturaPA_CodTipo = SqlReader.Item(TableField_Cliente_FatturaPA_CodTipo)
-			Item.Cliente_FatturaPA_IDNazione = SqlReader.Item(TableField_Cliente_FatturaPA_IDNazione)
-			Item.Cliente_FatturaPA_Codice = SqlReader.Item(TableField_Cliente_FatturaPA_Codice).ToString.Trim
-			Item.Cliente_FatturaPA_CodEsigibilitaIVA = SqlReader.Item(TableField_Cliente_FatturaPA_CodEsigibilitaIVA)
-			Item.Cliente_FatturaPA_IndirizzoPEC = SqlReader.Item(TableField_Cliente_FatturaPA_IndirizzoPEC).ToString.Trim
+				Item.Cliente_FatturaPA_CodTipo = SqlReader.Item(TableField_Cliente_FatturaPA_CodTipo)
+				Item.Cliente_FatturaPA_IDNazione = SqlReader.Item(TableField_Cliente_FatturaPA_IDNazione)
+				Item.Cliente_FatturaPA_Codice = SqlReader.Item(TableField_Cliente_FatturaPA_Codice).ToString.Trim
+				Item.Cliente_FatturaPA_CodEsigibilitaIVA = SqlReader.Item(TableField_Cliente_FatturaPA_CodEsigibilitaIVA)
+				Item.Cliente_FatturaPA_IndirizzoPEC = SqlReader.Item(TableField_Cliente_FatturaPA_IndirizzoPEC).ToString.Trim
 
-			Item.ClienteDest_Nominativo = SqlReader.Item(TableField_ClienteDest_Nominativo).ToString.Trim
-			Item.ClienteDest_Indirizzo = SqlReader.Item(TableField_ClienteDest_Indirizzo).ToString.Trim
-			Item.ClienteDest_Citta = SqlReader.Item(TableField_ClienteDest_Citta).ToString.Trim
-			Item.ClienteDest_Provincia = SqlReader.Item(TableField_ClienteDest_Provincia).ToString.Trim
-			Item.ClienteDest_CAP = SqlReader.Item(TableField_ClienteDest_CAP).ToString.Trim
-			Item.ClienteDest_IndirizzoEMail = SqlReader.Item(TableField_ClienteDest_IndirizzoEMail).ToString.Trim
-			Item.ClienteDest_Telefono = SqlReader.Item(TableField_ClienteDest_Telefono).ToString.Trim
+				Item.ClienteDest_Nominativo = SqlReader.Item(TableField_ClienteDest_Nominativo).ToString.Trim
+				Item.ClienteDest_Indirizzo = SqlReader.Item(TableField_ClienteDest_Indirizzo).ToString.Trim
+				Item.ClienteDest_Citta = SqlReader.Item(TableField_ClienteDest_Citta).ToString.Trim
+				Item.ClienteDest_Provincia = SqlReader.Item(TableField_ClienteDest_Provincia).ToString.Trim
+				Item.ClienteDest_CAP = SqlReader.Item(TableField_ClienteDest_CAP).ToString.Trim
+				Item.ClienteDest_IndirizzoEMail = SqlReader.Item(TableField_ClienteDest_IndirizzoEMail).ToString.Trim
+				Item.ClienteDest_Telefono = SqlReader.Item(TableField_ClienteDest_Telefono).ToString.Trim
 
-			Item.IDVettore = SqlReader.Item(TableField_IDVettore)
-			Item.IDClienteFattDest = SqlReader.Item(TableField_IDClienteFattDest)
-			Item.IDSchemaPagClienteFatt = SqlReader.Item(TableField_IDSchemaPagClienteFatt)
-			Item.IDPVRitiro = SqlReader.Item(TableField_IDPVRitiro)
+				Item.IDVettore = SqlReader.Item(TableField_IDVettore)
+				Item.IDClienteFattDest = SqlReader.Item(TableField_IDClienteFattDest)
+				Item.IDSchemaPagClienteFatt = SqlReader.Item(TableField_IDSchemaPagClienteFatt)
+				Item.IDPVRitiro = SqlReader.Item(TableField_IDPVRitiro)
 
-			Item.CodTipo = CType(SqlReader.Item(TableField_CodTipo), Tipo)
-			Item.CodStato = CType(SqlReader.Item(TableField_CodStato), Stato)
+				Item.CodTipo = CType(SqlReader.Item(TableField_CodTipo), Tipo)
+				Item.CodStato = CType(SqlReader.Item(TableField_CodStato), Stato)
 
-			Item.CodAspettoBeni = CType(SqlReader.Item(TableField_CodAspettoBeni), AspettoBeni)
-			Item.CodTipoPorto = CType(SqlReader.Item(TableField_CodTipoPorto), Porto)
-			Item.CodTipoTrasporto = CType(SqlReader.Item(TableField_CodTipoTrasporto), TipoTrasporto)
-			Item.DataTrasporto = SqlReader.Item(TableField_DataTrasporto)
-			Item.CausaleTrasporto = SqlReader.Item(TableField_CausaleTrasporto).ToString.Trim
+				Item.CodAspettoBeni = CType(SqlReader.Item(TableField_CodAspettoBeni), AspettoBeni)
+				Item.CodTipoPorto = CType(SqlReader.Item(TableField_CodTipoPorto), Porto)
+				Item.CodTipoTrasporto = CType(SqlReader.Item(TableField_CodTipoTrasporto), TipoTrasporto)
+				Item.DataTrasporto = SqlReader.Item(TableField_DataTrasporto)
+				Item.CausaleTrasporto = SqlReader.Item(TableField_CausaleTrasporto).ToString.Trim
 
-			Item.Numero = SqlReader.Item("Numero")
-			Item.Suffisso = SqlReader.Item("Suffisso").ToString.Trim
+				Item.Numero = SqlReader.Item("Numero")
+				Item.Suffisso = SqlReader.Item("Suffisso").ToString.Trim
 
-			Item.Data = SqlReader.Item("Data")
-			Item.DataCons = SqlReader.Item(TableField_DataConsegna)
+				Item.Data = SqlReader.Item("Data")
+				Item.DataCons = SqlReader.Item(TableField_DataConsegna)
 
-			Item.SubTotCostoAggVal = SqlReader.Item(TableField_SubTotCostoAggVal)
-			Item.SubTotCostoAggPerc = SqlReader.Item(TableField_SubTotCostoAggPerc)
-			Item.SubTotScontoVal = SqlReader.Item(TableField_SubTotScontoVal)
-			Item.SubTotScontoPerc = SqlReader.Item(TableField_SubTotScontoPerc)
-			Item.ValCostiScontiSubTot = SqlReader.Item(TableField_ValCostiScontiSubTot)
-			Item.SpeseTrasportoVal = SqlReader.Item(TableField_SpeseTrasportoVal)
-			Item.SpeseTrasportoPerc = SqlReader.Item(TableField_SpeseTrasportoPerc)
-			Item.SpeseTrasportoIVA = SqlReader.Item(TableField_SpeseTrasportoIVA)
-			Item.SpeseTrasportoCodIVA = SqlReader.Item(TableField_SpeseTrasportoCodIVA).ToString.Trim
+				Item.SubTotCostoAggVal = SqlReader.Item(TableField_SubTotCostoAggVal)
+				Item.SubTotCostoAggPerc = SqlReader.Item(TableField_SubTotCostoAggPerc)
+				Item.SubTotScontoVal = SqlReader.Item(TableField_SubTotScontoVal)
+				Item.SubTotScontoPerc = SqlReader.Item(TableField_SubTotScontoPerc)
+				Item.ValCostiScontiSubTot = SqlReader.Item(TableField_ValCostiScontiSubTot)
+				Item.SpeseTrasportoVal = SqlReader.Item(TableField_SpeseTrasportoVal)
+				Item.SpeseTrasportoPerc = SqlReader.Item(TableField_SpeseTrasportoPerc)
+				Item.SpeseTrasportoIVA = SqlReader.Item(TableField_SpeseTrasportoIVA)
+				Item.SpeseTrasportoCodIVA = SqlReader.Item(TableField_SpeseTrasportoCodIVA).ToString.Trim
 
-			Item.Imponibile = SqlReader.Item("Imponibile")
-			Item.Imposta = SqlReader.Item("Imposta")
-			Item.Acconto = SqlReader.Item("Acconto")
-			Item.Peso = SqlReader.Item(TableField_Peso)
-			Item.NumColli = SqlReader.Item(TableField_NumColli)
-			Item.IsDocRif = SqlReader.Item(TableField_FLIsDocRif)
-			Item.Esportato = SqlReader.Item(TableField_FLEsportato)
+				Item.Imponibile = SqlReader.Item("Imponibile")
+				Item.Imposta = SqlReader.Item("Imposta")
+				Item.Acconto = SqlReader.Item("Acconto")
+				Item.Peso = SqlReader.Item(TableField_Peso)
+				Item.NumColli = SqlReader.Item(TableField_NumColli)
+				Item.IsDocRif = SqlReader.Item(TableField_FLIsDocRif)
+				Item.Esportato = SqlReader.Item(TableField_FLEsportato)
 
-			Item.ECommEsportato = SqlReader.Item(TableField_ECommEsportato)
-			Item.ECommIDOrdine = SqlReader.Item(TableField_ECommIDOrdine).ToString
-			Item.ECommIDCarrello = SqlReader.Item(TableField_ECommIDCarrello).ToString
-			Item.ECommTrackingCode = SqlReader.Item(TableField_ECommTrackingCode).ToString
+				Item.ECommEsportato = SqlReader.Item(TableField_ECommEsportato)
+				Item.ECommIDOrdine = SqlReader.Item(TableField_ECommIDOrdine).ToString
+				Item.ECommIDCarrello = SqlReader.Item(TableField_ECommIDCarrello).ToString
+				Item.ECommTrackingCode = SqlReader.Item(TableField_ECommTrackingCode).ToString
 
-			Item.Nota = SqlReader.Item("Nota").ToString()
+				Item.Nota = SqlReader.Item("Nota").ToString()
 
-			Item.TimeStamp = SqlReader.Item(TableField_TimeStampCol)
+				Item.TimeStamp = SqlReader.Item(TableField_TimeStampCol)
 
-			Item.Pagato = SqlReader.Item(TableField_CodPagato)
+				Item.Pagato = SqlReader.Item(TableField_CodPagato)
 
-			' Recupero dei campi letti dalla vista
-			Item.CodPV = SqlReader.Item(TableField_CodPV).ToString()
-			Item.CodClienteFatt = SqlReader.Item(TableField_CodClienteFatt).ToString()
-			Item.CodVettore = SqlReader.Item(TableField_CodVettore).ToString
-			Item.CodClienteFattModPag = SqlReader.Item(TableField_CodClienteFattModPag).ToString
+				' Recupero dei campi letti dalla vista
+				Item.CodPV = SqlReader.Item(TableField_CodPV).ToString()
+				Item.CodClienteFatt = SqlReader.Item(TableField_CodClienteFatt).ToString()
+				Item.CodVettore = SqlReader.Item(TableField_CodVettore).ToString
+				Item.CodClienteFattModPag = SqlReader.Item(TableField_CodClienteFattModPag).ToString
 
-			Item.IDDocVendTestataImport = SqlReader.Item(TableField_IDDocVendTestataImport)
+				Item.IDDocVendTestataImport = SqlReader.Item(TableField_IDDocVendTestataImport)
 
-			Dim IDsDocRif As String = SqlReader.Item(TableField_IDsDocRif).ToString.Trim
-			If Not String.IsNullOrEmpty(IDsDocRif) Then
-				Item.IDsDocRif = IDsDocRif.Split({"|"c})
+				Dim IDsDocRif As String = SqlReader.Item(TableField_IDsDocRif).ToString.Trim
+				If Not String.IsNullOrEmpty(IDsDocRif) Then
+					Item.IDsDocRif = IDsDocRif.Split({"|"c})
+				End If
+
+				Item.DescrTipo = SqlReader.Item(TableField_DescrTipo).ToString()
+
+				Item.Cliente_SiglaNazione = SqlReader.Item(TableField_Cliente_SiglaNazione).ToString.Trim
+				Item.FatturaPA_DescrStatoTrasm = SqlReader.Item(TableField_FatturaPA_DescrStatoTrasm).ToString.Trim
+				Item.Cliente_FatturaPA_SiglaNazione = SqlReader.Item(TableField_Cliente_FatturaPA_SiglaNazione).ToString.Trim
+
+				Item.CodPVRitiro = SqlReader.Item(TableField_CodPVRitiro).ToString.Trim
+				Item.DescrPVRitiro = SqlReader.Item(TableField_DescrPVRitiro).ToString.Trim
+
 			End If
-
-			Item.DescrTipo = SqlReader.Item(TableField_DescrTipo).ToString()
-
-			Item.Cliente_SiglaNazione = SqlReader.Item(TableField_Cliente_SiglaNazione).ToString.Trim
-			Item.FatturaPA_DescrStatoTrasm = SqlReader.Item(TableField_FatturaPA_DescrStatoTrasm).ToString.Trim
-			Item.Cliente_FatturaPA_SiglaNazione = SqlReader.Item(TableField_Cliente_FatturaPA_SiglaNazione).ToString.Trim
-
-			Item.CodPVRitiro = SqlReader.Item(TableField_CodPVRitiro).ToString.Trim
-			Item.DescrPVRitiro = SqlReader.Item(TableField_DescrPVRitiro).ToString.Trim
-
-		End If
-
-		SqlReader.Close()
+		Finally
+			SqlReader.Close()
+		End Try
 
 		Return Item
 

@@ -223,62 +223,65 @@ Public Class FatturePA
         Dim DBRead As SqlClient.SqlDataReader = New MSSqlServer().ExecuteReader(SQL, _DBConn, CommandBehavior.SingleResult Or CommandBehavior.SingleRow, 360)
         Dim Item As New FatturaPA
         Item.SetDefault()
-        If DBRead.Read Then
-            Item.ID = DBRead(TableField_ID)
-            Item.CodStato = DBRead(TableField_CodStato)
-            Item.CodTipo = DBRead(TableField_CodTipo)
-            Item.Data = DBRead("Data")
-            Item.Numero = DBRead("Numero").ToString
-            Item.Divisa = DBRead("Divisa").ToString
-            Item.MaggiorazioneVal = DBRead(TableField_MaggiorazioneVal)
-            Item.MaggiorazionePerc = DBRead(TableField_MaggiorazionePerc)
-            Item.ScontoVal = DBRead(TableField_ScontoVal)
-            Item.ScontoPerc = DBRead(TableField_ScontoPerc).ToString
-            Item.ImportoTotale = DBRead(TableField_ImportoTotale)
-            Item.Arrotondamento = DBRead(TableField_Arrotondamento)
-            Item.Causale = DBRead("Causale").ToString
-            Item.FLArt73 = DBRead(TableField_FLArt73)
-            ' Dati trasmittente
-            Item.Trasmittente_IDPaese = DBRead(TableField_Trasmittente_IDPaese)
-            Item.Trasmittente_IDCodice = DBRead(TableField_Trasmittente_IDCodice).ToString
-            Item.Trasmittente_Telefono = DBRead(TableField_Trasmittente_Telefono).ToString
-            Item.Trasmittente_EMail = DBRead(TableField_Trasmittente_EMail).ToString
-            Item.ProgressivoInvio = DBRead(TableField_ProgressivoInvio).ToString
-            Item.Destinatario_Codice = DBRead(TableField_Destinatario_Codice).ToString
-            Item.Destinatario_IndirizzoPEC = DBRead(TableField_Destinatario_IndirizzoPEC).ToString
-            Item.IDFornitore = DBRead(TableField_IDFornitore)
-            ' Dati Cedente
-            Item.Cedente_IDPaese = DBRead(TableField_Cedente_IDPaese)
-            Item.Cedente_IDCodice = DBRead(TableField_Cedente_IDCodice).ToString
-            Item.Cedente_CodiceFiscale = DBRead(TableField_Cedente_CodiceFiscale).ToString
-            Item.Cedente_Denominazione = DBRead(TableField_Cedente_Denominazione).ToString
-            Item.Cedente_Nome = DBRead(TableField_Cedente_Nome).ToString
-            Item.Cedente_Cognome = DBRead(TableField_Cedente_Cognome).ToString
-            Item.Cedente_Titolo = DBRead(TableField_Cedente_Titolo).ToString
-            Item.Cedente_SedeIndirizzo = DBRead(TableField_Cedente_SedeIndirizzo).ToString
-            Item.Cedente_SedeCAP = DBRead(TableField_Cedente_SedeCAP).ToString
-            Item.Cedente_SedeComune = DBRead(TableField_Cedente_SedeComune).ToString
-            Item.Cedente_SedeProvincia = DBRead(TableField_Cedente_SedeProvincia).ToString
-            Item.Cedente_SedeIDNazione = DBRead(TableField_Cedente_SedeIDNazione)
-            Item.IDPV = DBRead(TableField_IDPV)
-            ' Dati Committente
-            Item.Committente_IDPaese = DBRead(TableField_Committente_IDPaese)
-            Item.Committente_IDCodice = DBRead(TableField_Committente_IDCodice).ToString
-            Item.Committente_CodiceFiscale = DBRead(TableField_Committente_CodiceFiscale).ToString
-            Item.Committente_Denominazione = DBRead(TableField_Committente_Denominazione).ToString
-            Item.Committente_Nome = DBRead(TableField_Committente_Nome).ToString
-            Item.Committente_Cognome = DBRead(TableField_Committente_Cognome).ToString
-            Item.Committente_Titolo = DBRead(TableField_Committente_Titolo).ToString
-            Item.Committente_SedeIndirizzo = DBRead(TableField_Committente_SedeIndirizzo).ToString
-            Item.Committente_SedeCAP = DBRead(TableField_Committente_SedeCAP).ToString
-            Item.Committente_SedeComune = DBRead(TableField_Committente_SedeComune).ToString
-            Item.Committente_SedeProvincia = DBRead(TableField_Committente_SedeProvincia).ToString
-            Item.Committente_SedeIDNazione = DBRead(TableField_Committente_SedeIDNazione)
-            ' Dati gestionali
-            Item.Nota = DBRead(TableField_Nota).ToString
-            Item.TimeStamp = DBRead(TableField_TimeStampCol)
-        End If
-        DBRead.Close()
+        Try
+            If DBRead.Read Then
+                Item.ID = DBRead(TableField_ID)
+                Item.CodStato = DBRead(TableField_CodStato)
+                Item.CodTipo = DBRead(TableField_CodTipo)
+                Item.Data = DBRead("Data")
+                Item.Numero = DBRead("Numero").ToString
+                Item.Divisa = DBRead("Divisa").ToString
+                Item.MaggiorazioneVal = DBRead(TableField_MaggiorazioneVal)
+                Item.MaggiorazionePerc = DBRead(TableField_MaggiorazionePerc)
+                Item.ScontoVal = DBRead(TableField_ScontoVal)
+                Item.ScontoPerc = DBRead(TableField_ScontoPerc).ToString
+                Item.ImportoTotale = DBRead(TableField_ImportoTotale)
+                Item.Arrotondamento = DBRead(TableField_Arrotondamento)
+                Item.Causale = DBRead("Causale").ToString
+                Item.FLArt73 = DBRead(TableField_FLArt73)
+                ' Dati trasmittente
+                Item.Trasmittente_IDPaese = DBRead(TableField_Trasmittente_IDPaese)
+                Item.Trasmittente_IDCodice = DBRead(TableField_Trasmittente_IDCodice).ToString
+                Item.Trasmittente_Telefono = DBRead(TableField_Trasmittente_Telefono).ToString
+                Item.Trasmittente_EMail = DBRead(TableField_Trasmittente_EMail).ToString
+                Item.ProgressivoInvio = DBRead(TableField_ProgressivoInvio).ToString
+                Item.Destinatario_Codice = DBRead(TableField_Destinatario_Codice).ToString
+                Item.Destinatario_IndirizzoPEC = DBRead(TableField_Destinatario_IndirizzoPEC).ToString
+                Item.IDFornitore = DBRead(TableField_IDFornitore)
+                ' Dati Cedente
+                Item.Cedente_IDPaese = DBRead(TableField_Cedente_IDPaese)
+                Item.Cedente_IDCodice = DBRead(TableField_Cedente_IDCodice).ToString
+                Item.Cedente_CodiceFiscale = DBRead(TableField_Cedente_CodiceFiscale).ToString
+                Item.Cedente_Denominazione = DBRead(TableField_Cedente_Denominazione).ToString
+                Item.Cedente_Nome = DBRead(TableField_Cedente_Nome).ToString
+                Item.Cedente_Cognome = DBRead(TableField_Cedente_Cognome).ToString
+                Item.Cedente_Titolo = DBRead(TableField_Cedente_Titolo).ToString
+                Item.Cedente_SedeIndirizzo = DBRead(TableField_Cedente_SedeIndirizzo).ToString
+                Item.Cedente_SedeCAP = DBRead(TableField_Cedente_SedeCAP).ToString
+                Item.Cedente_SedeComune = DBRead(TableField_Cedente_SedeComune).ToString
+                Item.Cedente_SedeProvincia = DBRead(TableField_Cedente_SedeProvincia).ToString
+                Item.Cedente_SedeIDNazione = DBRead(TableField_Cedente_SedeIDNazione)
+                Item.IDPV = DBRead(TableField_IDPV)
+                ' Dati Committente
+                Item.Committente_IDPaese = DBRead(TableField_Committente_IDPaese)
+                Item.Committente_IDCodice = DBRead(TableField_Committente_IDCodice).ToString
+                Item.Committente_CodiceFiscale = DBRead(TableField_Committente_CodiceFiscale).ToString
+                Item.Committente_Denominazione = DBRead(TableField_Committente_Denominazione).ToString
+                Item.Committente_Nome = DBRead(TableField_Committente_Nome).ToString
+                Item.Committente_Cognome = DBRead(TableField_Committente_Cognome).ToString
+                Item.Committente_Titolo = DBRead(TableField_Committente_Titolo).ToString
+                Item.Committente_SedeIndirizzo = DBRead(TableField_Committente_SedeIndirizzo).ToString
+                Item.Committente_SedeCAP = DBRead(TableField_Committente_SedeCAP).ToString
+                Item.Committente_SedeComune = DBRead(TableField_Committente_SedeComune).ToString
+                Item.Committente_SedeProvincia = DBRead(TableField_Committente_SedeProvincia).ToString
+                Item.Committente_SedeIDNazione = DBRead(TableField_Committente_SedeIDNazione)
+                ' Dati gestionali
+                Item.Nota = DBRead(TableField_Nota).ToString
+                Item.TimeStamp = DBRead(TableField_TimeStampCol)
+            End If
+        Finally
+            DBRead.Close()
+        End Try
         Return Item
     End Function
 

@@ -116,23 +116,26 @@ Public Class Inventari
 
         Item.SetDefault()
 
-        If dr.Read Then
-            Item.ID = CLng(dr(TableField_ID))
-            Item.IDPV = CInt(dr(TableField_IDPV))
-            Item.CodStato = CShort(dr(TableField_CodStato))
-            Item.CodTipo = CType(CInt(dr(TableField_CodTipo)), Tipo)
-            Item.Numero = CInt(dr("Numero"))
-            Item.Data = CDate(dr("Data"))
-            Item.IDUtenteAtt = CInt(dr(TableField_IDUtenteAtt))
-            Item.DataAtt = CDate(dr(TableField_DataAtt))
-            Item.Nota = dr(TableField_Nota).ToString
-            Item.TimeStamp = dr(TableField_TimeStampCol)
-            Item.CodPV = dr(TableField_CodPV).ToString
-            Item.DescrPV = dr(TableField_DescrPV).ToString
-            Item.NumArt = CInt(dr(TableField_NumArt))
-            Item.ValoreTotale = CDec(dr(TableField_ValoreTotale))
-        End If
-        dr.Close()
+        Try
+            If dr.Read Then
+                Item.ID = CLng(dr(TableField_ID))
+                Item.IDPV = CInt(dr(TableField_IDPV))
+                Item.CodStato = CShort(dr(TableField_CodStato))
+                Item.CodTipo = CType(CInt(dr(TableField_CodTipo)), Tipo)
+                Item.Numero = CInt(dr("Numero"))
+                Item.Data = CDate(dr("Data"))
+                Item.IDUtenteAtt = CInt(dr(TableField_IDUtenteAtt))
+                Item.DataAtt = CDate(dr(TableField_DataAtt))
+                Item.Nota = dr(TableField_Nota).ToString
+                Item.TimeStamp = dr(TableField_TimeStampCol)
+                Item.CodPV = dr(TableField_CodPV).ToString
+                Item.DescrPV = dr(TableField_DescrPV).ToString
+                Item.NumArt = CInt(dr(TableField_NumArt))
+                Item.ValoreTotale = CDec(dr(TableField_ValoreTotale))
+            End If
+        Finally
+            dr.Close()
+        End Try
 
         Return Item
 

@@ -58,16 +58,18 @@ Public Class ListeInventario
 
         Item.SetDefault()
 
-        If dr.Read Then
-            Item.ID = CLng(dr(TableField_ID))
-            Item.IDInventario = CLng(dr(TableField_IDInventario))
-            Item.Codice = dr(TableField_Codice).ToString
-            Item.Descrizione = dr(TableField_Descrizione).ToString
-            Item.Nota = dr(TableField_Nota).ToString
-            Item.TimeStamp = dr(TableField_TimeStampCol)
-        End If
-
-        dr.Close()
+        Try
+            If dr.Read Then
+                Item.ID = CLng(dr(TableField_ID))
+                Item.IDInventario = CLng(dr(TableField_IDInventario))
+                Item.Codice = dr(TableField_Codice).ToString
+                Item.Descrizione = dr(TableField_Descrizione).ToString
+                Item.Nota = dr(TableField_Nota).ToString
+                Item.TimeStamp = dr(TableField_TimeStampCol)
+            End If
+        Finally
+            dr.Close()
+        End Try
 
         Return Item
 

@@ -156,32 +156,34 @@ Public Class Scontrini
             Dim DBReader As SqlDataReader = .ExecuteReader(sSQL, _DBConn, CommandBehavior.SingleResult, 360)
             Item = New Scontrino
             Item.SetDefault()
-            If DBReader.Read Then
-                Item.ID = CInt(DBReader(TableField_ID))
-                Item.CodTipo = CShort(DBReader(TableField_CodTipo))
-                Item.CodStato = CInt(DBReader(TableField_CodStato))
-                Item.IDPV = CInt(DBReader(TableField_IDPV))
-                Item.IDRegCassa = CInt(DBReader(TableField_IDRegCassa))
-                Item.IDOperatoreRegCassa = CInt(DBReader(TableField_IDOperatoreRegCassa))
-                Item.CodTessera = DBReader(TableField_CodTessera).ToString
-                Item.CodClienteFatt = DBReader(TableField_CodClienteFatt).ToString()
-                Item.Inizio = CDate(DBReader("Inizio"))
-                Item.Fine = CDate(DBReader("Fine"))
-                Item.NumTransazione = CInt(DBReader(TableField_NumTransazione))
-                Item.NumFiscale = CInt(DBReader(TableField_NumFiscale))
-                Item.Totale = CDec(DBReader("Totale"))
-                Item.Resto = CDec(DBReader("Resto"))
-                Item.NumPezzi = CInt(DBReader(TableField_NumPezzi))
-                Item.Elaborato = CBool(DBReader(TableField_Elaborato))
-                Item.TimeStamp = DBReader(TableField_TimeStampCol)
+            Try
+                If DBReader.Read Then
+                    Item.ID = CInt(DBReader(TableField_ID))
+                    Item.CodTipo = CShort(DBReader(TableField_CodTipo))
+                    Item.CodStato = CInt(DBReader(TableField_CodStato))
+                    Item.IDPV = CInt(DBReader(TableField_IDPV))
+                    Item.IDRegCassa = CInt(DBReader(TableField_IDRegCassa))
+                    Item.IDOperatoreRegCassa = CInt(DBReader(TableField_IDOperatoreRegCassa))
+                    Item.CodTessera = DBReader(TableField_CodTessera).ToString
+                    Item.CodClienteFatt = DBReader(TableField_CodClienteFatt).ToString()
+                    Item.Inizio = CDate(DBReader("Inizio"))
+                    Item.Fine = CDate(DBReader("Fine"))
+                    Item.NumTransazione = CInt(DBReader(TableField_NumTransazione))
+                    Item.NumFiscale = CInt(DBReader(TableField_NumFiscale))
+                    Item.Totale = CDec(DBReader("Totale"))
+                    Item.Resto = CDec(DBReader("Resto"))
+                    Item.NumPezzi = CInt(DBReader(TableField_NumPezzi))
+                    Item.Elaborato = CBool(DBReader(TableField_Elaborato))
+                    Item.TimeStamp = DBReader(TableField_TimeStampCol)
 
-                Item.CodPV = DBReader(TableField_CodPV).ToString()
-                Item.CodRegCassa = DBReader(TableField_CodRegCassa).ToString()
-                Item.CodOperatoreRegCassa = DBReader(TableField_CodOperatoreRegCassa).ToString()
+                    Item.CodPV = DBReader(TableField_CodPV).ToString()
+                    Item.CodRegCassa = DBReader(TableField_CodRegCassa).ToString()
+                    Item.CodOperatoreRegCassa = DBReader(TableField_CodOperatoreRegCassa).ToString()
 
-            End If
-
-            DBReader.Close()
+                End If
+            Finally
+                DBReader.Close()
+            End Try
         End With
         Return Item
 

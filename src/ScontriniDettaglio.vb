@@ -162,31 +162,33 @@ Public Class ScontriniDettaglio : Implements IDisposable
         ' Inizializza la variabile di ritorno
         scdt.SetDefault()
 
-        If rec.Read Then
-            scdt.ID = rec(TableField_ID)
-            scdt.IDScontrino = rec(TableField_IDScontrino)
-            scdt.NumRiga = rec(TableField_NumRiga)
-            scdt.CodTipo = CType(rec(TableField_CodTipo), Tipo)
-            scdt.CodStato = rec(TableField_CodStato)
-            scdt.Codice = rec(TableField_Codice).ToString
-            scdt.Descrizione = rec(TableField_Descrizione).ToString
-            scdt.Importo = rec(TableField_Importo)
-            scdt.AliquotaIVA = rec(TableField_AliquotaIVA)
-            scdt.Quantita = rec(TableField_Quantita)
-            scdt.Peso = rec(TableField_Peso)
-            scdt.IDRepartoCassa = rec(TableField_IDRepartoCassa)
-            scdt.IDRepStatPV = CType(rec(TableField_IDRepStatPV), Long)
-            scdt.CodTipoInput = CType(rec(TableField_CodTipoInput), TipoInput)
-            scdt.CodTipoPrezzo = CType(rec(TableField_CodTipoPrezzo), TipoPrezzo)
-            scdt.CodTipoOfferta = CType(rec(TableField_CodTipoOfferta), OfferteDettaglio.Tipo)
-            scdt.IsOffertaFid = CType(rec(TableField_FLOffertaFid), Boolean)
-            scdt.Punti = CType(rec(TableField_Punti), Integer)
-            scdt.IDRaccoltaFid = CType(rec(TableField_IDRaccoltaFid), Integer)
-            scdt.FLFidelityImported = CType(rec(TableField_FLFidelityImported), Boolean)
-            scdt.TimeStamp = rec(TableField_TimeStampCol)
-        End If
-
-        rec.Close()
+        Try
+            If rec.Read Then
+                scdt.ID = rec(TableField_ID)
+                scdt.IDScontrino = rec(TableField_IDScontrino)
+                scdt.NumRiga = rec(TableField_NumRiga)
+                scdt.CodTipo = CType(rec(TableField_CodTipo), Tipo)
+                scdt.CodStato = rec(TableField_CodStato)
+                scdt.Codice = rec(TableField_Codice).ToString
+                scdt.Descrizione = rec(TableField_Descrizione).ToString
+                scdt.Importo = rec(TableField_Importo)
+                scdt.AliquotaIVA = rec(TableField_AliquotaIVA)
+                scdt.Quantita = rec(TableField_Quantita)
+                scdt.Peso = rec(TableField_Peso)
+                scdt.IDRepartoCassa = rec(TableField_IDRepartoCassa)
+                scdt.IDRepStatPV = CType(rec(TableField_IDRepStatPV), Long)
+                scdt.CodTipoInput = CType(rec(TableField_CodTipoInput), TipoInput)
+                scdt.CodTipoPrezzo = CType(rec(TableField_CodTipoPrezzo), TipoPrezzo)
+                scdt.CodTipoOfferta = CType(rec(TableField_CodTipoOfferta), OfferteDettaglio.Tipo)
+                scdt.IsOffertaFid = CType(rec(TableField_FLOffertaFid), Boolean)
+                scdt.Punti = CType(rec(TableField_Punti), Integer)
+                scdt.IDRaccoltaFid = CType(rec(TableField_IDRaccoltaFid), Integer)
+                scdt.FLFidelityImported = CType(rec(TableField_FLFidelityImported), Boolean)
+                scdt.TimeStamp = rec(TableField_TimeStampCol)
+            End If
+        Finally
+            rec.Close()
+        End Try
 
         Return scdt
     End Function
