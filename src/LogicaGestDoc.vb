@@ -349,10 +349,10 @@ Public Class LogicaGestDoc
 
             ' FoundRows is an array taken before the loop, so removing a row from the table inside
             ' the loop does not disturb the iteration.
-            For Each RowIsisArt As DataRow In FoundRows
+            For Each RowInfoArt As DataRow In FoundRows
 
-                DataUltimoAcq = CDate(RowIsisArt("DataUltimoAcqAssoluta"))
-                NumPezzi = CInt(RowIsisArt("NumPezzi"))
+                DataUltimoAcq = CDate(RowInfoArt("DataUltimoAcqAssoluta"))
+                NumPezzi = CInt(RowInfoArt("NumPezzi"))
 
                 IDUnitaMisuraAcq = CInt(R("IDUnitaMisuraAcq"))
 
@@ -419,8 +419,8 @@ Public Class LogicaGestDoc
                     CostoRiga = Math.Round(CostoRiga * NumPezzi, 3, MidpointRounding.AwayFromZero)
                 End If
 
-                PrezzoAcq = CDec(RowIsisArt("PrezzoAcq"))
-                PrezzoVend = CDec(RowIsisArt("PrezzoVend"))
+                PrezzoAcq = CDec(RowInfoArt("PrezzoAcq"))
+                PrezzoVend = CDec(RowInfoArt("PrezzoVend"))
 
                 ' Unless VisualizzaTuttiArt is set, an article that already has a sale price is
                 ' dropped in two cases: its cost has not changed, or its last purchase is later
@@ -430,7 +430,7 @@ Public Class LogicaGestDoc
 
                     If CostoArt = PrezzoAcq OrElse DataUltimoAcq > DataDoc Then
 
-                        dsInfo.Tables("Principale").Rows.Remove(RowIsisArt)
+                        dsInfo.Tables("Principale").Rows.Remove(RowInfoArt)
                         Continue For
 
                     End If
@@ -439,17 +439,17 @@ Public Class LogicaGestDoc
 
                 ' If the same IDArt is on several document rows, each one overwrites this info row
                 ' in NumRiga order, so the last row's values remain.
-                RowIsisArt("AliquotaIVA") = R("AliquotaIVA")
+                RowInfoArt("AliquotaIVA") = R("AliquotaIVA")
 
-                RowIsisArt("CodArtForn") = R("CodArtForn")
+                RowInfoArt("CodArtForn") = R("CodArtForn")
 
-                RowIsisArt("DescrArt") = R("Descrizione")
+                RowInfoArt("DescrArt") = R("Descrizione")
 
-                RowIsisArt("Ventilazioni") = Ventilazioni
+                RowInfoArt("Ventilazioni") = Ventilazioni
 
-                RowIsisArt("NewPrezzoAcq") = CostoArt
+                RowInfoArt("NewPrezzoAcq") = CostoArt
 
-                If RowIsisArt("CodTipo").ToString.Equals("1") Then
+                If RowInfoArt("CodTipo").ToString.Equals("1") Then
                     Dim Values() As Object = {CostoRiga.ToString(Globalization.CultureInfo.InvariantCulture),
                                               CDec(R("CostoAggVal")).ToString(Globalization.CultureInfo.InvariantCulture),
                                               CDec(R("CostoAggPerc")).ToString(Globalization.CultureInfo.InvariantCulture),
@@ -464,19 +464,19 @@ Public Class LogicaGestDoc
                     ' does not depend on the machine's locale. Fields are identified only by
                     ' position, so this order must stay in step with whatever splits the string.
                     ' Only info rows with CodTipo "1" get it.
-                    RowIsisArt("InfoPrezzoAcq") = String.Join("|", Values)
+                    RowInfoArt("InfoPrezzoAcq") = String.Join("|", Values)
                 Else
-                    RowIsisArt("InfoPrezzoAcq") = String.Empty
+                    RowInfoArt("InfoPrezzoAcq") = String.Empty
                 End If
 
                 ' With no previous purchase price the change is reported as 100%. Otherwise, e.g.
                 ' 2.000 rising to 2.100 gives 5.00.
                 If PrezzoAcq = 0D Then
-                    RowIsisArt("PercDeltaPrezzoAcq") = 100D
+                    RowInfoArt("PercDeltaPrezzoAcq") = 100D
                 Else
                     DeltaPerc = Math.Round((((CostoArt - PrezzoAcq) / PrezzoAcq) * 100D), 2,
                                            MidpointRounding.AwayFromZero)
-                    RowIsisArt("PercDeltaPrezzoAcq") = DeltaPerc
+                    RowInfoArt("PercDeltaPrezzoAcq") = DeltaPerc
                 End If
 
                 ' When recalculating, the sale price is the cost plus the stored markup
@@ -485,22 +485,22 @@ Public Class LogicaGestDoc
                 ' copies the stored tax-inclusive price.
                 If RicalcolaPrezziVendArt Then
 
-                    PercRicaricoNew = CDec(RowIsisArt("PercRicarico"))
+                    PercRicaricoNew = CDec(RowInfoArt("PercRicarico"))
                     AliquotaIVA = CDec(R("AliquotaIVA"))
 
                     PrezzoVendNew = MathFunctions.PiuPercentuale(CostoArt, PercRicaricoNew)
-                    RowIsisArt("PrezzoVend") = PrezzoVendNew
+                    RowInfoArt("PrezzoVend") = PrezzoVendNew
 
-                    RowIsisArt("PercMargine") = MathFunctions.CalcolaMargine(PrezzoVendNew, CostoArt)
+                    RowInfoArt("PercMargine") = MathFunctions.CalcolaMargine(PrezzoVendNew, CostoArt)
 
-                    RowIsisArt("PrezzoVendIvatoNew") = MathFunctions.PiuIVA(PrezzoVendNew, AliquotaIVA, 2)
+                    RowInfoArt("PrezzoVendIvatoNew") = MathFunctions.PiuIVA(PrezzoVendNew, AliquotaIVA, 2)
 
                     ' Alternative prices are child rows of the "Info-AlternativePrices" relation.
                     ' GetChildRows throws ArgumentException if the dataset lacks that relation.
                     If ManageAlternativePrices Then
 
                         ' Gestione Prezzi Alternativi
-                        FoundRows = RowIsisArt.GetChildRows("Info-AlternativePrices")
+                        FoundRows = RowInfoArt.GetChildRows("Info-AlternativePrices")
                         For Each rowPA As DataRow In FoundRows
 
                             rowPA("AliquotaIVA") = AliquotaIVA
@@ -519,19 +519,19 @@ Public Class LogicaGestDoc
                 Else
 
                     'Nota: PrezzoVendIvato = PrezzoVend + IVA via Trg
-                    PrezzoVend = CDec(RowIsisArt("PrezzoVend"))
-                    AliquotaIVA = CDec(RowIsisArt("AliquotaIVA"))
+                    PrezzoVend = CDec(RowInfoArt("PrezzoVend"))
+                    AliquotaIVA = CDec(RowInfoArt("AliquotaIVA"))
 
-                    RowIsisArt("PercRicarico") = MathFunctions.CalcolaRicarico(PrezzoVend, CostoArt)
+                    RowInfoArt("PercRicarico") = MathFunctions.CalcolaRicarico(PrezzoVend, CostoArt)
 
-                    RowIsisArt("PercMargine") = MathFunctions.CalcolaMargine(PrezzoVend, CostoArt)
+                    RowInfoArt("PercMargine") = MathFunctions.CalcolaMargine(PrezzoVend, CostoArt)
 
-                    RowIsisArt("PrezzoVendIvatoNew") = CDec(RowIsisArt("PrezzoVendIvato"))
+                    RowInfoArt("PrezzoVendIvatoNew") = CDec(RowInfoArt("PrezzoVendIvato"))
 
                     If ManageAlternativePrices Then
 
                         ' Gestione Prezzi Alternativi
-                        FoundRows = RowIsisArt.GetChildRows("Info-AlternativePrices")
+                        FoundRows = RowInfoArt.GetChildRows("Info-AlternativePrices")
                         For Each rowPA As DataRow In FoundRows
                             rowPA("AliquotaIVA") = AliquotaIVA
                             rowPA("NewPrezzoAcq") = CostoArt
@@ -1222,7 +1222,7 @@ Public Class LogicaGestDoc
         Dim St() As String = {}
         Dim Val As String
         Dim dsInfo As DataSet
-        Dim RowIsisArt As DataRow
+        Dim RowInfoArt As DataRow
         Dim CostoArt As Decimal
         Dim PrezzoAcq As Decimal
         Dim PercRicaricoNew As Decimal
@@ -1248,10 +1248,10 @@ Public Class LogicaGestDoc
 
         For Each R As DataRow In RigheDoc.Select("IDArt <> -1", "NumRiga")
 
-            For Each RowIsisArt In dsInfo.Tables("Principale").Select("IDArt = " & R("IDArt").ToString)
+            For Each RowInfoArt In dsInfo.Tables("Principale").Select("IDArt = " & R("IDArt").ToString)
 
-                DataUltimoAcq = CDate(RowIsisArt("DataUltimoAcqAssoluta"))
-                NumPezzi = CInt(RowIsisArt("NumPezzi"))
+                DataUltimoAcq = CDate(RowInfoArt("DataUltimoAcqAssoluta"))
+                NumPezzi = CInt(RowInfoArt("NumPezzi"))
 
                 CostoArt = CDec(R("CostoArt"))
 
@@ -1259,51 +1259,51 @@ Public Class LogicaGestDoc
                     CostoArt = Math.Round(CostoArt * NumPezzi, 3, MidpointRounding.AwayFromZero)
                 End If
 
-                PrezzoAcq = CDec(RowIsisArt("PrezzoAcq"))
-                PrezzoVend = CDec(RowIsisArt("PrezzoVend"))
+                PrezzoAcq = CDec(RowInfoArt("PrezzoAcq"))
+                PrezzoVend = CDec(RowInfoArt("PrezzoVend"))
 
                 If Not VisualizzaTuttiArt AndAlso Not PrezzoVend = 0 Then
 
                     If CostoArt = PrezzoAcq OrElse DataUltimoAcq > DataDoc Then
 
-                        dsInfo.Tables("Principale").Rows.Remove(RowIsisArt)
+                        dsInfo.Tables("Principale").Rows.Remove(RowInfoArt)
                         Continue For
 
                     End If
 
                 End If
 
-                RowIsisArt("AliquotaIVA") = R("AliquotaIVA")
+                RowInfoArt("AliquotaIVA") = R("AliquotaIVA")
 
-                RowIsisArt("CodArtForn") = String.Empty
+                RowInfoArt("CodArtForn") = String.Empty
 
-                RowIsisArt("DescrArt") = R("DescrArt")
+                RowInfoArt("DescrArt") = R("DescrArt")
 
-                RowIsisArt("NewPrezzoAcq") = CostoArt
+                RowInfoArt("NewPrezzoAcq") = CostoArt
 
                 If PrezzoAcq = 0D Then
-                    RowIsisArt("PercDeltaPrezzoAcq") = 100D
+                    RowInfoArt("PercDeltaPrezzoAcq") = 100D
                 Else
-                    RowIsisArt("PercDeltaPrezzoAcq") = Math.Round((((CostoArt - PrezzoAcq) / PrezzoAcq) * 100D), 2,
+                    RowInfoArt("PercDeltaPrezzoAcq") = Math.Round((((CostoArt - PrezzoAcq) / PrezzoAcq) * 100D), 2,
                                                                   MidpointRounding.AwayFromZero)
                 End If
 
                 If RicalcolaPrezziVendArt Then
 
-                    PercRicaricoNew = CDec(RowIsisArt("PercRicarico"))
+                    PercRicaricoNew = CDec(RowInfoArt("PercRicarico"))
                     AliquotaIVA = CDec(R("AliquotaIVA"))
 
                     PrezzoVend = MathFunctions.PiuPercentuale(CostoArt, PercRicaricoNew)
-                    RowIsisArt("PrezzoVend") = PrezzoVend
+                    RowInfoArt("PrezzoVend") = PrezzoVend
 
-                    RowIsisArt("PercMargine") = MathFunctions.CalcolaMargine(PrezzoVend, CostoArt)
+                    RowInfoArt("PercMargine") = MathFunctions.CalcolaMargine(PrezzoVend, CostoArt)
 
-                    RowIsisArt("PrezzoVendIvatoNew") = MathFunctions.PiuIVA(PrezzoVend, AliquotaIVA, 2)
+                    RowInfoArt("PrezzoVendIvatoNew") = MathFunctions.PiuIVA(PrezzoVend, AliquotaIVA, 2)
 
                     If ManageAlternativePrices Then
 
                         ' Gestione Prezzi Alternativi
-                        For Each rowPA As DataRow In RowIsisArt.GetChildRows("Info-AlternativePrices")
+                        For Each rowPA As DataRow In RowInfoArt.GetChildRows("Info-AlternativePrices")
 
                             rowPA("AliquotaIVA") = AliquotaIVA
                             rowPA("NewPrezzoAcq") = CostoArt
@@ -1322,13 +1322,13 @@ Public Class LogicaGestDoc
 
                     ' Alternative prices are recalculated only in the branch above; when the sale
                     ' price is kept, child rows are left untouched.
-                    PrezzoVend = CDec(RowIsisArt("PrezzoVend"))
+                    PrezzoVend = CDec(RowInfoArt("PrezzoVend"))
 
-                    RowIsisArt("PercRicarico") = MathFunctions.CalcolaRicarico(PrezzoVend, CostoArt)
+                    RowInfoArt("PercRicarico") = MathFunctions.CalcolaRicarico(PrezzoVend, CostoArt)
 
-                    RowIsisArt("PercMargine") = MathFunctions.CalcolaMargine(PrezzoVend, CostoArt)
+                    RowInfoArt("PercMargine") = MathFunctions.CalcolaMargine(PrezzoVend, CostoArt)
 
-                    RowIsisArt("PrezzoVendIvatoNew") = CDec(RowIsisArt("PrezzoVendIvato"))
+                    RowInfoArt("PrezzoVendIvatoNew") = CDec(RowInfoArt("PrezzoVendIvato"))
 
                 End If
 
