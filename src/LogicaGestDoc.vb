@@ -275,7 +275,7 @@ Public Class LogicaGestDoc
 
         Dim dtUnitaMisura As DataTable
 
-        Dim St() As String
+        Dim IDArts() As String
         Dim item As String
         Dim exp As String
 
@@ -314,20 +314,20 @@ Public Class LogicaGestDoc
         ' Distinct IDArt values as strings, in order of first appearance; rows with IDArt -1 are
         ' left out, and a repeated article is requested once.
         item = "IDArt"
-        St = {}
+        IDArts = {}
         exp = item & " <> -1"
         For Each R As DataRow In RigheDoc.Select(exp, "NumRiga")
             Val = R(item)
-            If Array.IndexOf(St, Val.ToString) = -1 Then
-                ReDim Preserve St(St.GetUpperBound(0) + 1)
-                St(St.GetUpperBound(0)) = Val.ToString
+            If Array.IndexOf(IDArts, Val.ToString) = -1 Then
+                ReDim Preserve IDArts(IDArts.GetUpperBound(0) + 1)
+                IDArts(IDArts.GetUpperBound(0)) = Val.ToString
             End If
         Next
 
         Using clsArtPrezziVendCluster As New ArtPrezziVendCluster(Me._DBParams)
 
             dsInfo = clsArtPrezziVendCluster.GetInfoGestionePrzVendArtDoc(IDClusterPrezzi,
-                                                                          St, ManageAlternativePrices)
+                                                                          IDArts, ManageAlternativePrices)
 
         End Using
 
@@ -1219,7 +1219,7 @@ Public Class LogicaGestDoc
                                                   ByVal VisualizzaTuttiArt As Boolean,
                                                   ByVal ManageAlternativePrices As Boolean) As DataSet
 
-        Dim St() As String = {}
+        Dim IDArts() As String = {}
         Dim Val As String
         Dim dsInfo As DataSet
         Dim RowInfoArt As DataRow
@@ -1233,16 +1233,16 @@ Public Class LogicaGestDoc
 
         For Each R As DataRow In RigheDoc.Select("IDArt <> -1", "NumRiga")
             Val = R("IDArt").ToString
-            If Array.IndexOf(St, Val) = -1 Then
-                ReDim Preserve St(St.GetUpperBound(0) + 1)
-                St(St.GetUpperBound(0)) = Val
+            If Array.IndexOf(IDArts, Val) = -1 Then
+                ReDim Preserve IDArts(IDArts.GetUpperBound(0) + 1)
+                IDArts(IDArts.GetUpperBound(0)) = Val
             End If
         Next
 
         Using clsArtPrezziVendCluster As New ArtPrezziVendCluster(Me._DBParams)
 
             dsInfo = clsArtPrezziVendCluster.GetInfoGestionePrzVendArtDoc(IDClusterPrezzi,
-                                                                          St, ManageAlternativePrices)
+                                                                          IDArts, ManageAlternativePrices)
 
         End Using
 
