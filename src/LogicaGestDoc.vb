@@ -293,7 +293,7 @@ Public Class LogicaGestDoc
         Dim CostiScontiSullaMerce As Decimal
         Dim CostiScontiSullaSpeseExtra As Decimal
         Dim Ventilazioni As Decimal
-        Dim NewPrezzoAcqUnitimb As Decimal
+        Dim PezziCartone As Decimal
         Dim DataUltimoAcq As Date
         Dim NumPezzi As Integer
         Dim PercTotFatturato As Decimal
@@ -402,12 +402,12 @@ Public Class LogicaGestDoc
                     ' turns them into per-piece values; e.g. 12.000 per carton of 6 gives 2.000.
                     ' Rows.Find needs IDUnitaMisura as the table's primary key, and the row's unit
                     ' must be present. A PezziCartone of zero throws DivideByZeroException.
-                    NewPrezzoAcqUnitimb = CDec(R("PezziCartone"))
-                    CostoArt = CostoArt / NewPrezzoAcqUnitimb
+                    PezziCartone = CDec(R("PezziCartone"))
+                    CostoArt = CostoArt / PezziCartone
                     CostoArt = Math.Round(CostoArt, 3, MidpointRounding.AwayFromZero)
-                    CostoRiga = CostoRiga / NewPrezzoAcqUnitimb
+                    CostoRiga = CostoRiga / PezziCartone
                     CostoRiga = Math.Round(CostoRiga, 3, MidpointRounding.AwayFromZero)
-                    Ventilazioni = Ventilazioni / NewPrezzoAcqUnitimb
+                    Ventilazioni = Ventilazioni / PezziCartone
                     Ventilazioni = Math.Round(Ventilazioni, 3, MidpointRounding.AwayFromZero)
 
                 End If
