@@ -662,10 +662,10 @@ Public Class LogicaGestDoc
                         RigaVend.IDArt = articolo.ID
                         RigaVend.IDLotto = CLng(RigaAcq("IDLotto"))
                         RigaVend.Descrizione = RigaAcq("Descrizione").ToString
-                        Dim TPAL As AliquoteIVA.AliquotaIVA = ClsAliquoteIVA.GetItem(articolo.IDAliquotaIVA)
-                        RigaVend.CodAliquotaIVA = TPAL.Codice
-                        RigaVend.AliquotaIVA = TPAL.Aliquota
-                        TPAL = Nothing
+                        Dim tpAliquotaIVA As AliquoteIVA.AliquotaIVA = ClsAliquoteIVA.GetItem(articolo.IDAliquotaIVA)
+                        RigaVend.CodAliquotaIVA = tpAliquotaIVA.Codice
+                        RigaVend.AliquotaIVA = tpAliquotaIVA.Aliquota
+                        tpAliquotaIVA = Nothing
 
                         ' Price list 1 is the base price. Lists 2 to 5 fall back to the base price
                         ' when they are zero. Any other CodPrezzo leaves Prezzo at its SetDefault
