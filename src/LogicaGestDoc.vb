@@ -44,7 +44,7 @@ Public Class LogicaGestDoc
         Dim ValoreCostoAggScontoArt As Decimal
         Dim ImponibileRiga As Decimal
         Dim ImportoRiga As Decimal
-        Dim ImpostaRiga As Decimal
+        Dim ImportoRigaIvato As Decimal
         Dim AliquotaIVA As Decimal
 
         Dim expr As String
@@ -84,13 +84,13 @@ Public Class LogicaGestDoc
                             End If
 
                             ImponibileRiga = ImportoRiga + ValoreCostoAggScontoArt
-                            ImpostaRiga = MathFunctions.PiuIVA(ImponibileRiga, AliquotaIVA, 2)
-                            Imposta += ImpostaRiga - ImponibileRiga
+                            ImportoRigaIvato = MathFunctions.PiuIVA(ImponibileRiga, AliquotaIVA, 2)
+                            Imposta += ImportoRigaIvato - ImponibileRiga
 
                         Case DocAcqRighe.TipoOmaggio.OmaggioRivalsaIVA
 
-                            ImpostaRiga = MathFunctions.PiuIVA(ImportoRiga, AliquotaIVA, 2)
-                            Imposta += ImpostaRiga - ImportoRiga
+                            ImportoRigaIvato = MathFunctions.PiuIVA(ImportoRiga, AliquotaIVA, 2)
+                            Imposta += ImportoRigaIvato - ImportoRiga
 
                     End Select
 
