@@ -891,13 +891,13 @@ Public Class LogicaGestDoc
                                             ByVal ValoreSpeseTrasp As Decimal,
                                             ByVal AliquotaIVASpeseTrasp As Decimal) As Decimal
 
-        Dim IvaSpeseTrasp As Decimal = ValoreSpeseTrasp - MathFunctions.MenoIVA(ValoreSpeseTrasp, AliquotaIVASpeseTrasp, 0)
+        Dim Imposta As Decimal = ValoreSpeseTrasp - MathFunctions.MenoIVA(ValoreSpeseTrasp, AliquotaIVASpeseTrasp, 0)
 
         Dim PercTotFatturato As Decimal
         Dim ValoreCostoAggScontoArt As Decimal
         Dim ImportoRigaNetto As Decimal
         Dim AliquotaIVA As Decimal
-        Dim ImportoIva As Decimal
+        Dim ImportoNetto As Decimal
 
         Dim array() As String = {DocVendRighe.Tipo.Articolo.ToString("D"),
                                  DocVendRighe.Tipo.Valorizzata.ToString("D")}
@@ -939,13 +939,13 @@ Public Class LogicaGestDoc
                         If CBool(riga.Item("UnitaMisuraFLImballo")) Then
                             QtaArticolo *= CInt(riga.Item("PezziImballo"))
                         End If
-                        ImportoIva = MathFunctions.MenoIVA(ImportoRigaNetto / QtaArticolo, AliquotaIVA, 0) * QtaArticolo
+                        ImportoNetto = MathFunctions.MenoIVA(ImportoRigaNetto / QtaArticolo, AliquotaIVA, 0) * QtaArticolo
                     Else
                         QtaMisura = CDec(riga("QtaMisura"))
-                        ImportoIva = MathFunctions.MenoIVA(ImportoRigaNetto / QtaMisura, AliquotaIVA, 0) * QtaMisura
+                        ImportoNetto = MathFunctions.MenoIVA(ImportoRigaNetto / QtaMisura, AliquotaIVA, 0) * QtaMisura
                     End If
 
-                    IvaSpeseTrasp += ImportoRigaNetto - ImportoIva
+                    Imposta += ImportoRigaNetto - ImportoNetto
 
                 End If
 
@@ -953,7 +953,7 @@ Public Class LogicaGestDoc
 
         Next
 
-        Return IvaSpeseTrasp
+        Return Imposta
 
     End Function
 
