@@ -234,11 +234,11 @@ Public Class LogicaGestDoc
 
         ' Like the other totals, this count covers only the rows of IDDocAcqTestata when it is given.
         ' CInt rounds a fractional sum half to even.
-        Dim expr As Object = RigheDoc.Compute("SUM(Quantita)", "CodTipo = 1" & If(IDDocAcqTestata.Equals(-1), "", " AND IDDocAcqTestata = " & IDDocAcqTestata))
-        If expr Is Nothing OrElse IsDBNull(expr) Then
+        Dim SommaQuantita As Object = RigheDoc.Compute("SUM(Quantita)", "CodTipo = 1" & If(IDDocAcqTestata.Equals(-1), "", " AND IDDocAcqTestata = " & IDDocAcqTestata))
+        If SommaQuantita Is Nothing OrElse IsDBNull(SommaQuantita) Then
             Quantita = 0
         Else
-            Quantita = CInt(expr)
+            Quantita = CInt(SommaQuantita)
         End If
 
         _dtDocAcqTotali.Rows.Find(0).Item("Valore") = Quantita                  'Num Articoli
@@ -1180,11 +1180,11 @@ Public Class LogicaGestDoc
                                                SpeseTrasp,
                                                AliquotaIVASpeseTrasp)
 
-        Dim expr As Object = RigheDoc.Compute("SUM(Quantita)", "CodTipo = 1")
-        If expr Is Nothing OrElse IsDBNull(expr) Then
+        Dim SommaQuantita As Object = RigheDoc.Compute("SUM(Quantita)", "CodTipo = 1")
+        If SommaQuantita Is Nothing OrElse IsDBNull(SommaQuantita) Then
             Quantita = 0
         Else
-            Quantita = CInt(expr)
+            Quantita = CInt(SommaQuantita)
         End If
 
         _dtDocVendTotali.Rows.Find(0).Item("Valore") = Quantita
