@@ -1684,7 +1684,7 @@ Public Class LogicaGestDoc
         Dim dtFornitori As DataTable
         Dim dtRigheOrdine As DataTable
         Dim dtListiniArtInOrdine As DataTable
-        Dim StrArr() As String = {}
+        Dim IDFornitori() As String = {}
 
         Log.WriteLog(Log.LevelType.Debug,
                      Log.LoggerType.TPDocumenti,
@@ -1695,7 +1695,7 @@ Public Class LogicaGestDoc
         Using cls As New TPAnag.FornitorePuntiVendita(Me._DBParams)
 
             ' Suppliers with CodPrioritaForn 0 are left out. Ordering by priority puts the
-            ' supplier IDs in StrArr in priority order.
+            ' supplier IDs in IDFornitori in priority order.
             Filter = "IDPV = " & IDPV & " AND CodPrioritaForn <> 0"
             OrderBy = "CodPrioritaForn"
 
@@ -1703,8 +1703,8 @@ Public Class LogicaGestDoc
             dtFornitori.TableName = "Fornitore_PuntoVendita"
 
             For Each rw As DataRow In dtFornitori.Rows
-                ReDim Preserve StrArr(StrArr.GetUpperBound(0) + 1)
-                StrArr(StrArr.GetUpperBound(0)) = rw("IDFornitore").ToString
+                ReDim Preserve IDFornitori(IDFornitori.GetUpperBound(0) + 1)
+                IDFornitori(IDFornitori.GetUpperBound(0)) = rw("IDFornitore").ToString
             Next
 
         End Using
@@ -1731,9 +1731,9 @@ Public Class LogicaGestDoc
                      Nothing,
                      Nothing)
 
-        ' When the point of sale has no priority supplier, StrArr is empty and is sent as an empty
+        ' When the point of sale has no priority supplier, IDFornitori is empty and is sent as an empty
         ' string.
-        dtListiniArtInOrdine = OrdineMF_GetValidSalesPriceList(IDDocAcqTestata, StrArr)
+        dtListiniArtInOrdine = OrdineMF_GetValidSalesPriceList(IDDocAcqTestata, IDFornitori)
         dtListiniArtInOrdine.TableName = "Fornitore_Articoli_PrezziListino"
 
         Log.WriteLog(Log.LevelType.Debug,
