@@ -781,7 +781,7 @@ Public Class LogicaGestDoc
             RigaDoc = RigheDoc.Rows(r)
 
             'Prendo le righe di tipo articolo no omaggio
-            If CShort(RigaDoc.Item("CodTipo")) <> 3 AndAlso CShort(RigaDoc.Item("CodOmaggio")) = 0 Then
+            If CShort(RigaDoc.Item("CodTipo")) <> DocVendRighe.Tipo.Nota AndAlso CShort(RigaDoc.Item("CodOmaggio")) = DocVendRighe.TipoOmaggio.Nessuno Then
 
                 AliquotaIVA = CDec(RigaDoc.Item("AliquotaIVA"))
                 Exp = "Aliquota = " & AliquotaIVA.ToString(Globalization.CultureInfo.InvariantCulture) &
@@ -934,7 +934,7 @@ Public Class LogicaGestDoc
                     ImportoRigaNetto += ValoreCostoAggScontoArt
 
                     'Considero Quantità se articolo oppure QtaMisura se Valorizzata
-                    If CShort(riga.Item("CodTipoVendArt")) = 1 Then
+                    If CShort(riga.Item("CodTipoVendArt")) = TPAnag.Articoli.Articoli.TipoVendArt.Riga Then
                         QtaArticolo = CInt(riga.Item("Quantita"))
                         If CBool(riga.Item("UnitaMisuraFLImballo")) Then
                             QtaArticolo *= CInt(riga.Item("PezziImballo"))
