@@ -217,13 +217,13 @@ Public Class DocVendRighe
         Dim Res As Object = Db.ExecuteScalar(strSQL, _DBConn)
         ' -1 is returned when the query gives no value. This is the same marker SetDefault
         ' uses for an unset NumRiga.
-        Dim d As Integer = -1
+        Dim NumRiga As Integer = -1
 
         If Res IsNot Nothing Then
-            d = CType(Res, Integer)
+            NumRiga = CType(Res, Integer)
         End If
 
-        Return d
+        Return NumRiga
     End Function
 
 
