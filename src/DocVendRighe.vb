@@ -82,7 +82,7 @@ Public Class DocVendRighe
             TimeStamp = Nothing
             '-- Other properties ----------------------
             CodArt = String.Empty
-            CodTipoVendArt = 1
+            CodTipoVendArt = Articoli.TipoVendArt.Riga
             Lotto = String.Empty
             CodTipoLotto = ArticoloStoricoLotti.Tipo.Nessuno
             DataLotto = #1/1/1900#
