@@ -820,7 +820,7 @@ Public Class DocVendTestate
 					' Se è un documento di Vendita "Derivato" in quanto Trasferito, allora recupero l'ID al documento di Trasferimento
 					' togliendo la costante e allo stesso tempo eseguo la Conversion da Long a String
 					ReDim Preserve IDsDocTrasfMerciTestataToUpdate(IDsDocTrasfMerciTestataToUpdate.GetUpperBound(0) + 1)
-					IDsDocTrasfMerciTestataToUpdate(IDsDocTrasfMerciTestataToUpdate.GetUpperBound(0)) = CLng(IDDocVendRif - 999000000000000000).ToString
+					IDsDocTrasfMerciTestataToUpdate(IDsDocTrasfMerciTestataToUpdate.GetUpperBound(0)) = (IDDocVendRif - 999000000000000000).ToString
 				End If
 			Next
 
