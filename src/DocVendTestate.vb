@@ -894,9 +894,7 @@ Public Class DocVendTestate
 
 		Dim MSSqlSrv As New MSSqlServer
 
-		Dim Obj As Object = MSSqlSrv.ExecuteScalar(strSQL, _DBConn)
-
-		Return CType(Obj, Integer)
+		Return CType(MSSqlSrv.ExecuteScalar(strSQL, _DBConn), Integer)
 
 	End Function
 
