@@ -65,8 +65,8 @@ Public Class DocAcqTestate
     Public Sub New(DBParams As DBParameters)
         _DBParams = DBParams
 
-        Dim SQLConnection As New MSSqlServer
-        _DBConn = SQLConnection.OpenDBConn(DBParams, 400, 120)
+        Dim MSSqlSrv As New MSSqlServer
+        _DBConn = MSSqlSrv.OpenDBConn(DBParams, 400, 120)
 
     End Sub
 
@@ -639,8 +639,8 @@ Public Class DocAcqTestate
         Item.SpeseTrasportoVal = ItemRow(TableField_SpeseTrasportoVal)
         Item.SpeseTrasportoIVA = ItemRow(TableField_SpeseTrasportoIVA)
 
-        Using LogicaGestDoc As New LogicaGestDoc(_DBParams)
-            Dim DtTotali As DataTable = LogicaGestDoc.DocAcq_ComputeTotali(Righe, Item.SubTotCostoAggPerc, Item.SubTotCostoAggVal,
+        Using objLogicaGestDoc As New LogicaGestDoc(_DBParams)
+            Dim DtTotali As DataTable = objLogicaGestDoc.DocAcq_ComputeTotali(Righe, Item.SubTotCostoAggPerc, Item.SubTotCostoAggVal,
                                                                           Item.SubTotScontoPerc, Item.SubTotScontoVal,
                                                                           Item.SpeseTrasportoPerc, Item.SpeseTrasportoVal, Item.SpeseTrasportoIVA,
                                                                           ItemRow(TableField_ID))
