@@ -271,8 +271,7 @@ Public Class DocAcqTestate
 
         Dim objTool As New TPCommonDB.MSSqlServer()
 
-        Dim Numero As String = objTool.ExecuteScalar(SQLStatement, _DBConn).ToString
-        Return Numero
+        Return objTool.ExecuteScalar(SQLStatement, _DBConn).ToString
     End Function
 
     'Esegue il check IsDocRif nella tab DocAcqTestata
@@ -560,7 +559,7 @@ Public Class DocAcqTestate
     Public Function CheckItem(ByRef Item As DocAcqTestata, Optional NumDocObbligatorio As Boolean = True) As CheckItemResult
 
         '1.Controllo OBBLIGATORIETA DEI CAMPI
-        If Item.CodTipo = 0 Then Return CheckItemResult.TipoObbligatorio
+        If Item.CodTipo = Tipo.Nessuno Then Return CheckItemResult.TipoObbligatorio
         'Numero obbligatorio tranne caso scarti e rotture e correzione. In questi casi il numero viene messo a "-1"
         If NumDocObbligatorio AndAlso String.IsNullOrWhiteSpace(Item.Numero) Then Return CheckItemResult.NumeroObbligatorio
         If Item.Data = New Date(1900, 1, 1) Then Return CheckItemResult.DataObbligatoria
