@@ -348,15 +348,15 @@ Public Class DocAcqRighe
     End Function
 
     Public Sub AddItems(ByVal IDDocAcqTestata As Long, ByVal Items As DataTable)
-        For Each Item As DataRow In Items.Rows
+        For Each ItemRow As DataRow In Items.Rows
             ' This writes the header ID into the caller's DataRow before converting it, so rows
             ' taken from another document are saved under this header. The caller's table is
             ' changed as a result.
-            Item(TableField_IDDocAcqTestata) = IDDocAcqTestata
-            Dim docAcqRiga As DocAcqRighe.DocAcqRiga = DataRow2Item(Item)
+            ItemRow(TableField_IDDocAcqTestata) = IDDocAcqTestata
+            Dim Item As DocAcqRighe.DocAcqRiga = DataRow2Item(ItemRow)
             ' Rows are inserted one call at a time, and this method opens no transaction of its
             ' own.
-            AddItem(docAcqRiga)
+            AddItem(Item)
         Next
     End Sub
 
