@@ -445,7 +445,7 @@ Public Class DocAcqRighe
                                     Item.IDDocAcqTestataRif,
                                     Item.NumRigaRif,
                                     Nothing}
-        Dim sqlReturnValue As Object = (New MSSqlServer).ExecStoredProcedure(SPParams, _DBConn, ReturnValueType.None, 360)
+        Call New MSSqlServer().ExecStoredProcedure(SPParams, _DBConn, ReturnValueType.None, 360)
         Log.WriteLog(Log.LevelType.Audit, Log.LoggerType.FileLog, $"Save riga DocAcq IDDocAcqTestata:{Item.IDDocAcqTestata} NumRiga:{Item.NumRiga} IDArt:{Item.IDArt} Quantita:{Item.Quantita} QtaMisura:{Item.QtaMisura:#,##0.000} CostoNettoSconti:{Item.CostoNettoSconti:#,##0.000}", Nothing, Nothing)
         ' Item is ByRef so that the caller keeps the new row version, which UpdItem and DelItem
         ' send back later.
@@ -540,7 +540,7 @@ Public Class DocAcqRighe
                                     Item.NumRigaRif,
                                     Item.TimeStamp,
                                     Nothing}
-        Dim sqlReturnValue As Object = (New MSSqlServer).ExecStoredProcedure(SPParams, _DBConn, ReturnValueType.None, 360)
+        Call New MSSqlServer().ExecStoredProcedure(SPParams, _DBConn, ReturnValueType.None, 360)
         Log.WriteLog(Log.LevelType.Audit, Log.LoggerType.FileLog, $"Save riga DocAcq IDDocAcqTestata:{Item.IDDocAcqTestata} NumRiga:{Item.NumRiga} IDArt:{Item.IDArt} Quantita:{Item.Quantita} QtaMisura:{Item.QtaMisura:#,##0.000} CostoNettoSconti:{Item.CostoNettoSconti:#,##0.000}", Nothing, Nothing)
         ' The version is refreshed so that a second UpdItem on the same struct sends the current
         ' version.
@@ -563,7 +563,7 @@ Public Class DocAcqRighe
                                     Item.NumRiga,
                                     Item.TimeStamp}
 
-        Dim SPReturnValue As Object = (New MSSqlServer).ExecStoredProcedure(SPParams, _DBConn, ReturnValueType.None, 360)
+        Call New MSSqlServer().ExecStoredProcedure(SPParams, _DBConn, ReturnValueType.None, 360)
         Log.WriteLog(Log.LevelType.Audit, Log.LoggerType.FileLog, $"Delete riga DocAcq Num:{Item.NumRiga} DocAcq ID:{Item.IDDocAcqTestata}", Nothing, Nothing)
 
     End Sub
