@@ -315,7 +315,7 @@ Public Class DocAcqRighe
             IDProduttore = -1
 
             Lotto = String.Empty
-            CodTipoLotto = 0
+            CodTipoLotto = ArticoloStoricoLotti.Tipo.Nessuno
             ConservazioneATM = False
             ' This date stands for an empty date. DateTime.MinValue would not fit SQL Server
             ' datetime, whose range starts in 1753.
