@@ -373,48 +373,48 @@ Public Class DocRifatRighe
     Public Function GetItem(ByVal IDDocRifatTestata As Long, ByVal NumRiga As Integer) As DocRifatRighe.DocRifatRiga
         Dim SQLQuery As String = String.Format("SELECT * FROM {0} WHERE IDDocRifatTestata = {1} AND NumRiga = {2}",
                                                TableName, IDDocRifatTestata, NumRiga)
-        Dim SQLDataReader As SqlClient.SqlDataReader
+        Dim dr As SqlClient.SqlDataReader
 
         Dim MSSQLServer As New TPCommonDB.MSSqlServer
-        SQLDataReader = MSSQLServer.ExecuteReader(SQLQuery, Me._DBConn, CommandBehavior.SingleResult, 360)
+        dr = MSSQLServer.ExecuteReader(SQLQuery, Me._DBConn, CommandBehavior.SingleResult, 360)
 
-        Dim rUnit As New DocRifatRighe.DocRifatRiga
-        rUnit.SetDefault()
+        Dim Item As New DocRifatRighe.DocRifatRiga
+        Item.SetDefault()
 
         ' Only the first row is read.
         Try
-            If SQLDataReader.Read Then
-                rUnit.IDDocRifatTestata = CType(SQLDataReader(TableField_IDDocRifatTestata), Long)
-                rUnit.NumRiga = CType(SQLDataReader(TableField_NumRiga), Integer)
-                rUnit.CodTipo = CType(SQLDataReader(TableField_CodTipo), DocRifatRighe.Tipo)
-                rUnit.IDArt = CType(SQLDataReader(TableField_IDArt), Integer)
-                rUnit.Descrizione = SQLDataReader("Descrizione").ToString
-                rUnit.IDUnitaMisura = CType(SQLDataReader(TableField_IDUnitaMisura), Integer)
-                rUnit.CodAliquotaIVA = SQLDataReader(TableField_CodAliquotaIVA).ToString
-                rUnit.AliquotaIVA = CType(SQLDataReader(TableField_AliquotaIVA), Decimal)
-                rUnit.Prezzo = CType(SQLDataReader("Prezzo"), Decimal)
-                rUnit.ScontoVal = CType(SQLDataReader(TableField_ScontoVal), Decimal)
-                rUnit.ScontoPerc = SQLDataReader(TableField_ScontoPerc).ToString
-                rUnit.CostoAggVal = CType(SQLDataReader(TableField_CostoAggVal), Decimal)
-                rUnit.CostoAggPerc = CType(SQLDataReader(TableField_CostoAggPerc), Decimal)
-                rUnit.PrezzoNetto = CType(SQLDataReader(TableField_PrezzoNetto), Decimal)
-                rUnit.Quantita = CType(SQLDataReader(TableField_Quantita), Decimal)
-                rUnit.QtaMisura = CType(SQLDataReader(TableField_QtaMisura), Decimal)
-                rUnit.Imponibile = CType(SQLDataReader("Imponibile"), Decimal)
-                rUnit.Imposta = CType(SQLDataReader("Imposta"), Decimal)
-                rUnit.IDDocRifatTestataRif = CType(SQLDataReader(TableField_IDDocRifatTestataRif), Long)
-                rUnit.NumRigaRif = CType(SQLDataReader(TableField_NumRigaRif), Integer)
-                rUnit.Nota = SQLDataReader("Nota").ToString
-                rUnit.TipoOmaggio = CType(SQLDataReader(TableField_CodOmaggio), DocRifatRighe.TipoOmaggio)
-                rUnit.TimeStamp = SQLDataReader(TableField_TimeStampCol)
+            If dr.Read Then
+                Item.IDDocRifatTestata = CType(dr(TableField_IDDocRifatTestata), Long)
+                Item.NumRiga = CType(dr(TableField_NumRiga), Integer)
+                Item.CodTipo = CType(dr(TableField_CodTipo), DocRifatRighe.Tipo)
+                Item.IDArt = CType(dr(TableField_IDArt), Integer)
+                Item.Descrizione = dr("Descrizione").ToString
+                Item.IDUnitaMisura = CType(dr(TableField_IDUnitaMisura), Integer)
+                Item.CodAliquotaIVA = dr(TableField_CodAliquotaIVA).ToString
+                Item.AliquotaIVA = CType(dr(TableField_AliquotaIVA), Decimal)
+                Item.Prezzo = CType(dr("Prezzo"), Decimal)
+                Item.ScontoVal = CType(dr(TableField_ScontoVal), Decimal)
+                Item.ScontoPerc = dr(TableField_ScontoPerc).ToString
+                Item.CostoAggVal = CType(dr(TableField_CostoAggVal), Decimal)
+                Item.CostoAggPerc = CType(dr(TableField_CostoAggPerc), Decimal)
+                Item.PrezzoNetto = CType(dr(TableField_PrezzoNetto), Decimal)
+                Item.Quantita = CType(dr(TableField_Quantita), Decimal)
+                Item.QtaMisura = CType(dr(TableField_QtaMisura), Decimal)
+                Item.Imponibile = CType(dr("Imponibile"), Decimal)
+                Item.Imposta = CType(dr("Imposta"), Decimal)
+                Item.IDDocRifatTestataRif = CType(dr(TableField_IDDocRifatTestataRif), Long)
+                Item.NumRigaRif = CType(dr(TableField_NumRigaRif), Integer)
+                Item.Nota = dr("Nota").ToString
+                Item.TipoOmaggio = CType(dr(TableField_CodOmaggio), DocRifatRighe.TipoOmaggio)
+                Item.TimeStamp = dr(TableField_TimeStampCol)
             End If
 
             ' The reader is closed so the connection shared by this instance can run its next
             ' command.
         Finally
-            SQLDataReader.Close()
+            dr.Close()
         End Try
-        Return rUnit
+        Return Item
     End Function
 
     ''' <summary>
