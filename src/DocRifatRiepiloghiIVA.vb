@@ -67,8 +67,8 @@ Public Class DocRifatRiepiloghiIVA
             .ParametersValue = {Item.IDDocRifatTestata, Item.IDAliquotaIVA, Item.Imponibile, Item.Imposta, Nothing}
         End With
 
-        Dim MSSQLServer As New TPCommonDB.MSSqlServer
-        MSSQLServer.ExecStoredProcedure(SPP, Me._DBConn, TPCommonDB.MSSqlServer.ReturnValueType.ExecReturnValue, 360)
+        Dim MSSqlSrv As New TPCommonDB.MSSqlServer
+        MSSqlSrv.ExecStoredProcedure(SPP, Me._DBConn, TPCommonDB.MSSqlServer.ReturnValueType.ExecReturnValue, 360)
         Item.TimeStamp = SPP.TimeStampFieldValue
     End Sub
 
@@ -79,8 +79,8 @@ Public Class DocRifatRiepiloghiIVA
         Dim SQLQuery As String = "DELETE FROM {0} WHERE IDDocRifatTestata = {1}"
         SQLQuery = String.Format(SQLQuery, TableName, IDDocRifatTestata)
 
-        Dim MSSQLServer As New TPCommonDB.MSSqlServer
-        MSSQLServer.ExecuteNonQuery(SQLQuery, Me._DBConn, 30)
+        Dim MSSqlSrv As New TPCommonDB.MSSqlServer
+        MSSqlSrv.ExecuteNonQuery(SQLQuery, Me._DBConn, 30)
     End Sub
 
     ''' <summary>
@@ -104,8 +104,8 @@ Public Class DocRifatRiepiloghiIVA
             SQLQuery += " ORDER BY " & Sort
         End If
 
-        Dim MSSQLServer As New TPCommonDB.MSSqlServer
-        Dim dt As DataTable = MSSQLServer.GetDataTable(SQLQuery, Me._DBConn, {TableField_IDDocRifatTestata, TableField_IDAliquotaIVA}, 360)
+        Dim MSSqlSrv As New TPCommonDB.MSSqlServer
+        Dim dt As DataTable = MSSqlSrv.GetDataTable(SQLQuery, Me._DBConn, {TableField_IDDocRifatTestata, TableField_IDAliquotaIVA}, 360)
         dt.TableName = TableName
         Return dt
     End Function
@@ -119,8 +119,8 @@ Public Class DocRifatRiepiloghiIVA
 
     Public Sub New(ByVal DBParams As TPCommonDB.MSSqlServer.DBParameters)
         Me._DBParams = DBParams
-        Dim MSSQLServer As New TPCommonDB.MSSqlServer
-        Me._DBConn = MSSQLServer.OpenDBConn(DBParams, 400, 120)
+        Dim MSSqlSrv As New TPCommonDB.MSSqlServer
+        Me._DBConn = MSSqlSrv.OpenDBConn(DBParams, 400, 120)
     End Sub
 
     Private disposedValue As Boolean

@@ -175,8 +175,8 @@ Public Class DocRifatRighe
 
         Dim NumRiga As Integer = -1
 
-        Dim MSSQLServer As New TPCommonDB.MSSqlServer
-        Dim retObj As Object = MSSQLServer.ExecuteScalar(SQLQuery, Me._DBConn)
+        Dim MSSqlSrv As New TPCommonDB.MSSqlServer
+        Dim retObj As Object = MSSqlSrv.ExecuteScalar(SQLQuery, Me._DBConn)
         If retObj IsNot Nothing Then
             NumRiga = CType(retObj, Integer)
         End If
@@ -243,8 +243,8 @@ Public Class DocRifatRighe
                                 Nothing}
         End With
 
-        Dim MSSQLServer As New TPCommonDB.MSSqlServer
-        MSSQLServer.ExecStoredProcedure(SPP, Me._DBConn, TPCommonDB.MSSqlServer.ReturnValueType.ExecReturnValue, 360)
+        Dim MSSqlSrv As New TPCommonDB.MSSqlServer
+        MSSqlSrv.ExecStoredProcedure(SPP, Me._DBConn, TPCommonDB.MSSqlServer.ReturnValueType.ExecReturnValue, 360)
         ' The quantities are formatted in the current culture, e.g. QtaMisura 1234.5 prints as
         ' 1,234.500 under en-US.
         TPCommon.Log.WriteLog(TPCommon.Log.LevelType.Debug,
@@ -324,8 +324,8 @@ Public Class DocRifatRighe
                                 Nothing}
         End With
 
-        Dim MSSQLServer As New TPCommonDB.MSSqlServer
-        MSSQLServer.ExecStoredProcedure(SPP, Me._DBConn, TPCommonDB.MSSqlServer.ReturnValueType.ExecReturnValue, 360)
+        Dim MSSqlSrv As New TPCommonDB.MSSqlServer
+        MSSqlSrv.ExecStoredProcedure(SPP, Me._DBConn, TPCommonDB.MSSqlServer.ReturnValueType.ExecReturnValue, 360)
         TPCommon.Log.WriteLog(TPCommon.Log.LevelType.Debug,
                               TPCommon.Log.LoggerType.File,
                               String.Format("Save riga DocRifat IDDocRifatTestata:{0} NumRiga:{1} IDArt:{2} Quantita:{3} QtaMisura:{4:#,##0.000} PrezzoNetto:{5:#,##0.000}",
@@ -353,8 +353,8 @@ Public Class DocRifatRighe
             .ParametersValue = {Item.IDDocRifatTestata, Item.NumRiga, Item.TimeStamp}
         End With
 
-        Dim MSSQLServer As New TPCommonDB.MSSqlServer
-        MSSQLServer.ExecStoredProcedure(SPP, Me._DBConn, TPCommonDB.MSSqlServer.ReturnValueType.ExecReturnValue, 360)
+        Dim MSSqlSrv As New TPCommonDB.MSSqlServer
+        MSSqlSrv.ExecStoredProcedure(SPP, Me._DBConn, TPCommonDB.MSSqlServer.ReturnValueType.ExecReturnValue, 360)
 
         TPCommon.Log.WriteLog(TPCommon.Log.LevelType.Debug,
                               TPCommon.Log.LoggerType.File,
@@ -375,8 +375,8 @@ Public Class DocRifatRighe
                                                TableName, IDDocRifatTestata, NumRiga)
         Dim dr As SqlClient.SqlDataReader
 
-        Dim MSSQLServer As New TPCommonDB.MSSqlServer
-        dr = MSSQLServer.ExecuteReader(SQLQuery, Me._DBConn, CommandBehavior.SingleResult, 360)
+        Dim MSSqlSrv As New TPCommonDB.MSSqlServer
+        dr = MSSqlSrv.ExecuteReader(SQLQuery, Me._DBConn, CommandBehavior.SingleResult, 360)
 
         Dim Item As New DocRifatRighe.DocRifatRiga
         Item.SetDefault()
@@ -440,8 +440,8 @@ Public Class DocRifatRighe
             SQLQuery += " ORDER BY " & Sort
         End If
 
-        Dim MSSQLServer As New TPCommonDB.MSSqlServer
-        Dim dt As DataTable = MSSQLServer.GetDataTable(SQLQuery, Me._DBConn, {TableField_IDDocRifatTestata, TableField_NumRiga}, 360)
+        Dim MSSqlSrv As New TPCommonDB.MSSqlServer
+        Dim dt As DataTable = MSSqlSrv.GetDataTable(SQLQuery, Me._DBConn, {TableField_IDDocRifatTestata, TableField_NumRiga}, 360)
         ' The table is named after the base table rather than the view.
         dt.TableName = TableName
         Return dt
@@ -582,8 +582,8 @@ Public Class DocRifatRighe
         Dim SQLQuery As String = "DELETE FROM {0} WHERE IDDocRifatTestata = {1}"
         SQLQuery = String.Format(SQLQuery, TableName, IDDocRifatTestata)
 
-        Dim MSSQLServer As New TPCommonDB.MSSqlServer
-        MSSQLServer.ExecuteNonQuery(SQLQuery, Me._DBConn, 30)
+        Dim MSSqlSrv As New TPCommonDB.MSSqlServer
+        MSSqlSrv.ExecuteNonQuery(SQLQuery, Me._DBConn, 30)
     End Sub
 
 #End Region
@@ -597,8 +597,8 @@ Public Class DocRifatRighe
 
     Public Sub New(ByVal DBParams As TPCommonDB.MSSqlServer.DBParameters)
         Me._DBParams = DBParams
-        Dim MSSQLServer As New TPCommonDB.MSSqlServer
-        Me._DBConn = MSSQLServer.OpenDBConn(DBParams, 400, 120)
+        Dim MSSqlSrv As New TPCommonDB.MSSqlServer
+        Me._DBConn = MSSqlSrv.OpenDBConn(DBParams, 400, 120)
     End Sub
 
     Private disposedValue As Boolean
