@@ -367,14 +367,14 @@ Public Class FatturePA
 
         Log.WriteLog(Log.LevelType.Debug, Log.LoggerType.Info, "FatturePA.GetPageCount: '" & SQL & "'", Nothing, Nothing)
 
-        Dim RowNum As Integer
+        Dim RecordCount As Integer
         Dim Obj = New MSSqlServer().ExecuteScalar(SQL, _DBConn)
 
         Dim PageCount As Integer = 0
-        RowNum = CInt(Obj)
-        If RowNum > 0 Then
-            PageCount = RowNum \ MaxPageRows
-            If (RowNum Mod MaxPageRows) <> 0 Then PageCount += 1
+        RecordCount = CInt(Obj)
+        If RecordCount > 0 Then
+            PageCount = RecordCount \ MaxPageRows
+            If (RecordCount Mod MaxPageRows) <> 0 Then PageCount += 1
         End If
 
         Return PageCount
