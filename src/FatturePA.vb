@@ -382,7 +382,7 @@ Public Class FatturePA
 
     Function GetPageIDs(ByVal PageNumber As Integer, ByVal MaxPageRows As Integer, Optional ByVal Filter As String = Nothing, Optional ByVal Sort As String = Nothing) As String()
 
-        Dim ArrField(-1) As String
+        Dim IDs(-1) As String
 
         If String.IsNullOrEmpty(Sort) Then Sort = "Data DESC"
         Dim SQL As String = String.Format("SELECT IDFatturaPA, ROW_NUMBER() OVER (ORDER BY {0}) AS RowNum FROM viewFatturaPA_Testata", Sort)
@@ -397,12 +397,12 @@ Public Class FatturePA
 
         Using DBRead As SqlClient.SqlDataReader = New MSSqlServer().ExecuteReader(SQL, _DBConn, CommandBehavior.SingleResult, 360)
             While DBRead.Read
-                ReDim Preserve ArrField(ArrField.GetUpperBound(0) + 1)
-                ArrField(ArrField.GetUpperBound(0)) = DBRead(TableField_ID).ToString
+                ReDim Preserve IDs(IDs.GetUpperBound(0) + 1)
+                IDs(IDs.GetUpperBound(0)) = DBRead(TableField_ID).ToString
             End While
         End Using
 
-        Return ArrField
+        Return IDs
     End Function
 
     Function ItemList(Optional ByVal Fields() As String = Nothing, Optional ByVal Filter As String = Nothing, Optional ByVal Sort As String = Nothing) As DataTable
