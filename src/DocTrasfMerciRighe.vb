@@ -174,35 +174,35 @@ Public Class DocTrasfMerciRighe
         ' When no row matches, the structure keeps its SetDefault values, so
         ' IDDocTrasfMerciTestata and NumRiga stay -1 and that is how a caller can tell the line
         ' was not found.
-        Dim TRVR As DocTrasfMerciRiga : TRVR.SetDefault()
+        Dim Item As DocTrasfMerciRiga : Item.SetDefault()
 
         Try
             If SqlRead.Read Then
-                TRVR.IDDocTrasfMerciTestata = IDDocTrasfMerciTestata
-                TRVR.NumRiga = NumRiga
+                Item.IDDocTrasfMerciTestata = IDDocTrasfMerciTestata
+                Item.NumRiga = NumRiga
                 ' Only table columns are read here; FLAbilitaGestLotti, Lotto, CodTipoLotto, DataLotto
                 ' and DataScadenzaLotto keep their defaults, and a DBNull in any converted column
                 ' throws.
-                TRVR.CodTipo = CType(CShort(SqlRead.Item(TableField_CodTipo)), Tipo)
-                TRVR.IDArt = CInt(SqlRead.Item(TableField_IDArt))
-                TRVR.IDLotto = CLng(SqlRead.Item(TableField_IDLotto))
-                TRVR.CodArt = SqlRead.Item(TableField_CodArt).ToString.Trim
-                TRVR.Descrizione = SqlRead.Item(TableField_Descrizione).ToString.Trim
-                TRVR.AliquotaIVA = CDec(SqlRead.Item(TableField_AliquotaIVA))
-                TRVR.Costo = CDec(SqlRead.Item(TableField_Costo))
-                TRVR.IDUnitaMisura = CInt(SqlRead.Item(TableField_IDUnitaMisura))
-                TRVR.Quantita = CInt(SqlRead.Item(TableField_Quantita))
-                TRVR.QtaMisura = CDec(SqlRead.Item(TableField_QtaMisura))
-                TRVR.IDDocVendTestataRif = CLng(SqlRead.Item(TableField_IDDocVendTestataRif))
-                TRVR.NumRigaRif = CInt(SqlRead.Item(TableField_NumRigaRif))
-                TRVR.Nota = SqlRead.Item(TableField_Nota).ToString.Trim
+                Item.CodTipo = CType(CShort(SqlRead.Item(TableField_CodTipo)), Tipo)
+                Item.IDArt = CInt(SqlRead.Item(TableField_IDArt))
+                Item.IDLotto = CLng(SqlRead.Item(TableField_IDLotto))
+                Item.CodArt = SqlRead.Item(TableField_CodArt).ToString.Trim
+                Item.Descrizione = SqlRead.Item(TableField_Descrizione).ToString.Trim
+                Item.AliquotaIVA = CDec(SqlRead.Item(TableField_AliquotaIVA))
+                Item.Costo = CDec(SqlRead.Item(TableField_Costo))
+                Item.IDUnitaMisura = CInt(SqlRead.Item(TableField_IDUnitaMisura))
+                Item.Quantita = CInt(SqlRead.Item(TableField_Quantita))
+                Item.QtaMisura = CDec(SqlRead.Item(TableField_QtaMisura))
+                Item.IDDocVendTestataRif = CLng(SqlRead.Item(TableField_IDDocVendTestataRif))
+                Item.NumRigaRif = CInt(SqlRead.Item(TableField_NumRigaRif))
+                Item.Nota = SqlRead.Item(TableField_Nota).ToString.Trim
 
-                TRVR.TimeStamp = SqlRead.Item(TableField_TimeStampCol)
+                Item.TimeStamp = SqlRead.Item(TableField_TimeStampCol)
             End If
         Finally
             SqlRead.Close()
         End Try
-        Return TRVR
+        Return Item
     End Function
 
     Public Function ItemList(Optional ByVal Fields() As String = Nothing, _
@@ -227,19 +227,19 @@ Public Class DocTrasfMerciRighe
             SQLCmd &= " ORDER BY " & Sort
         End If
 
-        Dim DataTRes As DataTable
+        Dim dt As DataTable
         ' The header ID and line number are passed as the key columns of the returned table.
-        Dim MSSQLServ As New TPCommonDB.MSSqlServer : DataTRes = MSSQLServ.GetDataTable(SQLCmd, _DBConn, New String() {TableField_IDDocTrasfMerciTestata, TableField_NumRiga})
+        Dim MSSQLServ As New TPCommonDB.MSSqlServer : dt = MSSQLServ.GetDataTable(SQLCmd, _DBConn, New String() {TableField_IDDocTrasfMerciTestata, TableField_NumRiga})
         ' The table is named after the base table even though the data comes from the view.
-        DataTRes.TableName = TableName
+        dt.TableName = TableName
 
         ' Aggiungo dinamicamente il campo Totale
-        If (DataTRes.Columns.Contains(TableField_Imposta) AndAlso DataTRes.Columns.Contains(TableField_Imponibile)) Then
+        If (dt.Columns.Contains(TableField_Imposta) AndAlso dt.Columns.Contains(TableField_Imponibile)) Then
             Dim Espressione As String = String.Format("[{0}] + [{1}]", TableField_Imposta, TableField_Imponibile)
-            DataTRes.Columns.Add(New DataColumn(TableField_Totale, GetType(Decimal), Espressione))
+            dt.Columns.Add(New DataColumn(TableField_Totale, GetType(Decimal), Espressione))
         End If
 
-        Return DataTRes
+        Return dt
     End Function
 
     Public Sub ClearAllRows(ByVal IDDocTrasfMerciTestata As Long)
