@@ -112,7 +112,7 @@ Public Class DocTrasfMerciRighe
                                             "@Quantita", "@QtaMisura", "@IDDocVendTestataRif", "@NumRigaRif", "@Nota", _
                                             "@TimeStampCol"}
             ' CodTipo is sent as its numeric text, for example Tipo.Valorizzata gives "2".
-            .ParametersValue = New Object() {Item.IDDocTrasfMerciTestata, Item.NumRiga, CType(Item.CodTipo, Tipo).ToString("D"), Item.IDArt, Item.IDLotto, _
+            .ParametersValue = New Object() {Item.IDDocTrasfMerciTestata, Item.NumRiga, Item.CodTipo.ToString("D"), Item.IDArt, Item.IDLotto, _
                                              Item.CodArt, Item.Descrizione, Item.AliquotaIVA, Item.Costo, Item.IDUnitaMisura, _
                                              Item.Quantita, Item.QtaMisura, Item.IDDocVendTestataRif, Item.NumRigaRif, Item.Nota, _
                                              Nothing}
@@ -137,7 +137,7 @@ Public Class DocTrasfMerciRighe
                                             "@Quantita", "@QtaMisura", "@IDDocVendTestataRif", "@NumRigaRif", "@Nota", _
                                             "@OriginalTimeStampCol", _
                                             "@TimeStampCol"}
-            .ParametersValue = New Object() {Item.IDDocTrasfMerciTestata, Item.NumRiga, CType(Item.CodTipo, Tipo).ToString("D"), Item.IDArt, Item.IDLotto, _
+            .ParametersValue = New Object() {Item.IDDocTrasfMerciTestata, Item.NumRiga, Item.CodTipo.ToString("D"), Item.IDArt, Item.IDLotto, _
                                              Item.CodArt, Item.Descrizione, Item.AliquotaIVA, Item.Costo, Item.IDUnitaMisura, _
                                              Item.Quantita, Item.QtaMisura, Item.IDDocVendTestataRif, Item.NumRigaRif, Item.Nota, _
                                              Item.TimeStamp, Nothing}
@@ -279,7 +279,7 @@ Public Class DocTrasfMerciRighe
     Public Shared Sub Item2DataRow(ByVal Item As DocTrasfMerciRiga, ByRef ItemRow As DataRow, ByRef UnitaMisura As DataTable)
         ItemRow(TableField_IDDocTrasfMerciTestata) = Item.IDDocTrasfMerciTestata
         ItemRow(TableField_NumRiga) = Item.NumRiga
-        ItemRow(TableField_CodTipo) = CType(Item.CodTipo, Tipo).ToString("D")
+        ItemRow(TableField_CodTipo) = Item.CodTipo.ToString("D")
         ItemRow(TableField_IDArt) = Item.IDArt
         ItemRow(TableField_IDLotto) = Item.IDLotto
         ItemRow(TableField_CodArt) = Item.CodArt
@@ -304,7 +304,7 @@ Public Class DocTrasfMerciRighe
         ItemRow(TableField_Lotto) = Item.Lotto
         ' ItemRow must also have the view-only columns SiglaUnitaMisura and the lot columns, and
         ' TimeStamp and SiglaUM are not copied into the row.
-        ItemRow(TableField_CodTipoLotto) = CType(Item.CodTipoLotto, TPAnag.Articoli.ArticoloStoricoLotti.Tipo).ToString("D")
+        ItemRow(TableField_CodTipoLotto) = Item.CodTipoLotto.ToString("D")
         ItemRow(TableField_DataLotto) = Item.DataLotto
         ItemRow(TableField_DataScadenzaLotto) = Item.DataScadenzaLotto
     End Sub
