@@ -168,7 +168,7 @@ Public Class DocTrasfMerciTestate : Implements IDisposable
                                "@IDDocTrasfMerciTestata"}
             .ParametersValue = {Item.IDPVSorg, _
                                 Item.IDPVDest, _
-                                CType(Item.CodStato, Stato).ToString("D"), _
+                                Item.CodStato.ToString("D"), _
                                 Item.Numero, _
                                 Item.Suffisso, _
                                 Item.Data, _
@@ -210,7 +210,7 @@ Public Class DocTrasfMerciTestate : Implements IDisposable
             .ParametersValue = {Item.ID, _
                                 Item.IDPVSorg, _
                                 Item.IDPVDest, _
-                                CType(Item.CodStato, Stato).ToString("D"), _
+                                Item.CodStato.ToString("D"), _
                                 Item.Numero, _
                                 Item.Suffisso, _
                                 Item.Data, _
