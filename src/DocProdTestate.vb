@@ -332,10 +332,10 @@ Public Class DocProdTestate
     ''' The connection opens here and stays open for the life of the instance until Dispose.
     ''' </summary>
     Sub New(ByVal DBParams As DBParameters)
-        Dim objDBParam As TPCommonDB.MSSqlServer
+        Dim MSSqlSrv As TPCommonDB.MSSqlServer
 
-        objDBParam = New TPCommonDB.MSSqlServer
-        _DBConn = objDBParam.OpenDBConn(DBParams, 400, 120)
+        MSSqlSrv = New TPCommonDB.MSSqlServer
+        _DBConn = MSSqlSrv.OpenDBConn(DBParams, 400, 120)
     End Sub
 
 #Region "IDisposable Support"
