@@ -133,10 +133,10 @@ Public Class Scontrini
         With New TPCommonDB.MSSqlServer
             Dim sSQL As String = String.Format("SELECT TOP 1 NumTransazione FROM Scontrino WHERE IDRegCassa = {0} ORDER BY Inizio DESC", IDRegCassa)
 
-            Dim oscar = .ExecuteScalar(sSQL, _DBConn)
+            Dim objReturn = .ExecuteScalar(sSQL, _DBConn)
 
-            If oscar IsNot Nothing AndAlso Not IsDBNull(oscar) Then
-                Item = CInt(oscar) + 1
+            If objReturn IsNot Nothing AndAlso Not IsDBNull(objReturn) Then
+                Item = CInt(objReturn) + 1
             End If
         End With
 
@@ -215,9 +215,9 @@ Public Class Scontrini
 
         Dim sSQL As String = "SELECT IDScontrino FROM Scontrino WHERE IDPV = {0} AND IDRegCassa = {1} AND NumTransazione = {2} AND Inizio BETWEEN '{3:yyyyMMdd}' AND '{3:yyyyMMdd} 23:59:59.997'"
         sSQL = String.Format(sSQL, IDPV, IDRegCassa, NumTransazione, Data)
-        Dim oscar = New TPCommonDB.MSSqlServer().ExecuteScalar(sSQL, _DBConn)
-        If oscar IsNot Nothing AndAlso Not IsDBNull(oscar) Then
-            Item = CLng(oscar)
+        Dim objReturn = New TPCommonDB.MSSqlServer().ExecuteScalar(sSQL, _DBConn)
+        If objReturn IsNot Nothing AndAlso Not IsDBNull(objReturn) Then
+            Item = CLng(objReturn)
         End If
 
         Return Item
@@ -230,10 +230,10 @@ Public Class Scontrini
 
         Dim sSQL As String = "SELECT IDScontrino FROM Scontrino WHERE IDPV = {0} AND IDRegCassa = {1} AND NumTransazione = {2} AND Inizio >= '{3}'"
         sSQL = String.Format(sSQL, IDPV, IDRegCassa, NumTransazione, Now.ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture))
-        Dim oscar = New TPCommonDB.MSSqlServer().ExecuteScalar(sSQL, _DBConn)
+        Dim objReturn = New TPCommonDB.MSSqlServer().ExecuteScalar(sSQL, _DBConn)
 
-        If oscar IsNot Nothing AndAlso Not IsDBNull(oscar) Then
-            Item = CLng(oscar)
+        If objReturn IsNot Nothing AndAlso Not IsDBNull(objReturn) Then
+            Item = CLng(objReturn)
         End If
 
         Return Item
@@ -246,10 +246,10 @@ Public Class Scontrini
 
         Dim sSQL As String = "SELECT IDScontrino FROM Scontrino WHERE IDPV = {0} AND IDRegCassa = {1} AND NumTransazione = {2} AND Inizio = '{3}'"
         sSQL = String.Format(sSQL, IDPV, IDRegCassa, NumTransazione, DataOraInizio.ToString("yyyyMMdd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture))
-        Dim oscar = New TPCommonDB.MSSqlServer().ExecuteScalar(sSQL, _DBConn)
+        Dim objReturn = New TPCommonDB.MSSqlServer().ExecuteScalar(sSQL, _DBConn)
 
-        If oscar IsNot Nothing AndAlso Not IsDBNull(oscar) Then
-            Item = CLng(oscar)
+        If objReturn IsNot Nothing AndAlso Not IsDBNull(objReturn) Then
+            Item = CLng(objReturn)
         End If
 
         Return Item
@@ -269,10 +269,10 @@ Public Class Scontrini
             sSQL = String.Format(sSQL, IDPV, IDRegCassa, NumFiscale, NumTransazione, DataOraInizio.ToString("yyyMMdd HH:mm:ss", Globalization.CultureInfo.InvariantCulture))
         End If
 
-        Dim oscar = New TPCommonDB.MSSqlServer().ExecuteScalar(sSQL, _DBConn)
+        Dim objReturn = New TPCommonDB.MSSqlServer().ExecuteScalar(sSQL, _DBConn)
 
-        If oscar IsNot Nothing AndAlso Not IsDBNull(oscar) Then
-            Item = CLng(oscar)
+        If objReturn IsNot Nothing AndAlso Not IsDBNull(objReturn) Then
+            Item = CLng(objReturn)
         End If
 
         Return Item
@@ -424,11 +424,11 @@ Public Class Scontrini
 
     Public Function GetDataUltimaChiusuraSerale() As Date
         Dim sSQL As String = "SELECT TOP 1 Inizio FROM Scontrino WHERE CodTipo = 9998 ORDER BY Inizio DESC"
-        Dim v As Object
+        Dim objReturn As Object
         Dim RetVal As New Date(1900, 1, 1)
-        v = New TPCommonDB.MSSqlServer().ExecuteScalar(sSQL, _DBConn)
-        If v IsNot Nothing Then
-            RetVal = CType(v, Date)
+        objReturn = New TPCommonDB.MSSqlServer().ExecuteScalar(sSQL, _DBConn)
+        If objReturn IsNot Nothing Then
+            RetVal = CType(objReturn, Date)
         End If
         Return RetVal
     End Function
