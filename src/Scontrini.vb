@@ -411,7 +411,7 @@ Public Class Scontrini
                                                                              CInt(CodStato).ToString("D")), _DBConn))
     End Function
     Public Function ComputeTotal(Filter As String) As Decimal
-        Dim sSQL As String = String.Format("SELECT ISNULL(SUM(Totale), 0) FROM {0} WHERE CodTipo = {1} AND CodStato = {2}", ViewName, 1, 1)
+        Dim sSQL As String = String.Format("SELECT ISNULL(SUM(Totale), 0) FROM {0} WHERE CodTipo = {1} AND CodStato = {2}", ViewName, Tipo.Vendita.ToString("D"), Stato.Valido.ToString("D"))
         If Not String.IsNullOrWhiteSpace(Filter) Then sSQL &= " AND " & Filter
         Return CDec(New TPCommonDB.MSSqlServer().ExecuteScalar(sSQL, _DBConn))
     End Function
