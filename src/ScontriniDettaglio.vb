@@ -220,8 +220,8 @@ Public Class ScontriniDettaglio : Implements IDisposable
 
         SPP.ParametersValue = {Item.IDScontrino, _
                                 Item.NumRiga, _
-                                CStr(Item.CodTipo.ToString("D")), _
-                                CStr(Item.CodStato.ToString("D")), _
+                                Item.CodTipo.ToString("D"), _
+                                Item.CodStato.ToString("D"), _
                                 Item.Codice, _
                                 Item.Descrizione, _
                                 Item.Importo, _
@@ -230,9 +230,9 @@ Public Class ScontriniDettaglio : Implements IDisposable
                                 Item.Peso, _
                                 Item.IDRepartoCassa, _
                                 Item.IDRepStatPV, _
-                                CStr(Item.CodTipoInput.ToString("D")), _
-                                CStr(Item.CodTipoPrezzo.ToString("D")), _
-                                CStr(Item.CodTipoOfferta.ToString("D")), _
+                                Item.CodTipoInput.ToString("D"), _
+                                Item.CodTipoPrezzo.ToString("D"), _
+                                Item.CodTipoOfferta.ToString("D"), _
                                 Item.IsOffertaFid, _
                                 Item.Punti, _
                                 Item.IDRaccoltaFid, _
@@ -275,8 +275,8 @@ Public Class ScontriniDettaglio : Implements IDisposable
         SPP.ParametersValue = {Item.ID, _
                                Item.IDScontrino, _
                                Item.NumRiga, _
-                               CStr(Item.CodTipo.ToString("D")), _
-                               CStr(Item.CodStato.ToString("D")), _
+                               Item.CodTipo.ToString("D"), _
+                               Item.CodStato.ToString("D"), _
                                Item.Codice, _
                                Item.Descrizione, _
                                Item.Importo, _
@@ -285,9 +285,9 @@ Public Class ScontriniDettaglio : Implements IDisposable
                                Item.Peso, _
                                Item.IDRepartoCassa, _
                                Item.IDRepStatPV, _
-                               CStr(Item.CodTipoInput.ToString("D")), _
-                               CStr(Item.CodTipoPrezzo.ToString("D")), _
-                               CStr(Item.CodTipoOfferta.ToString("D")), _
+                               Item.CodTipoInput.ToString("D"), _
+                               Item.CodTipoPrezzo.ToString("D"), _
+                               Item.CodTipoOfferta.ToString("D"), _
                                Item.IsOffertaFid, _
                                Item.Punti, _
                                Item.IDRaccoltaFid, _
