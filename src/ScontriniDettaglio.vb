@@ -60,9 +60,7 @@ Public Class ScontriniDettaglio : Implements IDisposable
     ''' </summary>
     Public Function GetTableSchema() As DataTable
         Dim DBO As New MSSqlServer
-        Dim dt As DataTable
-        dt = DBO.GetTableSchema(ViewName, _DBConn)
-        Return dt
+        Return DBO.GetTableSchema(ViewName, _DBConn)
     End Function
 
     Public Structure ScontrinoDettaglio
