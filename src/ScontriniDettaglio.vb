@@ -101,7 +101,7 @@ Public Class ScontriniDettaglio : Implements IDisposable
             IDRepStatPV = -1
             CodTipoInput = TipoInput.Scanner
             CodTipoPrezzo = TipoPrezzo.Manuale
-            CodTipoOfferta = -1
+            CodTipoOfferta = OfferteDettaglio.Tipo.Nessuno
             IsOffertaFid = False
             Punti = 0
             IDRaccoltaFid = -1
