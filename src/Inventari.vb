@@ -93,16 +93,16 @@ Public Class Inventari
         If Not String.IsNullOrWhiteSpace(Filter) Then SQL &= " WHERE " & Filter
         If Not String.IsNullOrWhiteSpace(Sort) Then SQL &= " ORDER BY " & Sort
 
-        Dim aItemArticoli(-1) As Long
+        Dim aItemIDs(-1) As Long
 
         Dim dr As SqlDataReader = New TPCommonDB.MSSqlServer().ExecuteReader(SQL, _DBConn, CommandBehavior.SingleResult, 360)
         While dr.Read
-            ReDim Preserve aItemArticoli(aItemArticoli.GetUpperBound(0) + 1)
-            aItemArticoli(aItemArticoli.GetUpperBound(0)) = CInt(dr(TableField_ID))
+            ReDim Preserve aItemIDs(aItemIDs.GetUpperBound(0) + 1)
+            aItemIDs(aItemIDs.GetUpperBound(0)) = CInt(dr(TableField_ID))
         End While
         dr.Close()
 
-        Return aItemArticoli
+        Return aItemIDs
 
     End Function
 
