@@ -45,15 +45,15 @@ Public Class Inventari
 
     Private Function CheckUniqueItem(ItemID As Long, IDPV As Integer, Numero As Integer, Data As Date) As Boolean
 
-        Dim m_SQL As String
+        Dim SQL As String
 
         If ItemID.Equals(-1) Then
-            m_SQL = String.Format("SELECT COUNT(*) FROM {0} WHERE IDPV = {1} AND Numero = {2} AND Data = '{3:yyyyMMdd}'", TableName, IDPV, Numero, Data)
+            SQL = String.Format("SELECT COUNT(*) FROM {0} WHERE IDPV = {1} AND Numero = {2} AND Data = '{3:yyyyMMdd}'", TableName, IDPV, Numero, Data)
         Else
-            m_SQL = String.Format("SELECT COUNT(*) FROM {0} WHERE IDInventario <> {1} AND IDPV = {2} AND Numero = {3} AND Data = '{4:yyyyMMdd}'", TableName, ItemID, IDPV, Numero, Data)
+            SQL = String.Format("SELECT COUNT(*) FROM {0} WHERE IDInventario <> {1} AND IDPV = {2} AND Numero = {3} AND Data = '{4:yyyyMMdd}'", TableName, ItemID, IDPV, Numero, Data)
         End If
 
-        Return CInt(New TPCommonDB.MSSqlServer().ExecuteScalar(m_SQL, _DBConn)) = 0
+        Return CInt(New TPCommonDB.MSSqlServer().ExecuteScalar(SQL, _DBConn)) = 0
 
     End Function
 
