@@ -159,8 +159,8 @@ Public Class Inventari
                                             "@IDInventario"}
 
             .ParametersValue = New Object() {Item.IDPV,
-                                             CType(Item.CodTipo, Tipo).ToString("D"),
-                                             CType(Item.CodStato, Stato).ToString("D"),
+                                             Item.CodTipo.ToString("D"),
+                                             Item.CodStato.ToString("D"),
                                              Item.Numero,
                                              Item.Data,
                                              Item.IDUtenteAtt,
@@ -177,7 +177,7 @@ Public Class Inventari
 
         If Item.Numero.Equals(-1) Then Item.Numero = GetNumeroInventario(Item.ID)
 
-        Log.WriteLog(Log.LevelType.INFO, Log.LoggerType.LOG_FILE, String.Format("Save inventario ID: {0} Data: {1:dd/MM/yyyy} Tipo: {2}", Item.ID, Item.Data, CType(Item.CodTipo, Tipo).ToString("D")), Nothing, Nothing)
+        Log.WriteLog(Log.LevelType.INFO, Log.LoggerType.LOG_FILE, String.Format("Save inventario ID: {0} Data: {1:dd/MM/yyyy} Tipo: {2}", Item.ID, Item.Data, Item.CodTipo.ToString("D")), Nothing, Nothing)
 
     End Sub
 
@@ -201,8 +201,8 @@ Public Class Inventari
 
             .ParametersValue = New Object() {Item.ID,
                                              Item.IDPV,
-                                             CType(Item.CodTipo, Tipo).ToString("D"),
-                                             CType(Item.CodStato, Stato).ToString("D"),
+                                             Item.CodTipo.ToString("D"),
+                                             Item.CodStato.ToString("D"),
                                              Item.Numero,
                                              Item.Data,
                                              Item.IDUtenteAtt,
@@ -216,7 +216,7 @@ Public Class Inventari
 
         Item.TimeStamp = SpInfo.TimeStampFieldValue
 
-        Log.WriteLog(Log.LevelType.INFO, Log.LoggerType.LOG_FILE, String.Format("Save inventario ID: {0} Data: {1:dd/MM/yyyy} Tipo: {2}", Item.ID, Item.Data, CType(Item.CodTipo, Tipo).ToString("D")), Nothing, Nothing)
+        Log.WriteLog(Log.LevelType.INFO, Log.LoggerType.LOG_FILE, String.Format("Save inventario ID: {0} Data: {1:dd/MM/yyyy} Tipo: {2}", Item.ID, Item.Data, Item.CodTipo.ToString("D")), Nothing, Nothing)
 
     End Sub
 
