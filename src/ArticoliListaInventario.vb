@@ -173,9 +173,9 @@ Public Class ArticoliListaInventario
     End Function
 
     Public Sub AddItem(ByRef Item As ArticoloListaInventario)
-        Dim retItem As New StoredProcedureProperty("uspInsArtListaInventario", "@TimeStampCol", "@IDArtListaInv")
+        Dim SPP As New StoredProcedureProperty("uspInsArtListaInventario", "@TimeStampCol", "@IDArtListaInv")
 
-        retItem.ParametersName = {"@IDListaInv",
+        SPP.ParametersName = {"@IDListaInv",
                                   "@IDArt",
                                   "@NumRiga",
                                   "@CodCassa",
@@ -190,7 +190,7 @@ Public Class ArticoliListaInventario
                                   "@Nota",
                                   "@TimeStampCol",
                                   "@IDArtListaInv"}
-        retItem.ParametersValue = {Item.IDListaInv,
+        SPP.ParametersValue = {Item.IDListaInv,
                                    Item.IDArt,
                                    Item.NumRiga,
                                    Item.CodCassa,
@@ -206,18 +206,18 @@ Public Class ArticoliListaInventario
                                    Nothing,
                                    -1L}
         Dim dbUtil As New MSSqlServer
-        dbUtil.ExecStoredProcedure(retItem, _DBConn, Nothing, 360)
-        Item.ID = CLng(retItem.IDFieldValue)
-        Item.TimeStamp = retItem.TimeStampFieldValue
+        dbUtil.ExecStoredProcedure(SPP, _DBConn, Nothing, 360)
+        Item.ID = CLng(SPP.IDFieldValue)
+        Item.TimeStamp = SPP.TimeStampFieldValue
 
         TPCommon.Log.WriteLog(TPCommon.Log.LevelType.DEBUG, TPCommon.Log.LoggerType.PRGWindowsLog, String.Format("Save articolo lista iventario ID:{0} IDArt:{1} Quantita:{2}", Item.ID, Item.IDArt, Item.Quantita), Nothing, Nothing)
     End Sub
 
     Public Sub UpdItem(ByRef Item As ArticoloListaInventario)
-        Dim retItem As New StoredProcedureProperty("uspUpdArtListaInventario", "@TimeStampCol", Nothing)
+        Dim SPP As New StoredProcedureProperty("uspUpdArtListaInventario", "@TimeStampCol", Nothing)
 
         ' parametri stored procedure
-        retItem.ParametersName = {"@IDArtListaInv",
+        SPP.ParametersName = {"@IDArtListaInv",
                                   "@IDListaInv",
                                   "@IDArt",
                                   "@NumRiga",
@@ -233,7 +233,7 @@ Public Class ArticoliListaInventario
                                   "@Nota",
                                   "@OriginalTimeStampCol",
                                   "@TimeStampCol"}
-        retItem.ParametersValue = {Item.ID,
+        SPP.ParametersValue = {Item.ID,
                                    Item.IDListaInv,
                                    Item.IDArt,
                                    Item.NumRiga,
@@ -252,23 +252,23 @@ Public Class ArticoliListaInventario
 
         ' aggiornamento riga
         Dim dbUtil As New MSSqlServer
-        dbUtil.ExecStoredProcedure(retItem, _DBConn, Nothing, 360)
-        Item.TimeStamp = retItem.TimeStampFieldValue
+        dbUtil.ExecStoredProcedure(SPP, _DBConn, Nothing, 360)
+        Item.TimeStamp = SPP.TimeStampFieldValue
 
         TPCommon.Log.WriteLog(TPCommon.Log.LevelType.DEBUG, TPCommon.Log.LoggerType.PRGWindowsLog, String.Format("Save articolo lista iventario ID:{0} IDArt:{1} Quantita:{2}", Item.ID, Item.IDArt, Item.Quantita), Nothing, Nothing)
     End Sub
 
     Public Sub DelItem(ByRef Item As ArticoloListaInventario)
-        Dim retItem As New StoredProcedureProperty("uspDelArtListaInventario", Nothing, Nothing)
+        Dim SPP As New StoredProcedureProperty("uspDelArtListaInventario", Nothing, Nothing)
 
         ' parametri stored procedure
-        retItem.ParametersName = {"@IDArtListaInv",
+        SPP.ParametersName = {"@IDArtListaInv",
                                   "@TimeStampCol"}
-        retItem.ParametersValue = {Item.ID,
+        SPP.ParametersValue = {Item.ID,
                                    Item.TimeStamp}
 
         Dim dbUtil As New MSSqlServer
-        dbUtil.ExecStoredProcedure(retItem, _DBConn, Nothing, 360)
+        dbUtil.ExecStoredProcedure(SPP, _DBConn, Nothing, 360)
 
         TPCommon.Log.WriteLog(TPCommon.Log.LevelType.DEBUG, TPCommon.Log.LoggerType.PRGWindowsLog, String.Format("Delete articolo lista iventario ID:{0}", Item.ID), Nothing, Nothing)
     End Sub
