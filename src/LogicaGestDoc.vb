@@ -1475,14 +1475,14 @@ Public Class LogicaGestDoc
     ''' <param name="IDArtForn"></param>
     Public Sub OrdineMF_AssignRow2Forn(ByRef Item As DataRow, ByVal IDArtForn As Long, ByVal IDFornitori() As String, ByVal PercCorrettive() As Decimal, ByVal IDPV As Integer, ByVal IDClusterPrezzi As Integer, ByVal DataInizioValidita As Date)
 
-        Using cls As New ArticoliForn(Me._DBParams),
-            cls2 As New ArticoliFornPV(Me._DBParams),
-            cls3 As New ArtFornPrezziListino(Me._DBParams)
+        Using clsArticoliForn As New ArticoliForn(Me._DBParams),
+            clsArticoliFornPV As New ArticoliFornPV(Me._DBParams),
+            clsArtFornPrezziListino As New ArtFornPrezziListino(Me._DBParams)
 
-            Dim tpFornArt As ArticoliForn.ArticoloForn = cls.GetItem(IDArtForn)
-            Dim tpArtPrezzoListP As ArtFornPrezziListino.ArtFornPrezzoListino = cls3.GetItem(cls3.GetValidItemID(tpFornArt.ID, IDClusterPrezzi, DataInizioValidita))
+            Dim tpFornArt As ArticoliForn.ArticoloForn = clsArticoliForn.GetItem(IDArtForn)
+            Dim tpArtPrezzoListP As ArtFornPrezziListino.ArtFornPrezzoListino = clsArtFornPrezziListino.GetItem(clsArtFornPrezziListino.GetValidItemID(tpFornArt.ID, IDClusterPrezzi, DataInizioValidita))
 
-            Dim tpArtFornPV As ArticoliFornPV.ArticoloFornPV = cls2.GetItem(tpFornArt.ID, IDPV)
+            Dim tpArtFornPV As ArticoliFornPV.ArticoloFornPV = clsArticoliFornPV.GetItem(tpFornArt.ID, IDPV)
 
             ' Array.IndexOf needs an exact string match between IDFornitore.ToString and an entry
             ' of IDFornitori. A padded entry, or one with leading zeros, gives -1, and the index
@@ -1525,13 +1525,13 @@ Public Class LogicaGestDoc
                                        ByVal IDClusterPrezzi As Integer,
                                        ByVal DataInizioValidita As Date)
 
-        Using cls As New ArticoliForn(Me._DBParams),
-                cls2 As New ArticoliFornPV(Me._DBParams),
-                cls3 As New ArtFornPrezziListino(Me._DBParams)
+        Using clsArticoliForn As New ArticoliForn(Me._DBParams),
+                clsArticoliFornPV As New ArticoliFornPV(Me._DBParams),
+                clsArtFornPrezziListino As New ArtFornPrezziListino(Me._DBParams)
 
-            Dim tpFornArt As ArticoliForn.ArticoloForn = cls.GetItem(IDArtForn)
-            Dim tpArtPrezzoListP As ArtFornPrezziListino.ArtFornPrezzoListino = cls3.GetItem(cls3.GetValidItemID(tpFornArt.ID, IDClusterPrezzi, DataInizioValidita))
-            Dim tpArtFornPV As ArticoliFornPV.ArticoloFornPV = cls2.GetItem(tpFornArt.ID, IDPV)
+            Dim tpFornArt As ArticoliForn.ArticoloForn = clsArticoliForn.GetItem(IDArtForn)
+            Dim tpArtPrezzoListP As ArtFornPrezziListino.ArtFornPrezzoListino = clsArtFornPrezziListino.GetItem(clsArtFornPrezziListino.GetValidItemID(tpFornArt.ID, IDClusterPrezzi, DataInizioValidita))
+            Dim tpArtFornPV As ArticoliFornPV.ArticoloFornPV = clsArticoliFornPV.GetItem(tpFornArt.ID, IDPV)
             ' Same precondition as the DataRow overload: the supplier ID must appear in
             ' IDFornitori in exactly the form IDFornitore.ToString produces.
             Dim PercCorrettiva As Decimal = PercCorrettive(Array.IndexOf(IDFornitori, tpFornArt.IDFornitore.ToString))
